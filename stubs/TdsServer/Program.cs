@@ -170,13 +170,43 @@ public class Session
         _ => 50000
     };
 
-    static string MapMessage(int number, MySqlException ex) => number switch
+    /// <summary>Writes a MariaDB error as SQL Server's error, number and message text, for the statement st
+    /// (the code reads the table name out of the message, e.g. table "dbo.Orders" of error 547).</summary>
+    void Fail(MySqlException ex, List<Tok> st)
     {
-        2627 => "Violation of PRIMARY KEY constraint. Cannot insert duplicate key. " + ex.Message,
-        208 => "Invalid object name. " + ex.Message,
-        207 => "Invalid column name. " + ex.Message,
-        _ => ex.Message
-    };
+        int n = MapError(ex);
+        string m = ex.Message, verb = st == null || st.Count == 0 ? "" : st[0].T.ToUpperInvariant();
+        string table = "";
+        if (st != null)
+            for (int i = 0; i + 1 < st.Count; i++)
+                if (st[i].Is("into") || (i == 0 && (st[0].Is("update") || st[0].Is("delete")) && !st[1].Is("from")) || (i == 1 && st[0].Is("delete") && st[1].Is("from")) || (i == 0 && st[0].Is("insert") && !st[1].Is("into")))
+                { table = st[i + 1].T.Trim('`', '[', ']'); if (table.Equals("dbo", StringComparison.OrdinalIgnoreCase) && i + 3 < st.Count) table = st[i + 3].T.Trim('`', '[', ']'); break; }
+        System.Text.RegularExpressions.Match g;
+        if (ex.Number == 1062 && (g = System.Text.RegularExpressions.Regex.Match(m, @"Duplicate entry '(.*)' for key '(?:.*\.)?(.*)'")).Success)
+        {
+            string key = g.Groups[2].Value, value = g.Groups[1].Value;
+            bool index = false;
+            try
+            {
+                using var c = new MySqlCommand("SELECT TABLE_NAME, INDEX_COMMENT FROM information_schema.STATISTICS WHERE TABLE_SCHEMA=DATABASE() AND INDEX_NAME=@k AND (@k<>'PRIMARY' OR TABLE_NAME=@t) LIMIT 1", db);
+                c.Parameters.AddWithValue("@k", key); c.Parameters.AddWithValue("@t", table);
+                using var r = c.ExecuteReader();
+                if (r.Read()) { table = r.GetString(0); index = r.GetString(1) == "index"; }
+            }
+            catch (MySqlException) { }
+            if (index) { n = 2601; m = $"Cannot insert duplicate key row in object 'dbo.{table}' with unique index '{key}'. The duplicate key value is ({value})."; }
+            else m = $"Violation of {(key == "PRIMARY" ? "PRIMARY KEY" : "UNIQUE KEY")} constraint '{(key == "PRIMARY" ? "PK_" + table : key)}'. Cannot insert duplicate key in object 'dbo.{table}'. The duplicate key value is ({value}).";
+        }
+        else if ((ex.Number == 1451 || ex.Number == 1452) && (g = System.Text.RegularExpressions.Regex.Match(m, @"\([`""]([^`""]*)[`""]\.[`""]([^`""]*)[`""], CONSTRAINT [`""]([^`""]*)[`""] FOREIGN KEY \([`""]([^`""]*)[`""].*?\) REFERENCES [`""]([^`""]*)[`""] \([`""]([^`""]*)[`""]")).Success)
+            m = ex.Number == 1451
+                ? $"The {verb} statement conflicted with the REFERENCE constraint \"{g.Groups[3].Value}\". The conflict occurred in database \"{g.Groups[1].Value}\", table \"dbo.{g.Groups[2].Value}\", column '{g.Groups[4].Value}'."
+                : $"The {verb} statement conflicted with the FOREIGN KEY constraint \"{g.Groups[3].Value}\". The conflict occurred in database \"{g.Groups[1].Value}\", table \"dbo.{g.Groups[5].Value}\", column '{g.Groups[6].Value}'.";
+        else if (ex.Number == 1146 && (g = System.Text.RegularExpressions.Regex.Match(m, @"Table '(?:[^.']*\.)?([^']*)'")).Success) m = $"Invalid object name '{g.Groups[1].Value}'.";
+        else if (ex.Number == 1054 && (g = System.Text.RegularExpressions.Regex.Match(m, @"Unknown column '([^']*)'")).Success) m = $"Invalid column name '{g.Groups[1].Value}'.";
+        else if (ex.Number == 1048 && (g = System.Text.RegularExpressions.Regex.Match(m, @"Column '([^']*)'")).Success) m = $"Cannot insert the value NULL into column '{g.Groups[1].Value}', table 'dbo.{table}'; column does not allow nulls. {verb} fails.";
+        else if (n == 1205) m = "Transaction was deadlocked on lock resources with another process and has been chosen as the deadlock victim. Rerun the transaction.";
+        Error(n, m);
+    }
 
     // ---- main loop ----
     public void Run()
@@ -318,7 +348,7 @@ public class Session
             }
             Done(0xFD, 0, 0, 0);
         }
-        catch (MySqlException ex) { int n = MapError(ex); Error(n, MapMessage(n, ex)); Done(0xFD, 2, 0, 0); }
+        catch (MySqlException ex) { Fail(ex, null); Done(0xFD, 2, 0, 0); }
         Flush();
     }
 
@@ -333,42 +363,11 @@ public class Session
         for (int s = 0; s < statements.Count; s++)
         {
             var st = statements[s];
-            bool last = s == statements.Count - 1;
-            ushort more = (ushort)(last && !rpc ? 0 : 1);
-            string first = st[0].T.ToLowerInvariant(), second = st.Count > 1 ? st[1].T.ToLowerInvariant() : "";
-            try
-            {
-                if ((first == "begin" && second.StartsWith("tran")) || (first == "begin" && st.Count == 1)) { Begin(); Done(doneToken, more, 0xD4, 0); continue; }
-                if (first == "commit") { if (transaction != 0) End(true); else Run("COMMIT"); Done(doneToken, more, 0xD5, 0); continue; }
-                if (first == "rollback") { if (transaction != 0) End(false); else Run("ROLLBACK"); Done(doneToken, more, 0xD6, 0); continue; }
-                if (first == "set" && (second is "nocount" or "xact_abort" or "quoted_identifier" or "arithabort" or "dateformat" or "language" or "datefirst" or "concat_null_yields_null" or "implicit_transactions" or "textsize" or "deadlock_priority" or "lock_timeout" || second.StartsWith("ansi_")))
-                { Done(doneToken, more, 0xB9, 0); continue; }
-                string text = Translator.Translate(st);
-                using var cmd = new MySqlCommand(text, db);
-                if (parameters != null) foreach (var p in parameters) cmd.Parameters.Add(p.Clone());
-                using var r = cmd.ExecuteReader();
-                ushort curCmd = first switch { "insert" => 0xC3, "update" => 0xC5, "delete" => 0xC4, "select" => 0xC1, _ => 0xC6 };
-                bool any = false;
-                do
-                {
-                    if (r.FieldCount > 0)
-                    {
-                        if (any) Done(doneToken, 0x11, 0xC1, 0);
-                        long rows = Rows(r);
-                        any = true;
-                        if (!r.NextResult()) { Done(doneToken, (ushort)(0x10 | more), first == "select" ? (ushort)0xC1 : curCmd, rows); goto next; }
-                        Done(doneToken, 0x11, 0xC1, rows);
-                        continue;
-                    }
-                } while (r.NextResult());
-                int affected = r.RecordsAffected;
-                Done(doneToken, (ushort)((affected >= 0 ? 0x10 : 0) | more), curCmd, Math.Max(affected, 0));
-            next:;
-            }
+            ushort more = (ushort)(s == statements.Count - 1 && !rpc ? 0 : 1);
+            try { Statement(st, parameters, doneToken, more); }
             catch (MySqlException ex)
             {
-                int n = MapError(ex);
-                Error(n, MapMessage(n, ex));
+                Fail(ex, st);
                 Done(doneToken, (ushort)(2 | more), 0, 0);
                 failed = true;
                 break;
@@ -380,6 +379,56 @@ public class Session
             w.Write((byte)0x79); w.Write(failed ? 1 : 0);
             Done(0xFE, 0, 0xE0, 0);
         }
+    }
+
+    void Statement(List<Tok> st, List<MySqlParameter> parameters, byte doneToken, ushort more)
+    {
+        string first = st[0].T.ToLowerInvariant(), second = st.Count > 1 ? st[1].T.ToLowerInvariant() : "";
+        if ((first == "begin" && second.StartsWith("tran")) || (first == "begin" && st.Count == 1)) { Begin(); Done(doneToken, more, 0xD4, 0); return; }
+        if (first == "commit") { if (transaction != 0) End(true); else Run("COMMIT"); Done(doneToken, more, 0xD5, 0); return; }
+        if (first == "rollback") { if (transaction != 0) End(false); else Run("ROLLBACK"); Done(doneToken, more, 0xD6, 0); return; }
+        if (first == "set" && (second is "nocount" or "xact_abort" or "quoted_identifier" or "arithabort" or "dateformat" or "language" or "datefirst" or "concat_null_yields_null" or "implicit_transactions" or "textsize" or "deadlock_priority" or "lock_timeout" || second.StartsWith("ansi_")))
+        { Done(doneToken, more, 0xB9, 0); return; }
+        if (first == "if" && If(st, parameters, doneToken, more)) return;
+        using var cmd = new MySqlCommand(Translator.Translate(st), db);
+        if (parameters != null) foreach (var p in parameters) cmd.Parameters.Add(p.Clone());
+        using var r = cmd.ExecuteReader();
+        ushort curCmd = first switch { "insert" => 0xC3, "update" => 0xC5, "delete" => 0xC4, "select" => 0xC1, _ => 0xC6 };
+        while (true)
+        {
+            if (r.FieldCount > 0)
+            {
+                long rows = Rows(r);
+                bool next = r.NextResult();
+                Done(doneToken, (ushort)(0x10 | (next ? 1 : more)), first == "select" ? (ushort)0xC1 : curCmd, rows);
+                if (!next) return;
+            }
+            else if (!r.NextResult()) break;
+        }
+        int affected = r.RecordsAffected;
+        Done(doneToken, (ushort)((affected >= 0 ? 0x10 : 0) | more), curCmd, Math.Max(affected, 0));
+    }
+
+    /// <summary>IF [NOT] EXISTS (query) statement [ELSE statement]: the condition is asked of the
+    /// database, then the chosen statement runs. False when the IF has another form.</summary>
+    bool If(List<Tok> st, List<MySqlParameter> parameters, byte doneToken, ushort more)
+    {
+        int i = st.Count > 1 && st[1].Is("not") ? 2 : 1;
+        if (i + 1 >= st.Count || !st[i].Is("exists") || !st[i + 1].Is("(")) return false;
+        int close = i + 1, d = 0;
+        for (; close < st.Count; close++) { if (st[close].Is("(")) d++; else if (st[close].Is(")") && --d == 0) break; }
+        int el = close + 1; d = 0;
+        for (; el < st.Count; el++) { if (st[el].Is("(")) d++; else if (st[el].Is(")")) d--; else if (d == 0 && st[el].Is("else")) break; }
+        var cond = new List<Tok> { new Tok("SELECT", 'w', false) };
+        cond.AddRange(st.GetRange(1, close));
+        using (var cmd = new MySqlCommand(Translator.Translate(cond), db))
+        {
+            if (parameters != null) foreach (var p in parameters) cmd.Parameters.Add(p.Clone());
+            var branch = Convert.ToInt64(cmd.ExecuteScalar()) != 0 ? st.GetRange(close + 1, el - close - 1) : st.GetRange(Math.Min(el + 1, st.Count), Math.Max(0, st.Count - el - 1));
+            if (branch.Count == 0) Done(doneToken, more, 0xC6, 0);
+            else Statement(branch, parameters, doneToken, more);
+        }
+        return true;
     }
 
     enum Kind { Int, Bit, Dec, Flt, Real, Str, Date, Guid, Bin }

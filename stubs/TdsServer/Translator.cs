@@ -24,6 +24,8 @@ public static class Translator
     static readonly HashSet<string> MyReserved = new(StringComparer.OrdinalIgnoreCase)
     { "key", "keys", "interval", "range", "lines", "lock", "long", "match", "mod", "div", "read", "write", "release", "repeat", "require", "schema", "separator", "show", "signal", "spatial", "starting", "undo", "unsigned", "usage", "change", "condition", "dual", "force", "generated", "kill", "leave", "limit", "linear", "loop", "maxvalue", "out", "purge", "rename", "specific", "trailing", "both", "leading", "call", "each", "optimize", "delayed", "iterate", "regexp", "rlike", "xor", "zerofill", "rows", "returning" };
 
+    const string Identity = "CAST(LAST_INSERT_ID() AS DECIMAL(38,0))";
+
     public static List<Tok> Tokenize(string sql)
     {
         var r = new List<Tok>();
@@ -196,7 +198,7 @@ public static class Translator
             "float" => "DOUBLE",
             "real" => "FLOAT",
             "numeric" => "DECIMAL" + args,
-            "rowversion" or "timestamp" => "TIMESTAMP(6) NOT NULL DEFAULT CURRENT_TIMESTAMP(6) ON UPDATE CURRENT_TIMESTAMP(6)",
+            "rowversion" or "timestamp" => "BINARY(8)",
             _ => Join(ty)
         };
     }
@@ -217,7 +219,10 @@ public static class Translator
             if (k.Is(".") && i + 1 < t.Count && t[i + 1].Is(".")) { t.RemoveAt(i + 1); }
         }
         bool ddl = t.Count > 1 && (t[0].Is("create") || t[0].Is("alter")) && t[1].Is("table");
-        if (ddl) Ddl(t);
+        var extra = ddl ? Ddl(t) : new List<string>();
+        // A unique index (SQL Server error 2601) is told apart from a unique constraint (2627) by its comment.
+        if (t.Count > 2 && t[0].Is("create") && !t[1].Is("table")) t.RemoveAll(k => k.Is("clustered") || k.Is("nonclustered"));
+        if (t.Count > 2 && t[0].Is("create") && t[1].Is("unique") && !t[2].Is("table")) t.Add(X("COMMENT 'index'", true));
         for (int i = 0; i < t.Count; i++)
         {
             var k = t[i];
@@ -231,7 +236,8 @@ public static class Translator
             if (k.K == 'v')
             {
                 string v = k.T.ToLowerInvariant();
-                if (v == "@@identity") t[i] = X("LAST_INSERT_ID()", k.Sp);
+                // SQL Server gives the identity as numeric(38,0), which SqlClient reads as Decimal.
+                if (v == "@@identity") t[i] = X(Identity, k.Sp);
                 else if (v == "@@rowcount") t[i] = X("ROW_COUNT()", k.Sp);
                 else if (v == "@@version") t[i] = X("VERSION()", k.Sp);
                 else if (v == "@@servername") t[i] = X("@@hostname", k.Sp);
@@ -248,7 +254,7 @@ public static class Translator
                 case "charindex": t[i] = X("LOCATE", k.Sp); break;
                 case "newid": t[i] = X("UUID", k.Sp); break;
                 case "datalength": t[i] = X("OCTET_LENGTH", k.Sp); break;
-                case "scope_identity": t[i] = X("LAST_INSERT_ID", k.Sp); break;
+                case "scope_identity": t.RemoveRange(i, close - i + 1); t.Insert(i, X(Identity, k.Sp)); break;
                 case "db_name": t[i] = X("DATABASE", k.Sp); break;
                 case "iif": t[i] = X("IF", k.Sp); break;
                 case "replicate": t[i] = X("REPEAT", k.Sp); break;
@@ -307,7 +313,8 @@ public static class Translator
         FromDual(t);
         Concat(t);
         if (t.Count >= 4 && t[0].Is("insert") && t[^2].Is("default") && t[^1].Is("values")) { t.RemoveRange(t.Count - 2, 2); t.Add(X("() VALUES ()", true)); }
-        return Join(t);
+        extra.Insert(0, Join(t));
+        return string.Join(";\n", extra);
     }
 
     /// <summary>SELECT/UPDATE/DELETE TOP n become a LIMIT n at the end of that statement or subquery.</summary>
@@ -441,8 +448,10 @@ public static class Translator
     }
 
     /// <summary>CREATE/ALTER TABLE: column types, IDENTITY, CLUSTERED, ON [PRIMARY], named defaults.</summary>
-    static void Ddl(List<Tok> t)
+    static List<string> Ddl(List<Tok> t)
     {
+        var extra = new List<string>();
+        string table = t.Count > 2 ? t[2].T.Trim('`') : "";
         for (int i = 0; i < t.Count; i++)
         {
             if (t[i].Is("clustered") || t[i].Is("nonclustered")) { t.RemoveAt(i); i--; continue; }
@@ -470,6 +479,13 @@ public static class Translator
             int ty = s + 1, te = ty + 1;
             if (te < t.Count && t[te].Is("(")) te = Match(t, te) + 1;
             string mapped = MapType(t.GetRange(ty, te - ty), false);
+            // A rowversion column gets a new 8-byte value, bigger than all before, on each insert and update.
+            if (mapped == "BINARY(8)" && !t[ty].T.Trim('`').StartsWith("binary", StringComparison.OrdinalIgnoreCase))
+            {
+                extra.Add("CREATE SEQUENCE IF NOT EXISTS tds_rowversion");
+                foreach (var ev in new[] { "INSERT", "UPDATE" })
+                    extra.Add($"CREATE OR REPLACE TRIGGER `{table}_rv_{ev.ToLowerInvariant()}` BEFORE {ev} ON `{table}` FOR EACH ROW SET NEW.{t[s].T} = UNHEX(LPAD(HEX(NEXTVAL(tds_rowversion)), 16, '0'))");
+            }
             int end = te, d = 0;
             for (; end < t.Count; end++) { if (t[end].Is("(")) d++; else if (t[end].Is(")")) { if (d == 0) break; d--; } else if (d == 0 && t[end].Is(",")) break; }
             bool hasKey = false;
@@ -488,5 +504,6 @@ public static class Translator
             t.RemoveRange(ty, te - ty);
             t.Insert(ty, X(mapped, true));
         }
+        return extra;
     }
 }
