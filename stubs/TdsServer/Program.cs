@@ -365,9 +365,9 @@ public class Session
             var st = statements[s];
             ushort more = (ushort)(s == statements.Count - 1 && !rpc ? 0 : 1);
             try { Statement(st, parameters, doneToken, more); }
-            catch (MySqlException ex)
+            catch (Exception ex)
             {
-                Fail(ex, st);
+                if (ex is MySqlException my) Fail(my, st); else Error(50000, ex.Message);
                 Done(doneToken, (ushort)(2 | more), 0, 0);
                 failed = true;
                 break;
@@ -390,8 +390,8 @@ public class Session
         if (first == "set" && (second is "nocount" or "xact_abort" or "quoted_identifier" or "arithabort" or "dateformat" or "language" or "datefirst" or "concat_null_yields_null" or "implicit_transactions" or "textsize" or "deadlock_priority" or "lock_timeout" || second.StartsWith("ansi_")))
         { Done(doneToken, more, 0xB9, 0); return; }
         if (first == "if" && If(st, parameters, doneToken, more)) return;
-        using var cmd = new MySqlCommand(Translator.Translate(st), db);
-        if (parameters != null) foreach (var p in parameters) cmd.Parameters.Add(p.Clone());
+        if (first == "update" && UpdateOutput(st, parameters, doneToken, more)) return;
+        using var cmd = Command(Translator.Translate(st), parameters);
         using var r = cmd.ExecuteReader();
         ushort curCmd = first switch { "insert" => 0xC3, "update" => 0xC5, "delete" => 0xC4, "select" => 0xC1, _ => 0xC6 };
         while (true)
@@ -409,6 +409,59 @@ public class Session
         Done(doneToken, (ushort)((affected >= 0 ? 0x10 : 0) | more), curCmd, Math.Max(affected, 0));
     }
 
+    MySqlCommand Command(string sql, List<MySqlParameter> parameters)
+    {
+        var cmd = new MySqlCommand(sql, db);
+        if (parameters != null) foreach (var p in parameters) cmd.Parameters.Add(p.Clone());
+        return cmd;
+    }
+
+    /// <summary>UPDATE table SET .. OUTPUT inserted.a, deleted.b .. [WHERE ..], which MariaDB lacks: the
+    /// rows before the change are kept in a temporary table "deleted", the update runs, and the output
+    /// columns are read from the table (as "inserted") joined to "deleted" on the primary key.
+    /// False when the statement has no OUTPUT.</summary>
+    bool UpdateOutput(List<Tok> st, List<MySqlParameter> parameters, byte doneToken, ushort more)
+    {
+        int o = -1, e, d = 0;
+        for (int i = 0; i < st.Count && o < 0; i++) { if (st[i].Is("(")) d++; else if (st[i].Is(")")) d--; else if (d == 0 && st[i].Is("output")) o = i; }
+        if (o < 0) return false;
+        for (e = o + 1, d = 0; e < st.Count; e++) { if (st[e].Is("(")) d++; else if (st[e].Is(")")) d--; else if (d == 0 && (st[e].Is("where") || st[e].Is("from"))) break; }
+        int ti = st.Count > 3 && st[1].T.Trim('`', '[', ']').Equals("dbo", StringComparison.OrdinalIgnoreCase) && st[2].Is(".") ? 3 : 1;
+        string table = st[ti].T.Trim('`', '[', ']');
+        var keys = new List<string>();
+        using (var k = new MySqlCommand("SELECT COLUMN_NAME FROM information_schema.KEY_COLUMN_USAGE WHERE TABLE_SCHEMA=DATABASE() AND TABLE_NAME=@t AND CONSTRAINT_NAME='PRIMARY' ORDER BY ORDINAL_POSITION", db))
+        {
+            k.Parameters.AddWithValue("@t", table);
+            using var kr = k.ExecuteReader();
+            while (kr.Read()) keys.Add("inserted.`" + kr.GetString(0) + "` = deleted.`" + kr.GetString(0) + "`");
+        }
+        if (keys.Count == 0) throw new InvalidOperationException("UPDATE .. OUTPUT needs a primary key on " + table);
+        var where = st.GetRange(e, st.Count - e);
+        var before = new List<Tok> { new("SELECT", 'w', false), new("*", 'o', true), new("FROM", 'w', true), new("`" + table + "`", 'q', true) };
+        before.AddRange(where);
+        var update = st.GetRange(0, o); update.AddRange(where);
+        var output = new List<Tok> { new("SELECT", 'w', false) };
+        output.AddRange(st.GetRange(o + 1, e - o - 1));
+        bool own = transaction == 0;
+        if (own) Run("START TRANSACTION");
+        try
+        {
+            Run("DROP TEMPORARY TABLE IF EXISTS deleted");
+            using (var c = Command("CREATE TEMPORARY TABLE deleted " + Translator.Translate(before) + " FOR UPDATE", parameters)) c.ExecuteNonQuery();
+            using (var c = Command(Translator.Translate(update), parameters)) c.ExecuteNonQuery();
+            using (var c = Command(Translator.Translate(output) + " FROM `" + table + "` AS inserted JOIN deleted ON " + string.Join(" AND ", keys), parameters))
+            using (var r = c.ExecuteReader())
+            {
+                long rows = Rows(r);
+                Done(doneToken, (ushort)(0x10 | more), 0xC5, rows);
+            }
+            Run("DROP TEMPORARY TABLE deleted");
+            if (own) Run("COMMIT");
+        }
+        catch { if (own) Run("ROLLBACK"); throw; }
+        return true;
+    }
+
     /// <summary>IF [NOT] EXISTS (query) statement [ELSE statement]: the condition is asked of the
     /// database, then the chosen statement runs. False when the IF has another form.</summary>
     bool If(List<Tok> st, List<MySqlParameter> parameters, byte doneToken, ushort more)
@@ -421,9 +474,8 @@ public class Session
         for (; el < st.Count; el++) { if (st[el].Is("(")) d++; else if (st[el].Is(")")) d--; else if (d == 0 && st[el].Is("else")) break; }
         var cond = new List<Tok> { new Tok("SELECT", 'w', false) };
         cond.AddRange(st.GetRange(1, close));
-        using (var cmd = new MySqlCommand(Translator.Translate(cond), db))
+        using (var cmd = Command(Translator.Translate(cond), parameters))
         {
-            if (parameters != null) foreach (var p in parameters) cmd.Parameters.Add(p.Clone());
             var branch = Convert.ToInt64(cmd.ExecuteScalar()) != 0 ? st.GetRange(close + 1, el - close - 1) : st.GetRange(Math.Min(el + 1, st.Count), Math.Max(0, st.Count - el - 1));
             if (branch.Count == 0) Done(doneToken, more, 0xC6, 0);
             else Statement(branch, parameters, doneToken, more);
