@@ -19,10 +19,10 @@ public class Tok
 public static class Translator
 {
     static readonly HashSet<string> Hints = new(StringComparer.OrdinalIgnoreCase)
-    { "nolock", "holdlock", "xlock", "updlock", "rowlock", "readpast", "tablock", "tablockx", "paglock", "readuncommitted", "readcommitted", "serializable", "repeatableread", "nowait" };
+    { "nolock", "holdlock", "xlock", "updlock", "rowlock", "readpast", "tablock", "tablockx", "paglock", "readuncommitted", "readcommitted", "serializable", "repeatableread", "nowait", "noexpand" };
     // Words that MariaDB reserves and SQL Server does not, so the code may use them as names.
     static readonly HashSet<string> MyReserved = new(StringComparer.OrdinalIgnoreCase)
-    { "key", "keys", "interval", "range", "lines", "lock", "long", "match", "mod", "div", "read", "write", "release", "repeat", "require", "schema", "separator", "show", "signal", "spatial", "starting", "undo", "unsigned", "usage", "change", "condition", "dual", "force", "generated", "kill", "leave", "limit", "linear", "loop", "maxvalue", "out", "purge", "rename", "specific", "trailing", "both", "leading", "call", "each", "optimize", "delayed", "iterate", "regexp", "rlike", "xor", "zerofill", "rows", "returning" };
+    { "key", "keys", "interval", "range", "lines", "lock", "long", "match", "mod", "div", "read", "write", "release", "repeat", "require", "schema", "separator", "show", "signal", "spatial", "starting", "undo", "unsigned", "usage", "change", "condition", "dual", "force", "generated", "kill", "leave", "limit", "linear", "loop", "maxvalue", "out", "purge", "rename", "specific", "trailing", "both", "leading", "call", "each", "optimize", "delayed", "iterate", "regexp", "rlike", "xor", "zerofill", "rows", "returning", "numeric" };
 
     const string Identity = "CAST(LAST_INSERT_ID() AS DECIMAL(38,0))";
 
@@ -230,7 +230,10 @@ public static class Translator
             if (k.Is("with") && i + 1 < t.Count && t[i + 1].Is("("))
             {
                 int c = Match(t, i + 1); bool hints = c > i + 2;
-                for (int j = i + 2; j < c; j++) if (!(t[j].Is(",") || (t[j].K == 'w' && Hints.Contains(t[j].T)))) hints = false;
+                for (int j = i + 2; j < c; j++)
+                    if (t[j].Is("index") && j + 1 < c && t[j + 1].Is("(")) j = Match(t, j + 1);
+                    else if (t[j].Is("index") && j + 2 < c && t[j + 1].Is("=")) j += 2;
+                    else if (!(t[j].Is(",") || (t[j].K == 'w' && Hints.Contains(t[j].T)))) hints = false;
                 if (hints) { t.RemoveRange(i, c - i + 1); i--; continue; }
             }
             if (k.K == 'v')
@@ -309,6 +312,7 @@ public static class Translator
             }
         }
         Top(t);
+        UpdateFrom(t);
         Output(t);
         FromDual(t);
         Concat(t);
@@ -346,6 +350,23 @@ public static class Translator
             foreach (var x in n) lim.Add(new Tok(x.T, x.K, lim.Count == 1 || x.Sp));
             t.InsertRange(k, lim);
         }
+    }
+
+    /// <summary>UPDATE a SET .. FROM a [JOIN ..] [WHERE ..]: a FROM naming only the target is dropped, any
+    /// other becomes MariaDB's UPDATE a JOIN .. SET .. WHERE ...</summary>
+    static void UpdateFrom(List<Tok> t)
+    {
+        if (t.Count < 4 || !t[0].Is("update")) return;
+        int f = -1, e, d = 0, set = -1;
+        for (int i = 1; i < t.Count && f < 0; i++) { if (t[i].Is("(")) d++; else if (t[i].Is(")")) d--; else if (d == 0 && t[i].Is("set") && set < 0) set = i; else if (d == 0 && set > 0 && t[i].Is("from")) f = i; }
+        if (f < 0) return;
+        for (e = f + 1, d = 0; e < t.Count; e++) { if (t[e].Is("(")) d++; else if (t[e].Is(")")) d--; else if (d == 0 && (t[e].Is("where") || t[e].Is("output"))) break; }
+        var from = t.GetRange(f + 1, e - f - 1);
+        t.RemoveRange(f, e - f);
+        if (from.Count == 1 && from[0].T.Trim('`').Equals(t[1].T.Trim('`'), StringComparison.OrdinalIgnoreCase) && set == 2) return;
+        from[0].Sp = true;
+        t.RemoveRange(1, set - 1);
+        t.InsertRange(1, from);
     }
 
     /// <summary>INSERT/DELETE .. OUTPUT inserted.a, deleted.b .. become .. RETURNING a, b.</summary>
