@@ -105,6 +105,8 @@ public class Session
         {
             var h = ReadFull(8);
             type = h[0];
+            // A pooled connection handed out again (RESETCONNECTION) loses its open transaction.
+            if ((h[1] & 0x08) != 0 && transaction != 0) { Run("ROLLBACK"); transaction = 0; }
             int len = (h[2] << 8) | h[3];
             body.Write(ReadFull(len - 8));
             if ((h[1] & 1) != 0) break;
