@@ -60,7 +60,7 @@ namespace BaxiAgentService
                 this.inihandler = new IniHandler();
             }
 
-            if (Environment.UserInteractive)
+            if (Misc.UserInteractive)
             {
                 Console.Title = System.Windows.Forms.Application.ProductName;
             }
@@ -84,7 +84,7 @@ namespace BaxiAgentService
                 catch
                 {
                     Logger.Msg("BaxiAgentService.BaxiAgentService", "Error creating Windows Event log. Start at least once as Local Administrator to create log source. Disabling event logging for this session");
-                    if (Environment.UserInteractive)
+                    if (Misc.UserInteractive)
                         System.Windows.Forms.MessageBox.Show("Error creating Windows Event log." + Environment.NewLine
                                                              + "Start at least once as Local Administrator to create log source. " + Environment.NewLine
                                                              + "Disabling event logging for this session", "Info",
@@ -101,7 +101,7 @@ namespace BaxiAgentService
 
         protected override void OnStart(string[] args)
         {
-            if (Environment.UserInteractive)
+            if (Misc.UserInteractive)
             {
                 notifyIcon = new NotifyIcon();
                 notifyIcon.Icon = Resources.IconBaxiAgent;
@@ -119,9 +119,12 @@ namespace BaxiAgentService
                 notifyIcon.ContextMenu = m;
                 // The console's own window handle is captured once; ResizeWindow reparents it to
                 // hide or show the console.
+                if (!Misc.IsRunningLinux())
+                {
                 processHandle = Process.GetCurrentProcess().MainWindowHandle;
                 WinShell = GetShellWindow();
                 WinDesktop = GetDesktopWindow();
+                }
                 // Starts with the console hidden, so Show is enabled and Hide is disabled.
                 ResizeWindow(false);
             }
@@ -247,7 +250,7 @@ namespace BaxiAgentService
             // together.
             bcw.Run(new TerminalHandlingEvent(HandleAutoConnectedTerminal), new TerminalIdReceivedEventHandler(HandleTerminalIdReceived));
 
-            if (Environment.UserInteractive)
+            if (Misc.UserInteractive)
             {
                 // In console mode this blocks here, pumping the tray menu's messages, until
                 // Application.Exit is called; a service run never enters this loop.
@@ -435,14 +438,14 @@ namespace BaxiAgentService
             {
                 RestoreMenu.Enabled = false;
                 HideMenu.Enabled = true;
-                SetParent(processHandle, WinDesktop);
+                if (!Misc.IsRunningLinux()) SetParent(processHandle, WinDesktop);
 
             }
             else
             {
                 RestoreMenu.Enabled = true;
                 HideMenu.Enabled = false;
-                SetParent(processHandle, WinShell);
+                if (!Misc.IsRunningLinux()) SetParent(processHandle, WinShell);
             }
         }
 

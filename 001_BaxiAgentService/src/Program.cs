@@ -20,7 +20,7 @@ namespace BaxiAgentService
             
             // Interactive runs go through the console and tray path; otherwise the service control
             // manager drives OnStart and OnStop.
-            if (Environment.UserInteractive)
+            if (MessageToolkit.Miscellaneous.Misc.UserInteractive)
             {
                 BaxiAgentService BaxiAgentService = new BaxiAgentService(args);
                 BaxiAgentService.TestStartupAndStop(args);
