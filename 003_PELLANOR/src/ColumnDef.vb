@@ -95,4 +95,9 @@ Public Class ColumnDef
             mStandardValue = value
         End Set
     End Property
+
+    ''' <summary>
+    ''' False makes UpdateTable create the column NOT NULL.
+    ''' </summary>
+    Public Property AllowNulls As Boolean = True
 End Class

@@ -189,7 +189,7 @@ Public MustInherit Class ObjectBase
    ''' Deletes this object from the database (deleting an object not in the database is irrelevant).
    ''' </summary>
    ''' <remarks>Will clear after delete</remarks>
-   Public Sub Delete()
+   Public Sub Delete() Implements IObjectBase.Delete
       If [Protected] Then
          Throw New WarningException("Kan ikke slette beskyttet " & GetClassName())
       End If
@@ -273,7 +273,7 @@ Public MustInherit Class ObjectBase
    ''' </summary>
    ''' <param name="filter">Very simple filter criteria (E.g. employeeid=5)</param>
    ''' <returns>True if the object exists, false if not found or if empty filter</returns>
-   Public Overridable Function Fill(ByRef reader As SqlDataReader, filter As String) As Boolean
+   Public Overridable Function Fill(ByRef reader As SqlDataReader, filter As String) As Boolean Implements IObjectBase.Fill
       If [Protected] Then
          Throw New WarningException("Kan ikke bytte ut beskyttet " & GetClassName())
       End If

@@ -5,7 +5,7 @@ Option Explicit On
 <Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute(), _
  Global.System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Editors.SettingsDesigner.SettingsSingleFileGenerator", "10.0.0.0"), _
  Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)> _
-Friend NotInheritable Class Settings
+Partial Friend NotInheritable Class Settings
     Inherits Global.System.Configuration.ApplicationSettingsBase
 
     Private Shared defaultInstance As Settings = CType(Global.System.Configuration.ApplicationSettingsBase.Synchronized(New Settings), Settings)
@@ -13,6 +13,13 @@ Friend NotInheritable Class Settings
     Public Shared ReadOnly Property [Default]() As Settings
         Get
             Return defaultInstance
+        End Get
+    End Property
+
+    <Global.System.Configuration.ApplicationScopedSettingAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1:8091/EmailTracking.asmx")> _
+    Public ReadOnly Property PELLANOR_no_galderel_webservices_EmailTracking() As String
+        Get
+            Return CType(Me("PELLANOR_no_galderel_webservices_EmailTracking"), String)
         End Get
     End Property
 End Class
@@ -31,4 +38,15 @@ Namespace My
             End Get
         End Property
     End Module
+End Namespace
+
+Namespace My
+    ' The name the web service reference reads the settings under.
+    Friend NotInheritable Class MySettings
+        Public Shared ReadOnly Property [Default]() As Global.PELLANOR.Settings
+            Get
+                Return Global.PELLANOR.Settings.Default
+            End Get
+        End Property
+    End Class
 End Namespace

@@ -345,7 +345,7 @@ Public Class Tools
                             ' keys compare case-sensitively.
                             x = x("kjop")
                             If x IsNot Nothing Then
-                                Decimal.TryParse(x.InnerText, Globalization.NumberStyles.Any, Globalization.NumberFormatInfo.InvariantInfo, C.Rate)
+                                Decimal.TryParse(x.InnerText, System.Globalization.NumberStyles.Any, System.Globalization.NumberFormatInfo.InvariantInfo, C.Rate)
                                 Ret(C.ISO) = C
                             End If
                         End If
