@@ -36,8 +36,8 @@ Public Class Email
 
     Public Sub SendEmailAsync(ByVal Tracking As Boolean, ByVal LicenceNo As String, ByVal From As String, ByVal Name As String, ByVal Recipient As String, ByVal Subject As String, ByVal Body As String, ByVal UserToken As Object, ByVal Attachments() As EmailAttachment)
         mService = New EmailTracking
-        AddHandler mService.SendEmailWithoutTrackingCompleted, Sub(sender, e) Completed(e, If(e.Error Is Nothing AndAlso Not e.Cancelled, e.Result, Nothing))
-        AddHandler mService.SendEmailCompleted, Sub(sender, e) Completed(e, If(e.Error Is Nothing AndAlso Not e.Cancelled, e.Result, Nothing))
+        AddHandler mService.SendEmailWithoutTrackingCompleted, AddressOf ServiceCompleted
+        AddHandler mService.SendEmailCompleted, AddressOf ServiceCompleted
         If Tracking Then
             mService.SendEmailAsync(LicenceNo, String.Empty, From, Name, Recipient, Subject, Body, Attachments, UserToken)
         Else
@@ -45,8 +45,16 @@ Public Class Email
         End If
     End Sub
 
-    Private Sub Completed(ByVal e As AsyncCompletedEventArgs, ByVal result As SendEmailReturn)
-        Dim text As String = If(e.Error IsNot Nothing, e.Error.Message, If(result Is Nothing, String.Empty, result.ErrorMessage))
+    ''' <summary>
+    ''' Both operations answer with the same event arguments (SendEmailCompletedEventArgs inherits them).
+    ''' </summary>
+    Private Sub ServiceCompleted(ByVal sender As Object, ByVal e As SendEmailWithoutTrackingCompletedEventArgs)
+        Dim text As String = String.Empty
+        If e.Error IsNot Nothing Then
+            text = e.Error.Message
+        ElseIf Not e.Cancelled AndAlso e.Result IsNot Nothing Then
+            text = e.Result.ErrorMessage
+        End If
         RaiseEvent SendEmailAsyncResult(Me, New SendEmailAsyncResultEventArgs With {.Cancelled = e.Cancelled, .EmailResult = text})
     End Sub
 

@@ -5,7 +5,7 @@ Option Explicit On
 <Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute(), _
  Global.System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Editors.SettingsDesigner.SettingsSingleFileGenerator", "10.0.0.0"), _
  Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)> _
-Partial Friend NotInheritable Class Settings
+Friend NotInheritable Class Settings
     Inherits Global.System.Configuration.ApplicationSettingsBase
 
     Private Shared defaultInstance As Settings = CType(Global.System.Configuration.ApplicationSettingsBase.Synchronized(New Settings), Settings)
@@ -38,15 +38,4 @@ Namespace My
             End Get
         End Property
     End Module
-End Namespace
-
-Namespace My
-    ' The name the web service reference reads the settings under.
-    Friend NotInheritable Class MySettings
-        Public Shared ReadOnly Property [Default]() As Global.PELLANOR.Settings
-            Get
-                Return Global.PELLANOR.Settings.Default
-            End Get
-        End Property
-    End Class
 End Namespace

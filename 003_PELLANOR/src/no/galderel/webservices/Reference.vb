@@ -50,7 +50,7 @@ Namespace no.galderel.webservices
             MyBase.New
             ' Assigns through the shadowing Url property below, using the value the settings hold
             ' when the object is built.
-            Me.Url = Global.PELLANOR.My.MySettings.Default.PELLANOR_no_galderel_webservices_EmailTracking
+            Me.Url = Global.PELLANOR.Settings.Default.PELLANOR_no_galderel_webservices_EmailTracking
             ' A localhost address on port 1024 or above turns Windows credentials on without
             ' counting as an explicit choice. Any other address marks the choice as already made,
             ' so later Url changes leave credentials alone.
