@@ -341,7 +341,7 @@ Public Class CryptMisc
             Dim oRSA As New Security.Cryptography.RSACryptoServiceProvider
             With oRSA.LegalKeySizes
                 If oRSA.LegalKeySizes Is Nothing OrElse .Length < 1 Then Return oRSA.KeySize
-                Return .Item(0).MinSize
+                Return oRSA.LegalKeySizes(0).MinSize
             End With
         Catch
             Return 1024
