@@ -13,9 +13,9 @@ Public Class CustomSettings
     Private Const iDefaultApplicationID As Integer = 13
     Private Const sDefaultShortName As String = "AppCustomSettings"
 
-    Public Event CommandConnection(ByVal eStatus As MTMSInterface.MTMSStatus) Implements MTMSInterface.IApplication.CommandConnection
-    Public Event CommandConnectionNoResponse() Implements MTMSInterface.IApplication.CommandConnectionNoResponse
-    Public Event CommandRedirect(ByVal AppId_From As Integer, ByVal AppId_To As Integer, ByVal ConnectionID As Long, ByRef oCommand As MTMSInterface.IMTMSCommand, ByRef oResponse As MTMSInterface.IMTMSResponse) Implements MTMSInterface.IApplication.CommandRedirect
+    Public Event CommandConnection As MTMSInterface.IApplication.CommandConnectionEventHandler Implements MTMSInterface.IApplication.CommandConnection
+    Public Event CommandConnectionNoResponse As MTMSInterface.IApplication.CommandConnectionNoResponseEventHandler Implements MTMSInterface.IApplication.CommandConnectionNoResponse
+    Public Event CommandRedirect As MTMSInterface.IApplication.CommandRedirectEventHandler Implements MTMSInterface.IApplication.CommandRedirect
 
     Private ReadOnly oKiller As New Threading.Thread(AddressOf ThreadKiller)
 

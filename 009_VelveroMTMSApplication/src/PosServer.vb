@@ -34,24 +34,11 @@ Public Class PosServer
 
 #Region "Events"
 
-	Public Event CommandConnection( _
-	   ByVal lConnectionID As Long, _
-	   ByRef oCommand As IMTMSCommand, _
-	   ByRef oResponse As IMTMSResponse) _
-	   Implements IApplication.CommandConnection
+	Public Event CommandConnection As IApplication.CommandConnectionEventHandler Implements IApplication.CommandConnection
 
-	Public Event CommandConnectionNoResponse( _
-	   ByVal lConnectionID As Long, _
-	   ByRef oCommand As IMTMSCommand) _
-	   Implements IApplication.CommandConnectionNoResponse
+	Public Event CommandConnectionNoResponse As IApplication.CommandConnectionNoResponseEventHandler Implements IApplication.CommandConnectionNoResponse
 
-	Public Event CommandRedirect( _
-	   ByVal lConnectionID As Long, _
-	   ByVal iApplicationIDRequest As Integer, _
-	   ByVal iApplicationIDResponse As Integer, _
-	   ByRef oCommand As IMTMSCommand, _
-	   ByRef oResponse As IMTMSResponse) _
-	   Implements IApplication.CommandRedirect
+	Public Event CommandRedirect As IApplication.CommandRedirectEventHandler Implements IApplication.CommandRedirect
 
     Public Event ScheduleJob(ByRef oJob As ISchedulerJob) Implements ISchedulerClient.ScheduleJob
 

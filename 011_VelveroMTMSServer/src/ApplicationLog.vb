@@ -54,9 +54,9 @@ Class ApplicationLog
         Protected Friend BufferReallocation As Long
         Protected Friend AppError As Long
     End Class
-    Public Event CommandConnection(ByVal lConnectionID As Long, ByVal lResponseID As Integer, ByRef oCommand As Velvero.MTMSInterface.IMTMSCommand, ByRef oResponse As Velvero.MTMSInterface.IMTMSResponse) Implements Velvero.MTMSInterface.IApplication.CommandConnection
-    Public Event CommandConnectionNoResponse(ByVal lConnectionID As Long, ByVal lResponseID As Integer, ByRef oCommand As Velvero.MTMSInterface.IMTMSCommand) Implements Velvero.MTMSInterface.IApplication.CommandConnectionNoResponse
-    Public Event CommandRedirect(ByVal lConnectionID As Long, ByVal lResponseID As Integer, ByVal lRedirectSource As Long, ByRef oCommand As Velvero.MTMSInterface.IMTMSCommand, ByRef oResponse As Velvero.MTMSInterface.IMTMSResponse) Implements Velvero.MTMSInterface.IApplication.CommandRedirect
+    Public Event CommandConnection As Velvero.MTMSInterface.IApplication.CommandConnectionEventHandler Implements Velvero.MTMSInterface.IApplication.CommandConnection
+    Public Event CommandConnectionNoResponse As Velvero.MTMSInterface.IApplication.CommandConnectionNoResponseEventHandler Implements Velvero.MTMSInterface.IApplication.CommandConnectionNoResponse
+    Public Event CommandRedirect As Velvero.MTMSInterface.IApplication.CommandRedirectEventHandler Implements Velvero.MTMSInterface.IApplication.CommandRedirect
     Private Event IPipeInput_Disconnect() Implements Velvero.MTMSInterface.IPipeInput.Disconnect
     Private Const iDefaultApplicationID As Integer = 1
     Private Const sDefaultShortName As String = "AppLog"

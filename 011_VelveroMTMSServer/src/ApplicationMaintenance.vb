@@ -13,9 +13,9 @@ Friend Class ApplicationMaintenance
     Private bApplicationRunning As Boolean
     Private ReadOnly Log As New LogWriter("MTMSServerEng.AppMaintenance", sShortName)
 
-    Public Event CommandRedirect(ByVal iApplicationIDTo As Integer, ByVal iApplicationIDFrom As Integer, ByVal lConnectionIDFrom As Long, ByRef oCommand As IMTMSCommand, ByRef oResponse As IMTMSResponse) Implements IApplication.CommandRedirect
-    Public Event CommandConnection(ByVal sConnectionName As String, ByVal bOpen As Boolean, ByVal lConnectionID As Long) Implements IApplication.CommandConnection
-    Public Event CommandConnectionNoResponse(ByVal lConnectionID As Long) Implements IApplication.CommandConnectionNoResponse
+    Public Event CommandRedirect As IApplication.CommandRedirectEventHandler Implements IApplication.CommandRedirect
+    Public Event CommandConnection As IApplication.CommandConnectionEventHandler Implements IApplication.CommandConnection
+    Public Event CommandConnectionNoResponse As IApplication.CommandConnectionNoResponseEventHandler Implements IApplication.CommandConnectionNoResponse
     Public Event ScheduleJob(ByRef oSchedulerJob As ISchedulerJob) Implements ISchedulerClient.ScheduleJob
 
     Private WithEvents oSMTPClientEventSink As SMTPClient

@@ -6,9 +6,9 @@ Imports Velvero.ZalveRo
 
 Public Class ApplicationScheduler : Implements IApplication, IStatProvider, ISettingsProvider, ISettings
 #Region "Declaration"
-  Public Event CommandConnection(ByVal sCommand As CommandEnum, ByVal lConnectionID As Long, ByVal oCommand As Velvero.MTMSInterface.IMTMSCommand) Implements Velvero.MTMSInterface.IApplication.CommandConnection
-  Public Event CommandConnectionNoResponse(ByVal sCommand As MTMSInterface.CommandEnum, ByVal lConnectionID As Long) Implements Velvero.MTMSInterface.IApplication.CommandConnectionNoResponse
-  Public Event CommandRedirect(ByVal sCommand As CommandEnum, ByRef vContext As Object, ByVal oCommand As Velvero.MTMSInterface.IMTMSCommand) Implements IApplication.CommandRedirect
+  Public Event CommandConnection As Velvero.MTMSInterface.IApplication.CommandConnectionEventHandler Implements Velvero.MTMSInterface.IApplication.CommandConnection
+  Public Event CommandConnectionNoResponse As Velvero.MTMSInterface.IApplication.CommandConnectionNoResponseEventHandler Implements Velvero.MTMSInterface.IApplication.CommandConnectionNoResponse
+  Public Event CommandRedirect As IApplication.CommandRedirectEventHandler Implements IApplication.CommandRedirect
 
   Private WithEvents oClientEventSink As ISchedulerClient
 

@@ -8,17 +8,9 @@ Imports Velvero.TCPTools
 Class ApplicationTerminal
     Implements IApplication, IStatProvider, ISettingsProvider, ISettings
 
-    Public Event CommandConnectionNoResponse(ByVal iType As Integer, ByVal iApplicationID As Integer, _
-                                             ByVal lConnectionID As Long, _
-                                             ByRef oCommand As MTMSInterface.IMTMSCommand) Implements MTMSInterface.IApplication.CommandConnectionNoResponse
-    Public Event CommandRedirect(ByVal iType As Integer, ByVal iApplicationID As Integer, _
-                                                ByVal lConnectionID As Long, _
-                                                ByRef oCommand As MTMSInterface.IMTMSCommand, _
-                                                ByRef oResponse As MTMSInterface.IMTMSResponse) Implements MTMSInterface.IApplication.CommandRedirect
-    Public Event CommandConnection(ByVal iType As Integer, ByVal iApplicationID As Integer, _
-                                                 ByVal lConnectionID As Long, _
-                                                 ByRef oCommand As MTMSInterface.IMTMSCommand, _
-                                                 ByRef oResponse As MTMSInterface.IMTMSResponse) Implements MTMSInterface.IApplication.CommandConnection
+    Public Event CommandConnectionNoResponse As MTMSInterface.IApplication.CommandConnectionNoResponseEventHandler Implements MTMSInterface.IApplication.CommandConnectionNoResponse
+    Public Event CommandRedirect As MTMSInterface.IApplication.CommandRedirectEventHandler Implements MTMSInterface.IApplication.CommandRedirect
+    Public Event CommandConnection As MTMSInterface.IApplication.CommandConnectionEventHandler Implements MTMSInterface.IApplication.CommandConnection
 
     Private Class TerminalLogin
         Public ConnectionID As Long
