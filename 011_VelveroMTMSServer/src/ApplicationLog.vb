@@ -527,7 +527,7 @@ keyFound:
         End While
     End Sub
 
-    Public Property ApplicationID() As Integer
+    Public Property ApplicationID() As Integer Implements Velvero.MTMSInterface.IApplication.ApplicationID
         Get
             Return Setting.ApplicationID
         End Get

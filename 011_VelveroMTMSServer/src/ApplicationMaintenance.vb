@@ -49,6 +49,10 @@ Friend Class ApplicationMaintenance
         Return Setting.List
     End Function
 
+    Private Function ISettings_Write(ByVal sSetting As String, ByRef oValue As Object) As Boolean Implements ISettings.Write
+        Return Setting.Write(sSetting, oValue)
+    End Function
+
     Protected Function SettingRead(ByVal sSetting As String) As Object Implements ISettings.Read
         Try
             Select Case LCase(sSetting)

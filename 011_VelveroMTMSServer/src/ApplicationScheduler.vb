@@ -49,6 +49,10 @@ Public Class ApplicationScheduler : Implements IApplication, IStatProvider, ISet
     Return Setting.List()
   End Function
 
+  Private Function ISettings_Write(ByVal sSetting As String, ByRef oValue As Object) As Boolean Implements ISettings.Write
+    Return Setting.Write(sSetting, oValue)
+  End Function
+
   Private Function ISettings_Read(ByVal sSetting As String) As Object Implements ISettings.Read
     Try
       ' Reserved names are matched case-insensitively. Any other name is passed to the stored

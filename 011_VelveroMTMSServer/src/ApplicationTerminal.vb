@@ -55,6 +55,10 @@ Class ApplicationTerminal
         Return Setting.List
     End Function
 
+    Private Function ISettings_Write(ByVal sSetting As String, ByRef oValue As Object) As Boolean Implements ISettings.Write
+        Return Setting.Write(sSetting, oValue)
+    End Function
+
     Private Function Read(ByVal sSetting As String) As Object Implements ISettings.Read
         Try
             Select Case LCase(sSetting)
