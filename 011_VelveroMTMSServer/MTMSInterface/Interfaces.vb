@@ -166,3 +166,9 @@ Public Interface IPipeline
     Function Input(ByVal sName As String) As IPipeInput
     Function Output(ByVal sName As String) As IPipeOutput
 End Interface
+
+Public Enum MonitorEventStatus As Integer
+    Normal = 0
+    Warning = 1
+    Critical = 2
+End Enum
