@@ -159,6 +159,22 @@ Public Class ALTALIOAttribute
             mWidth = value
         End Set
     End Property
+    Public Property MaxLength() As Integer
+        Get
+            Return mWidth
+        End Get
+        Set(ByVal value As Integer)
+            mWidth = value
+        End Set
+    End Property
+    Public Property ALTALIOCaption() As String
+        Get
+            Return mName
+        End Get
+        Set(ByVal value As String)
+            mName = value
+        End Set
+    End Property
     Public Property FieldLength() As Integer
         Get
             Return mWidth

@@ -42,6 +42,9 @@ Public Enum PropertyType
     ObjectType = ALTALIOObject
     ObjectValue = ALTALIOObject
     ObjectX = ALTALIOObject
+    DraneVex = ALTALIOObject
+    LinkedObject = ALTALIOObject
+    LinkLocked = ALTALIOObject
     oList = ALTALIOObject
     OneToMany = ALTALIOObject
     OneToOne = ALTALIOObject
@@ -95,6 +98,7 @@ Public Enum PropertyType
     None = Native
     noproperty = Native
     Normal = Native
+    SimpleTextBox = Native
     NormalText = Native
     noview = Native
     OptionalProperty = Native

@@ -210,7 +210,7 @@ Public Class OrderNotificationProgram
         mLogRetentionDays = SqlReader.GetInt32(6)
     End Sub
 
-    Protected Overrides Function FetchMe(ByRef SqlReader As SqlDataReader, filter As String, Optional closeReader As Boolean = True) As Boolean
+    Protected Overrides Function FetchMe(ByRef SqlReader As SqlDataReader, filter As String, closeReader As Boolean) As Boolean
         If SqlReader Is Nothing Then 'Make first call
             Dim cm = SqlCon.CreateCommand
             cm.CommandText = BaseSql

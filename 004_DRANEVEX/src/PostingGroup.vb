@@ -631,7 +631,7 @@ Public Class PostingGroup
     ''' so a caller can step through several rows. When no row remains, the reader is closed in
     ''' either case and False is returned.
     ''' </summary>
-    Protected Overrides Function FetchMe(ByRef SqlReader As SqlDataReader, ByVal Filter As String, Optional ByVal CloseReader As Boolean = True) As Boolean
+    Protected Overrides Function FetchMe(ByRef SqlReader As SqlDataReader, ByVal Filter As String, ByVal CloseReader As Boolean) As Boolean
         If SqlReader Is Nothing Then
             Dim sqlSelect As SqlCommand = SqlCon.CreateCommand
 

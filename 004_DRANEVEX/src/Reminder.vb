@@ -88,7 +88,7 @@ Public Class Reminder
   ''' With a reader passed in, this reads that reader's next row. The caller can pass CloseReader
   ''' False to keep reading more rows.
   ''' </summary>
-  Protected Overrides Function FetchMe(ByRef SqlReader As System.Data.SqlClient.SqlDataReader, Filter As String, Optional CloseReader As Boolean = True) As Boolean
+  Protected Overrides Function FetchMe(ByRef SqlReader As System.Data.SqlClient.SqlDataReader, Filter As String, closeReader As Boolean) As Boolean
     If SqlReader Is Nothing Then
       Dim cmd As SqlClient.SqlCommand = Me.SqlCon.CreateCommand
       cmd.CommandText = "Select ReminderId, Name, text, days from Reminders"
