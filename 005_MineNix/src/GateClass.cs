@@ -46,5 +46,9 @@ namespace MineNix
 		[MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)]
 		[DispId(23)]
 		public virtual extern int setData([In] [MarshalAs(UnmanagedType.BStr)] string data, short dataType);
+
+		public virtual extern event _IGateEvents_OnRenvadorGetEventHandler OnRenvadorGet;
+
+		public virtual extern event _IGateEvents_OnRenvadorResultEventHandler OnRenvadorResult;
 	}
 }

@@ -7,7 +7,6 @@ Imports System.Web
 Imports DRANEVEX
 Imports Newtonsoft.Json
 Imports System.IO
-Imports Interop.MineNix
 
 Public Class Nets
 
@@ -650,7 +649,7 @@ Public Class Nets
                                     Next
 
                                     If AmountDue <= 0 Then
-                                        myOrder.SetOrderType(OrderType.Invoiced)
+                                        myOrder.SetOrderType(OrderType.Cash)
                                         myOrder.InvoiceDate = Now
                                         myOrder.DueDate = Now
                                         myOrder.SelviFenGroup.ID = My.Settings.SelvifenGroupId
@@ -727,7 +726,7 @@ Public Class Nets
 
                                 TW.WriteStartElement("Status")
 
-                                If messageNode.Attributes("ID").Value = "Receipt" And myOrder.OrderType <> OrderType.Invoiced Then
+                                If messageNode.Attributes("ID").Value = "Receipt" And myOrder.OrderType <> OrderType.Cash Then
                                     TW.WriteAttributeString("Result", "1")
                                     TW.WriteAttributeString("Text", "Ordren er ikke oppgjort")
                                     TW.WriteEndElement()
@@ -754,9 +753,9 @@ Public Class Nets
                                     WriteElement(TW, "Org.nr: " & companySetup.CompanyNo, False, False, False, True, True)
                                     WriteElement(TW, "------------------------", False, False, False, False, False)
                                     If messageNode.Attributes("ID").Value = "Receipt" Then
-                                        WriteElement(TW, printSetup.ReceiptName, False, False, False, False, True)
+                                        WriteElement(TW, printSetup.ReceiptText, False, False, False, False, True)
                                     Else
-                                        WriteElement(TW, printSetup.TempCashName, False, False, False, False, True)
+                                        WriteElement(TW, printSetup.TempCashReceiptText, False, False, False, False, True)
                                     End If
                                     WriteElement(TW, "------------------------", False, False, False, False, False)
 
@@ -774,7 +773,7 @@ Public Class Nets
                                     WriteElement(TW, "", False, False, False, False, False)
 
                                     For Each vs In myOrder.VatSpecification
-                                        If vs.VatType = VatTypeEnum.AutoAmount Then
+                                        If vs.VatType = VatTypeEnum.Normal Then
                                             WriteElement(TW, "    Herav " & vs.Percentage.ToString("0.#") & "% mva (" & vs.Amount.ToString("n") & ")       " & vs.Vat.ToString("n"), False, False, False, True, False)
                                         Else
                                             WriteElement(TW, "    Ikke fradragsberettiget (" & vs.Amount.ToString("n") & ")", False, False, False, True, False)

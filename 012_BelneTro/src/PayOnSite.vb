@@ -282,7 +282,7 @@ Public Class PayOnSite
                         response.Result = "LOOP"
                     Else
                         response.Result = "OK"
-                        order.SetOrderType(DRANEVEX.OrderType.Order)
+                        order.SetOrderType(DRANEVEX.OrderType.Cash)
                         order.InvoiceDate = Now
                         order.DueDate = Now
                         order.SelviFenGroup.ID = My.Settings.SelvifenGroupId
@@ -297,7 +297,7 @@ Public Class PayOnSite
                             response.RemainingAmount = Decimal.Round(remainingAmount * 100, 0)
                             response.ExtraAmount = 0
                             response.PaymentMethods = New String() {"cash", "card"}
-                            If order.OrderType = DRANEVEX.OrderType.Order Then
+                            If order.OrderType = DRANEVEX.OrderType.Cash Then
                                 response.ReceiptData = GetReceipt(order)
                             End If
                             response.Hash = Hash(response.Result & response.ReceiptData & response.OrderId & response.OperationId & response.RemainingAmount)
@@ -479,10 +479,10 @@ Public Class PayOnSite
         End If
         lines.Add("\50\41Org.nr: " & setup.CompanyNo)
         lines.Add("")
-        If order.OrderType = DRANEVEX.OrderType.Order Then
-            lines.Add("\41" & setupPrinting.ReceiptName)
+        If order.OrderType = DRANEVEX.OrderType.Cash Then
+            lines.Add("\41" & setupPrinting.ReceiptText)
         Else
-            lines.Add("\41" & setupPrinting.TempCashName)
+            lines.Add("\41" & setupPrinting.TempCashReceiptText)
         End If
         lines.Add("")
         lines.Add("\40" & Now.ToShortDateString & " " & Now.ToShortTimeString & "\42" & order.ID.ToString)
@@ -494,7 +494,7 @@ Public Class PayOnSite
         lines.Add("\42\52Total " & order.Amount.ToString("# ##0.00").PadLeft(13))
         lines.Add("\50")
         For Each vs In order.VatSpecification
-            If vs.VatType = DRANEVEX.VatTypeEnum.Vat Then
+            If vs.VatType = DRANEVEX.VatTypeEnum.Normal Then
                 lines.Add("\40          Herav " & vs.Percentage.ToString("0.#") & "% mva (" & vs.Amount.ToString("n") & ")\42" & vs.Vat.ToString("n") & "          ")
             Else
                 lines.Add("\40          Ikke fradragsberettiget (" & vs.Amount.ToString("n") & ")")

@@ -32,7 +32,7 @@ Public Class PaypointConnect
                     ' Paid orders are rejected before any payment is added or removed, so a
                     ' repeated result cannot pay an order twice.
                     Select Case order.OrderType
-                        Case OrderType.Paid
+                        Case OrderType.Cash
                             Dim sendResult = SteriaPay.sendStatus(&H32, "Ordren er avsl.;Ordrenr. " & refId)
                             If sendResult <> 0 Then
                                 EventLog.WriteEntry("ALTALIO Service", "Paypoint.Connect: Error sendStatus &H32 allerede gjort opp (" & sendResult & ")...")
@@ -282,11 +282,11 @@ Public Class PaypointConnect
         sb.Add(setup.CompanyNo)
         sb.Add("")
         ' Type 1 is the paid state set in OnSteriaResult. Orders found by OnSteriaGet are open, so
-        ' they get TempCashName.
+        ' they get TempCashReceiptText.
         If order.OrderType = 1 Then
-            sb.Add(printSetup.ReceiptName)
+            sb.Add(printSetup.ReceiptText)
         Else
-            sb.Add(printSetup.TempCashName)
+            sb.Add(printSetup.TempCashReceiptText)
         End If
         sb.Add("")
         sb.Add(Now.ToShortDateString & " " & Now.ToShortTimeString)
@@ -302,7 +302,7 @@ Public Class PaypointConnect
         sb.Add(("Total " & order.Amount.ToString("# ##0.00")).PadLeft(24))
         sb.Add("")
         For Each vat In order.VatSpecification
-            If vat.VatType = VatTypeEnum.Including Then
+            If vat.VatType = VatTypeEnum.Normal Then
                 sb.Add(" Herav " & vat.Percentage.ToString("0.#") & "% mva")
                 sb.Add("( gr.lag " & vat.Amount.ToString("n") & ") " & vat.Vat.ToString("n"))
             Else

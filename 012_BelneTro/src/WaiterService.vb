@@ -843,7 +843,7 @@ Public Class WaiterService
             Dim order As New DRANEVEX.Order()
 
             If order.Fetch("Ordertype=0 and Reference='" & If(altalioOrder.Reference, "").Replace("'", "''") & "'") = True Then
-                If order.OrderType = OrderType.NotSettled Then
+                If order.OrderType = OrderType.None Then
                     Dim setup As New Setup
 
                     Dim returnOrder As New Order
@@ -1223,7 +1223,7 @@ Public Class WaiterService
                     WriteErrorToTcp(GetLocalizedString("Order_not_found", key), netStream, 1, 20, 1, key, FrameId)
                     Exit Sub
                 End If
-                If orderToSave.OrderType <> OrderType.NotSettled Then
+                If orderToSave.OrderType <> OrderType.None Then
                     WriteErrorToTcp(GetLocalizedString("Order_is_settled", key), netStream, 1, 20, 1, key, FrameId)
                     Exit Sub
                 End If
@@ -1349,7 +1349,7 @@ Public Class WaiterService
                 End If
             End If
 
-            order.SetOrderType(OrderType.Settled)
+            order.SetOrderType(OrderType.Cash)
             order.InvoiceDate = DateTime.Now
             order.DueDate = DateTime.Now
             order.SelviFenGroup.ID = My.Settings.SelvifenGroupId
@@ -1422,7 +1422,7 @@ Public Class WaiterService
                 WriteErrorToTcp(GetLocalizedString("Order_not_found", key), netStream, 1, 30, 1, key, FrameId)
                 Exit Sub
             End If
-            If orderToSave.OrderType <> OrderType.NotSettled Then
+            If orderToSave.OrderType <> OrderType.None Then
                 WriteErrorToTcp(GetLocalizedString("Order_is_settled", key), netStream, 1, 30, 1, key, FrameId)
                 Exit Sub
             End If

@@ -561,7 +561,7 @@ Public Class Altalio
             Dim order As Order = xmlS.Deserialize(New StringReader(DataString))
             Dim bOrder As New Bo.Order
             If bOrder.Fetch("Ordertype=0 and Reference='" & Replace(order.Reference, "'", "''") & "'") Then
-                If bOrder.OrderType = OrderType.Cash Then
+                If bOrder.OrderType = OrderType.None Then
                     Dim setup As New Bo.Setup
                     Dim tOrder As Order = New Order
                     tOrder.Id = bOrder.ID
@@ -925,7 +925,7 @@ Public Class Altalio
                 If bOrder.ID = 0 Then
                     WriteErrorToTcp(GetLocalizedString("Order_not_found", key), netStream, 1, 20, 1, key, FrameId)
                     Exit Sub
-                ElseIf bOrder.OrderType <> OrderType.Cash Then
+                ElseIf bOrder.OrderType <> OrderType.None Then
                     WriteErrorToTcp(GetLocalizedString("Order_is_settled", key), netStream, 1, 20, 1, key, FrameId)
                     Exit Sub
                 End If
@@ -1009,7 +1009,7 @@ Public Class Altalio
             End If
             For Each pmnt As Payment In order.Payments
                 Select Case pmnt.PaymentType
-                    Case PaymentType.Cash, PaymentType.CreditCard
+                    Case PaymentTypeEnum.Cash, PaymentTypeEnum.BankCard
                         newOrder.CashPayments.Add(New Bo.CashPayment(pmnt.PaymentType, pmnt.Amount, newOrder))
                     Case Else
                         WriteErrorToTcp(GetLocalizedString("Unknown_payment_type", key), netStream, 1, 20, 1, key, FrameId)
@@ -1033,9 +1033,9 @@ Public Class Altalio
                 Exit Sub
             End If
             If change <> 0 Then
-                newOrder.CashPayments.Add(New Bo.CashPayment(PaymentType.ChangeFund, change, newOrder))
+                newOrder.CashPayments.Add(New Bo.CashPayment(PaymentTypeEnum.Rounding, change, newOrder))
             End If
-            newOrder.SetOrderType(OrderType.Commited)
+            newOrder.SetOrderType(OrderType.Cash)
             newOrder.InvoiceDate = Date.Now
             newOrder.DueDate = Date.Now
             newOrder.SelviFenGroup.ID = My.Settings.SelvifenGroupId
@@ -1100,7 +1100,7 @@ Public Class Altalio
             If existingOrder.ID = 0 Then
                 WriteErrorToTcp(GetLocalizedString("Order_not_found", key), netStream, 1, 30, 1, key, FrameId)
                 Exit Sub
-            ElseIf existingOrder.OrderType <> OrderType.Cash Then
+            ElseIf existingOrder.OrderType <> OrderType.None Then
                 WriteErrorToTcp(GetLocalizedString("Order_is_settled", key), netStream, 1, 30, 1, key, FrameId)
                 Exit Sub
             End If

@@ -463,7 +463,7 @@ IssuerId_OK:
 
                   If paidTotal >= o.Amount Then
                     'Close order
-                    o.SetOrderType(DRANEVEX.OrderType.ConfirmedOrder)
+                    o.SetOrderType(DRANEVEX.OrderType.Cash)
                     o.InvoiceDate = Now
                     o.DueDate = Now
                     o.SelviFenGroup.ID = My.Settings.SelvifenGroupId
@@ -527,7 +527,7 @@ Receipt_ChkID_OK:
                 TW.WriteAttributeString("Direction", "Response")
                 TW.WriteAttributeString("Sender", "GaldeRel 1.0.0.0")
                 TW.WriteStartElement("Status")
-                If Message_Node.Attributes("ID").Value = "Receipt" And Not o.OrderType = DRANEVEX.OrderType.ConfirmedOrder Then
+                If Message_Node.Attributes("ID").Value = "Receipt" And Not o.OrderType = DRANEVEX.OrderType.Cash Then
                   TW.WriteAttributeString("Result", "1")
                   TW.WriteAttributeString("Text", "Ordren er ikke oppgjort")
                   TW.WriteEndElement()
@@ -552,9 +552,9 @@ Receipt_ChkID_OK:
                   WriteElement(TW, "------------------------", False, False, False, False, False)
 
                   If Message_Node.Attributes("ID").Value = "Receipt" Then
-                    WriteElement(TW, SetupPrint.ReceiptName, False, False, False, False, True)
+                    WriteElement(TW, SetupPrint.ReceiptText, False, False, False, False, True)
                   Else
-                    WriteElement(TW, SetupPrint.TempCashName, False, False, False, False, True)
+                    WriteElement(TW, SetupPrint.TempCashReceiptText, False, False, False, False, True)
                   End If
                   WriteElement(TW, "------------------------", False, False, False, False, False)
                   WriteElement(TW, ("Dato: " & Now.ToShortDateString & " " & Now.ToShortTimeString).PadRight(24) & _
@@ -573,7 +573,7 @@ Receipt_ChkID_OK:
                   WriteElement(TW, "", False, False, False, False, False)
 
                   For Each vat As DRANEVEX.VatSpecification In o.VatSpecification
-                    If vat.VatType = DRANEVEX.VatTypeEnum.Deductible Then
+                    If vat.VatType = DRANEVEX.VatTypeEnum.Normal Then
                       WriteElement(TW, "    Herav " & vat.Percentage.ToString("0.#") & "% mva (" & vat.Amount.ToString("n") & ")       " & _
                                    vat.Vat.ToString("n"), False, False, False, True, False)
                     Else
