@@ -387,6 +387,11 @@ End Class
 Public Class CreditApplicant
     Inherits ObjectBase
     ''' <summary>
+    ''' An empty applicant, as SmartList(Of CreditApplicant) makes one.
+    ''' </summary>
+    Public Sub New()
+    End Sub
+    ''' <summary>
     ''' Customer is not set here; the Customer property creates an empty one on first read.
     ''' </summary>
     Public Sub New(WebShopCustomer As no.obsatia.webshop.customer)
