@@ -1,0 +1,67 @@
+' The relay server's own start and stop: it registers this shop database as a service at the
+' relay server (under "licence<TAB>server<TAB>db", the name the relay clients in ALTALIOLink look
+' for) and hands every packet the relay delivers to mRelayService_Received. Commands that must not
+' be cut off are listed in mImportantThreads while they run, and long commands can be cancelled
+' through mCancelSources.
+Imports System.Collections.Concurrent
+Imports System.Threading
+
+Partial Public Class RelayServer
+
+    Private Shared mRelayService As RelayService.RelayService
+    Private Shared mCancelSources As New ConcurrentDictionary(Of Integer, CancellationTokenSource)
+    Private Shared mImportantThreads As New ConcurrentDictionary(Of Integer, String)
+
+    ''' <summary>
+    ''' Raised when the relay server sends the list of clients that may reach this service.
+    ''' </summary>
+    Public Shared Event AccessListReceived As EventHandler(Of GetAccessListEventArgs)
+
+    ''' <summary>
+    ''' Raised by StopServer once for each command that is still running while the server stops.
+    ''' </summary>
+    Public Shared Event StopServerMessage As StopServerMessageEventHandler
+
+    ''' <summary>
+    ''' Address and port of the relay server; the relay clients (ALTALIOLink) connect to the same.
+    ''' </summary>
+    Public Shared Property IpAddress As String = String.Empty
+    Public Shared Property Port As Integer
+
+    ''' <summary>
+    ''' Registers this database at the relay server and starts answering its packets. Returns
+    ''' False when the relay server can't be reached.
+    ''' </summary>
+    Public Shared Function Start() As Boolean
+        If mRelayService IsNot Nothing Then Return True
+        Dim serverAndDb As String = PELLANOR.Database.GetServerAndDbName.ToLower
+        Dim service As New RelayService.RelayService
+        AddHandler service.Received, AddressOf mRelayService_Received
+        If Not service.Start(IpAddress, Port, Setup.SharedLicenceNo & vbTab & serverAndDb, PELLANOR.Encrypting.Encrypt(serverAndDb.Replace(vbTab, ","), Setup.SharedLicenceNo)) Then
+            RemoveHandler service.Received, AddressOf mRelayService_Received
+            Return False
+        End If
+        mRelayService = service
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Stops answering: tells through StopServerMessage which commands were still running,
+    ''' cancels the cancellable ones and leaves the relay server.
+    ''' </summary>
+    Public Shared Sub StopServer()
+        For Each running As String In mImportantThreads.Values
+            RaiseEvent StopServerMessage(running)
+        Next
+        For Each source As CancellationTokenSource In mCancelSources.Values
+            source.Cancel()
+        Next
+        mCancelSources.Clear()
+        If mRelayService IsNot Nothing Then
+            RemoveHandler mRelayService.Received, AddressOf mRelayService_Received
+            mRelayService.Stop()
+            mRelayService = Nothing
+        End If
+    End Sub
+
+End Class
