@@ -1387,7 +1387,7 @@ Public Class WaiterService
                     pp.Order = order
                     If pckorder.Receipt Then
                         Try
-                            pp.Print(setup.CashPrinter, False, False)
+                            pp.Print(setup.CashPrinter, False)
                         Catch ex As Exception
                             WriteErrorToTcp(GetLocalizedString("Receipt_not_printed", key), netStream, 1, 20, 4, key, FrameId)
                             Exit Sub

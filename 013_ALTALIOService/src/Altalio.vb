@@ -1070,7 +1070,7 @@ Public Class Altalio
                     prn.Order = newOrder
                     If order.Receipt Then
                         Try
-                            prn.Print(setup.CashPrinter, False, False)
+                            prn.Print(setup.CashPrinter, False)
                         Catch ex As Exception
                             WriteErrorToTcp(GetLocalizedString("Receipt_not_printed", key), netStream, 1, 20, 4, key, FrameId)
                             Exit Sub
