@@ -65,3 +65,75 @@ Partial Public Class RelayServer
     End Sub
 
 End Class
+
+''' <summary>
+''' The command numbers of the relay protocol, as the clients send them and mRelayService_Received
+''' answers them (IsCommandActivated lists the ones this server takes). Numbers 18, 20, 38-41, 46,
+''' 58 and 59 are not in use; 69-73 are the commands the older numbered handler didn't have.
+''' </summary>
+Public Enum TalkingALTALIO_Command
+    ExtendedSQL = 1
+    GetStatistics = 2
+    GetSystemInfo = 3
+    GetNegativeArticles = 4
+    GetArticleGroupStatistics = 5
+    GetArticleStatistics = 6
+    GetTurnoverSinceDateTime = 7
+    GetArticle = 8
+    GetMunicipalitySales = 9
+    GetRegionSales = 10
+    GetHourSales = 11
+    GetArticleImage = 12
+    GetWebshopstatus = 13
+    DownloadWebshopOrders = 14
+    GetTurnover = 15
+    PrintInvoice = 16
+    GetOrdersReadyForJournal = 17
+    GetSelvifensReadyForJournal = 19
+    PrintInvoiceJournal = 21
+    PrintCashJournalCopy = 22
+    PrintInvoiceJournalCopy = 23
+    PrintCashJournal = 24
+    GetCustomers = 25
+    GetArticleStockByEan = 26
+    GetParkedOrdersList = 27
+    IsCommandActivated = 28
+    SetEmailAddress = 29
+    SetAdminEmailAddress = 30
+    DownloadArticles = 31
+    SendExtendedSQL = 32
+    SendHandheldOrder = 33
+    GetHandheldOrderExistsByDeviceId = 34
+    GetReceipt = 35
+    GetOrderStatus = 36
+    SettleWithMobilePayment = 37
+    GetButtonMaps = 42
+    GetFavourites = 43
+    AddFavourite = 44
+    RemoveFavourite = 45
+    GetBasicData = 47
+    GetOpenOrders = 48
+    PostOrder = 49
+    PostPayment = 50
+    GetSettings = 51
+    GetReceipt2 = 52
+    PrintCashJournal2 = 53
+    PrintSelvifensCopy = 54
+    GetReceiptHtml = 55
+    PrintMessage = 56
+    PrintReceipt = 57
+    GetBasicData2 = 60
+    GetOpenOrders2 = 61
+    PostOrder2 = 62
+    PostPayment2 = 63
+    GetSettings2 = 64
+    GetReceipt3 = 65
+    GetReceiptHtml2 = 66
+    PrintMessage2 = 67
+    PrintReceipt2 = 68
+    RefundPayment = 69
+    CancelOrder = 70
+    CancelOrderCheckStatus = 71
+    GetGlobalData = 72
+    PingRelayServer = 73
+End Enum

@@ -1,6 +1,7 @@
 ' Message types and completion delegates of the web shop service that WebshopWSService and
 ' article name but that no other file of the reference holds: the article group and category
-' links, an article alternative, and the stock update with its per-warehouse details.
+' links, an article alternative, the stock update with its per-warehouse details, and the size,
+' colour, size/colour, manufacturer and product line records.
 Imports System.Xml.Schema
 Imports System.Xml.Serialization
 
@@ -50,6 +51,54 @@ Namespace no.obsatia.webshop
         <XmlIgnore> Public Property expectedDeliveryDateSpecified As Boolean
         <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property confirmedDelivery As Boolean
         <XmlElement("stockDetails", Form:=XmlSchemaForm.Unqualified)> Public Property stockDetails As stockDetail()
+    End Class
+
+    <XmlType([Namespace]:="http://webservice.webshop.obsatia.no/")>
+    Public Class size
+        <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property sizeId As Integer
+        <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property name As String
+        <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property timestamp As Long
+    End Class
+
+    <XmlType([Namespace]:="http://webservice.webshop.obsatia.no/")>
+    Public Class color
+        <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property colorId As Integer
+        <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property code As String
+        <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property name As String
+        <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property timestamp As Long
+    End Class
+
+    <XmlType([Namespace]:="http://webservice.webshop.obsatia.no/")>
+    Public Class manufacturer
+        <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property manufacturerId As Integer
+        <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property name As String
+        <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property timestamp As Long
+    End Class
+
+    <XmlType([Namespace]:="http://webservice.webshop.obsatia.no/")>
+    Public Class productLine
+        <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property id As Integer
+        <XmlIgnore> Public Property idSpecified As Boolean
+        <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property number As Integer
+        <XmlIgnore> Public Property numberSpecified As Boolean
+        <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property name As String
+    End Class
+
+    <XmlType([Namespace]:="http://webservice.webshop.obsatia.no/")>
+    Public Class sizeColor
+        <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property sizeColorId As Integer
+        <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property size As size
+        <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property color As color
+        <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property sizeColorInUse As Boolean
+        <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property stockCount As Integer
+        <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property info As String
+        <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property timestamp As Long
+        <XmlElement("eans", Form:=XmlSchemaForm.Unqualified)> Public Property eans As String()
+        <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property expectedDeliveryAmount As Integer
+        <XmlIgnore> Public Property expectedDeliveryAmountSpecified As Boolean
+        <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property expectedDeliveryDate As Date
+        <XmlIgnore> Public Property expectedDeliveryDateSpecified As Boolean
+        <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property confirmedDelivery As Boolean
     End Class
 
     Public Delegate Sub sendImageColorCompletedEventHandler(ByVal sender As Object, ByVal e As sendImageColorCompletedEventArgs)
