@@ -1,0 +1,57 @@
+// Stand-in for the outside accounting services the integrations call, on one HTTP listener on
+// 127.0.0.1 (port 8731, or the first argument). It answers 24SevenOffice's SOAP services under
+// /24so/ as the web service references call them: Authenticate (Login, GetIdentities,
+// SetIdentity), CompanyService (GetCompanies, SaveCompanies) and AccountService (SaveBundleList).
+// Everything is kept in memory and answered from what was sent; any other path (the licence
+// service among them) gets 404, so a licence check is always refused.
+using System;
+using System.Net;
+using System.Threading;
+
+namespace IntegrationServer
+{
+    public static class Program
+    {
+        public static int Main(string[] args)
+        {
+            int port = args.Length > 0 ? int.Parse(args[0]) : 8731;
+            var listener = new HttpListener();
+            listener.Prefixes.Add("http://127.0.0.1:" + port + "/");
+            listener.Start();
+            Console.WriteLine("IntegrationServer listening on http://127.0.0.1:" + port + "/");
+            var office = new TwentyFourSevenOffice();
+            while (listener.IsListening)
+            {
+                HttpListenerContext context = listener.GetContext();
+                ThreadPool.QueueUserWorkItem(_ => Serve(office, context));
+            }
+            return 0;
+        }
+
+        private static void Serve(TwentyFourSevenOffice office, HttpListenerContext context)
+        {
+            try
+            {
+                string path = context.Request.Url.AbsolutePath.ToLowerInvariant();
+                if (path.StartsWith("/24so/") && context.Request.HttpMethod == "POST")
+                    office.Handle(context);
+                else
+                    Reply(context, 404, "text/plain", "not served here");
+            }
+            catch (Exception ex)
+            {
+                try { Reply(context, 500, "text/plain", ex.Message); } catch { }
+            }
+        }
+
+        internal static void Reply(HttpListenerContext context, int status, string contentType, string body)
+        {
+            byte[] bytes = System.Text.Encoding.UTF8.GetBytes(body);
+            context.Response.StatusCode = status;
+            context.Response.ContentType = contentType;
+            context.Response.ContentLength64 = bytes.Length;
+            context.Response.OutputStream.Write(bytes, 0, bytes.Length);
+            context.Response.Close();
+        }
+    }
+}
