@@ -15,17 +15,34 @@ namespace IntegrationServer
         public static int Main(string[] args)
         {
             int port = args.Length > 0 ? int.Parse(args[0]) : 8731;
+            HttpListener listener = Start(port);
+            Console.WriteLine("IntegrationServer listening on http://127.0.0.1:" + port + "/");
+            while (listener.IsListening) Thread.Sleep(1000);
+            return 0;
+        }
+
+        /// <summary>Starts answering on 127.0.0.1:port on a background thread; Stop() on the listener ends it.</summary>
+        public static HttpListener Start(int port)
+        {
             var listener = new HttpListener();
             listener.Prefixes.Add("http://127.0.0.1:" + port + "/");
             listener.Start();
-            Console.WriteLine("IntegrationServer listening on http://127.0.0.1:" + port + "/");
             var office = new TwentyFourSevenOffice();
-            while (listener.IsListening)
+            var loop = new Thread(() =>
             {
-                HttpListenerContext context = listener.GetContext();
-                ThreadPool.QueueUserWorkItem(_ => Serve(office, context));
-            }
-            return 0;
+                try
+                {
+                    while (listener.IsListening)
+                    {
+                        HttpListenerContext context = listener.GetContext();
+                        ThreadPool.QueueUserWorkItem(_ => Serve(office, context));
+                    }
+                }
+                catch (HttpListenerException) { }
+                catch (ObjectDisposedException) { }
+            }) { IsBackground = true };
+            loop.Start();
+            return listener;
         }
 
         private static void Serve(TwentyFourSevenOffice office, HttpListenerContext context)

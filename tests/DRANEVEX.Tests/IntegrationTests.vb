@@ -1,0 +1,78 @@
+Imports System.ComponentModel
+Imports System.IO
+Imports PELLANOR
+Imports Xunit
+
+''' <summary>
+''' The accounting integrations against their stand-ins in stubs/IntegrationServer, which this class
+''' starts on 127.0.0.1:8731 (the address the web service settings point at). A journal goes
+''' through ElectronicVouchers.VouchersToDisk as the journal run sends it; the database is the SQL
+''' Server stand-in (bash stubs/TdsServer/start.sh; TDS_SERVER, TDS_DATABASE, TDS_USER, TDS_PASSWORD).
+''' </summary>
+Public Class IntegrationTests
+    Implements IClassFixture(Of IntegrationTests.Server)
+
+    ''' <summary>The stand-in, started once for the tests of this class.</summary>
+    Public Class Server
+        Implements IDisposable
+        Public ReadOnly Listener As Net.HttpListener = IntegrationServer.Program.Start(8731)
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Listener.Stop()
+        End Sub
+    End Class
+
+    Private Shared Function Setting(name As String, fallBack As String) As String
+        Dim value = Environment.GetEnvironmentVariable(name)
+        Return If(String.IsNullOrEmpty(value), fallBack, value)
+    End Function
+
+    Public Sub New()
+        Database.CurrentDatabase = "Server=" & Setting("TDS_SERVER", "127.0.0.1") & ";Database=" & Setting("TDS_DATABASE", "ALTALIO") &
+            ";User=" & Setting("TDS_USER", "sa") & ";Password=" & Setting("TDS_PASSWORD", "TdsStub.1")
+    End Sub
+
+    ''' <summary>A cash sale of amount as the cash journal books it: the till debited, sales credited.</summary>
+    Private Shared Function CashSale(voucherNo As Integer, amount As Decimal) As List(Of DRANEVEX.Voucher)
+        Dim till As New DRANEVEX.Voucher(DRANEVEX.VoucherOriginEnum.CashJournal)
+        till.VoucherNo = voucherNo
+        till.VoucherDate = Date.Today
+        till.Account = 1920
+        till.Amount = amount
+        till.Description = "Kontantsalg"
+        Dim sales As New DRANEVEX.Voucher(DRANEVEX.VoucherOriginEnum.CashJournal)
+        sales.VoucherNo = voucherNo
+        sales.VoucherDate = Date.Today
+        sales.Account = 3000
+        sales.Amount = -amount
+        sales.Description = "Kontantsalg"
+        Return New List(Of DRANEVEX.Voucher) From {till, sales}
+    End Function
+
+    Private Shared Function SendTo24SevenOffice(vouchers As List(Of DRANEVEX.Voucher), journalNo As Integer, password As String) As String
+        Dim fileName As String = Path.Combine(Path.GetTempPath(), "24so_" & Guid.NewGuid().ToString("N") & ".txt")
+        Return DRANEVEX.ElectronicVouchers.VouchersToDisk(fileName, vouchers, DRANEVEX.AccountingJournalTypeEnum.TFSevenOffice, journalNo, "kasse1", password, String.Empty, Nothing, Nothing)(0)
+    End Function
+
+    <Fact>
+    Public Sub CashJournalIsSavedIn24SevenOffice()
+        Dim receipt As String = SendTo24SevenOffice(CashSale(Environment.TickCount, 250D), 7, "hemmelig")
+        Dim text As String = File.ReadAllText(receipt, Text.Encoding.GetEncoding(1252))
+        Assert.Contains("lagret i 24SevenOffice", text)
+        Assert.Contains("debit 250.00", text)
+    End Sub
+
+    <Fact>
+    Public Sub JournalSentTwiceIsRefusedAsAlreadyThere()
+        Dim voucherNo As Integer = Environment.TickCount + 1
+        SendTo24SevenOffice(CashSale(voucherNo, 99D), 8, "hemmelig")
+        Dim ex = Assert.ThrowsAny(Of WarningException)(Sub() SendTo24SevenOffice(CashSale(voucherNo, 99D), 8, "hemmelig"))
+        Assert.Contains("eksisterer allerede", ex.Message)
+    End Sub
+
+    <Fact>
+    Public Sub MissingPasswordIsRefusedAtLogin()
+        Dim ex = Assert.ThrowsAny(Of WarningException)(Sub() SendTo24SevenOffice(CashSale(Environment.TickCount + 2, 10D), 9, String.Empty))
+        Assert.Contains("Feil brukernavn eller passord", ex.Message)
+    End Sub
+
+End Class
