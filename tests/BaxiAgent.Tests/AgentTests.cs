@@ -27,12 +27,12 @@ namespace BaxiAgent.Tests
         {
             File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "BaxiAgent.ini"),
                 "AgentServerPort=" + TillPort + "\nBaxiCorePort=" + TerminalPort + "\nLogPath=" + LogDir + "\n");
-            Environment.SetEnvironmentVariable("DISPLAY", null); // the service path: OnStart returns
             agent = new Agent(new string[0]);
         }
 
         void Start()
         {
+            Environment.SetEnvironmentVariable("DISPLAY", null); // the service path: OnStart returns
             Invoke(agent, "OnStart", new object[] { new string[0] });
             Environment.SetEnvironmentVariable("DISPLAY", display);
             Connect(TillPort).Close();
