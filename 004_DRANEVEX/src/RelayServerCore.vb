@@ -11,6 +11,10 @@ Partial Public Class RelayServer
     Private Shared mRelayService As RelayService.RelayService
     Private Shared mCancelSources As New ConcurrentDictionary(Of Integer, CancellationTokenSource)
     Private Shared mImportantThreads As New ConcurrentDictionary(Of Integer, String)
+    ''' <summary>
+    ''' Cancelled by StopServer: the commands that must not be cut off check it between their steps.
+    ''' </summary>
+    Private Shared mCancelSource As New CancellationTokenSource
 
     ''' <summary>
     ''' Raised when the relay server sends the list of clients that may reach this service.
@@ -34,6 +38,7 @@ Partial Public Class RelayServer
     ''' </summary>
     Public Shared Function Start() As Boolean
         If mRelayService IsNot Nothing Then Return True
+        If mCancelSource.IsCancellationRequested Then mCancelSource = New CancellationTokenSource
         Dim serverAndDb As String = PELLANOR.Database.GetServerAndDbName.ToLower
         Dim service As New RelayService.RelayService
         AddHandler service.Received, AddressOf mRelayService_Received
@@ -53,6 +58,7 @@ Partial Public Class RelayServer
         For Each running As String In mImportantThreads.Values
             RaiseEvent StopServerMessage(running)
         Next
+        mCancelSource.Cancel()
         For Each source As CancellationTokenSource In mCancelSources.Values
             source.Cancel()
         Next
