@@ -38,7 +38,7 @@ Public Class HipTime
         Next
 
         For Each e As Employee In New SmartList(Of Employee)("EmploymentStatus is null or EmploymentStatus=0")
-            Dim r As New resource
+            Dim r As New no.hiptime.resource
             r.resourceAvailabilityType = New resourceAvailabilityType With {.webserviceid = 4, .webserviceidSpecified = True}
             r.resourceType = New resourceType With {.webserviceid = 1, .webserviceidSpecified = True}
             r.enabled = True

@@ -140,6 +140,17 @@ Namespace My
         End Property
 
         <Global.System.Configuration.UserScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1:8731/hiptime/BookingEndpointService")>
+        Public Property DRANEVEX_no_hiptime_BookingEndpointService() As String
+            Get
+                Return CType(Me("DRANEVEX_no_hiptime_BookingEndpointService"), String)
+            End Get
+            Set
+                Me("DRANEVEX_no_hiptime_BookingEndpointService") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("False")>
         Public Property DoNotDownloadWeborders() As Boolean
             Get
