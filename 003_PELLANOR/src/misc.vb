@@ -13,7 +13,7 @@ Imports System.Web
 Imports System.ComponentModel
 Imports System.Data.SqlClient
 
-Public Class Tools
+Partial Public Class Tools
 
     ''' <summary>
     ''' Holds one currency entry built by ReadCurrencies; ISO is also its key in the dictionary that
