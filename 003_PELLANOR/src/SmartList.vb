@@ -1276,6 +1276,14 @@ nextprop:
         End SyncLock
 
     End Function
+
+    ''' <summary>
+    ''' The item properties of the list itself (no accessors), as callers that sort by a property name ask for them.
+    ''' </summary>
+    Public Function GetItemProperties() As PropertyDescriptorCollection
+        Return GetItemProperties(Nothing)
+    End Function
+
     Private Sub AddItemProperties(ByVal PropertyCollection As PropertyDescriptorCollection, ByVal Component As PropertyDescriptor)
         Dim Att As ALTALIOAttribute
         For Each SubPD As PropertyDescriptor In Component.GetChildProperties
