@@ -70,6 +70,29 @@ Partial Public Class RelayServer
         End If
     End Sub
 
+    ''' <summary>
+    ''' One mobile payment the relay server waits for: the payment, the client packet it answers,
+    ''' and the outcome that PaymentFinished hands over before it releases ResetEvent.
+    ''' </summary>
+    Private Class ClassForAsynchPayment
+        Public packet As RelayService.Packet
+        Public Vipps As MobilePayment.Vipps
+        Public ResetEvent As AutoResetEvent
+        Public Result As MobilePayment.PaymentFinishedEventArgs
+
+        ''' <summary>
+        ''' Passes the payment link on to the client as a status text, so the payer can open it.
+        ''' </summary>
+        Public Sub VippsPaymentInfoReceived(sender As Object, e As MobilePayment.PaymentInfoReceivedEventArgs)
+            mRelayService.Send(255, e.ShortLink, packet.Id)
+        End Sub
+
+        Public Sub VippsPaymentFinished(sender As Object, e As MobilePayment.PaymentFinishedEventArgs)
+            Result = e
+            ResetEvent.Set()
+        End Sub
+    End Class
+
 End Class
 
 ''' <summary>
