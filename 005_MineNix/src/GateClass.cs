@@ -5,68 +5,70 @@ using System.Runtime.InteropServices;
 namespace MineNix
 {
 	/// <summary>
-	/// Runtime-created wrapper for the COM class with this GUID; every method goes straight to the
-	/// component by dispatch ID.
+	/// Wrapper for the gate component with this GUID; every member goes straight to the component,
+	/// here the plain stand-in PaypointGate.Gate (no COM under Mono).
 	/// </summary>
 	[ClassInterface(ClassInterfaceType.None)]
 	[ComSourceInterfaces(typeof(_IGateEvents))]
 	[Guid("A66F06AC-5216-4048-AE23-78F2F4042BF1")]
 	[TypeLibType(TypeLibTypeFlags.FCanCreate)]
-	[ComImport]
 	public class GateClass : IGate, Gate, _IGateEvents_Event
 	{
+		private readonly PaypointGate.Gate component = new PaypointGate.Gate();
+
+		public GateClass()
+		{
+			component.OnRenvadorGet += () => OnRenvadorGet?.Invoke();
+			component.OnRenvadorResult += () => OnRenvadorResult?.Invoke();
+		}
+
 		/// <summary>
 		/// Dispatch IDs must match IGate, since late-bound callers look the methods up by these
 		/// numbers.
 		/// </summary>
 		[DispId(17)]
-		[MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)]
-		public virtual extern int spgOpen([MarshalAs(UnmanagedType.BStr)] [In] string version, byte logLevel, int config);
+		public virtual int spgOpen([MarshalAs(UnmanagedType.BStr)] [In] string version, byte logLevel, int config) => component.spgOpen(version, logLevel, config);
 
-		[MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)]
 		[DispId(18)]
-		public virtual extern int spgClose();
+		public virtual int spgClose() => component.spgClose();
 
 		/// <summary>
 		/// The three amounts are separate 32-bit integers whose units the component sets, and each
 		/// call returns an int status.
 		/// </summary>
-		[MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)]
 		[DispId(19)]
-		public virtual extern int sendPayment([MarshalAs(UnmanagedType.BStr)] [In] string payRefNum, int netAmount, int cashbackAmount, int extraAmount, byte status, [MarshalAs(UnmanagedType.BStr)] [In] string displayText);
+		public virtual int sendPayment([MarshalAs(UnmanagedType.BStr)] [In] string payRefNum, int netAmount, int cashbackAmount, int extraAmount, byte status, [MarshalAs(UnmanagedType.BStr)] [In] string displayText) => component.sendPayment(payRefNum, netAmount, cashbackAmount, extraAmount, status, displayText);
 
 		[DispId(20)]
-		[MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)]
-		public virtual extern int sendStatus(byte status, [In] [MarshalAs(UnmanagedType.BStr)] string displayText);
+		public virtual int sendStatus(byte status, [In] [MarshalAs(UnmanagedType.BStr)] string displayText) => component.sendStatus(status, displayText);
 
 		/// <summary>
 		/// Dispatch ID 23 skips 21 and 22, so numbering must follow the component, not run in
 		/// sequence.
 		/// </summary>
-		[MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)]
 		[DispId(23)]
-		public virtual extern int setData([In] [MarshalAs(UnmanagedType.BStr)] string data, short dataType);
+		public virtual int setData([In] [MarshalAs(UnmanagedType.BStr)] string data, short dataType) => component.setData(data, dataType);
 
 		/// <summary>
 		/// The current request's values, which the component fills before it raises OnRenvadorGet or
 		/// OnRenvadorResult (read by PaypointConnect). Their dispatch IDs are not known here.
 		/// </summary>
-		public virtual extern string paymentRef { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)] [return: MarshalAs(UnmanagedType.BStr)] get; }
-		public virtual extern byte result { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)] get; }
-		public virtual extern byte partPayment { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)] get; }
-		public virtual extern string hostReferenceNumber { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)] [return: MarshalAs(UnmanagedType.BStr)] get; }
-		public virtual extern byte transactionType { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)] get; }
-		public virtual extern int netAmount { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)] get; }
-		public virtual extern int cashbackAmount { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)] get; }
-		public virtual extern int extraAmount { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)] get; }
-		public virtual extern int issuer { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)] get; }
-		public virtual extern string operatorId { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)] [return: MarshalAs(UnmanagedType.BStr)] get; }
-		public virtual extern string trunkNumber { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)] [return: MarshalAs(UnmanagedType.BStr)] get; }
-		public virtual extern string enteredReference { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)] [return: MarshalAs(UnmanagedType.BStr)] get; }
-		public virtual extern string payTerminalId { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)] [return: MarshalAs(UnmanagedType.BStr)] get; }
+		public virtual string paymentRef { [return: MarshalAs(UnmanagedType.BStr)] get { return component.paymentRef; } }
+		public virtual byte result { get { return component.result; } }
+		public virtual byte partPayment { get { return component.partPayment; } }
+		public virtual string hostReferenceNumber { [return: MarshalAs(UnmanagedType.BStr)] get { return component.hostReferenceNumber; } }
+		public virtual byte transactionType { get { return component.transactionType; } }
+		public virtual int netAmount { get { return component.netAmount; } }
+		public virtual int cashbackAmount { get { return component.cashbackAmount; } }
+		public virtual int extraAmount { get { return component.extraAmount; } }
+		public virtual int issuer { get { return component.issuer; } }
+		public virtual string operatorId { [return: MarshalAs(UnmanagedType.BStr)] get { return component.operatorId; } }
+		public virtual string trunkNumber { [return: MarshalAs(UnmanagedType.BStr)] get { return component.trunkNumber; } }
+		public virtual string enteredReference { [return: MarshalAs(UnmanagedType.BStr)] get { return component.enteredReference; } }
+		public virtual string payTerminalId { [return: MarshalAs(UnmanagedType.BStr)] get { return component.payTerminalId; } }
 
-		public virtual extern event _IGateEvents_OnRenvadorGetEventHandler OnRenvadorGet;
+		public virtual event _IGateEvents_OnRenvadorGetEventHandler OnRenvadorGet;
 
-		public virtual extern event _IGateEvents_OnRenvadorResultEventHandler OnRenvadorResult;
+		public virtual event _IGateEvents_OnRenvadorResultEventHandler OnRenvadorResult;
 	}
 }
