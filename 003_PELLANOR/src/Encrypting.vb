@@ -2,7 +2,7 @@ Imports System.Text
 Imports System.IO
 Imports System.Security.Cryptography
 
-Public Class Encrypting
+Partial Public Class Encrypting
 
         Public Shared Function Encrypt(ByVal Text As String, ByVal Key As String) As String
             Dim rc2 As New RC2CryptoServiceProvider

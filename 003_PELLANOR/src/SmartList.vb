@@ -1284,6 +1284,13 @@ nextprop:
         Return GetItemProperties(Nothing)
     End Function
 
+    ''' <summary>
+    ''' The ids of the items, comma separated, for a filter such as "ID in (...)".
+    ''' </summary>
+    Public Function GetIdString() As String
+        Return String.Join(",", Me.Select(Function(item) CType(CObj(item).ID, Integer).ToString(Globalization.CultureInfo.InvariantCulture)))
+    End Function
+
     Private Sub AddItemProperties(ByVal PropertyCollection As PropertyDescriptorCollection, ByVal Component As PropertyDescriptor)
         Dim Att As ALTALIOAttribute
         For Each SubPD As PropertyDescriptor In Component.GetChildProperties
