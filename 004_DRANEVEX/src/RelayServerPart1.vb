@@ -356,11 +356,11 @@ Partial Public Class RelayServer
                     End If
                     dictMainGroup2.Add(id, t)
                 End If
-                ' Invoice rows go to Amount1, undelivered-order rows to Amount2, and any other
+                ' Sold (cash, 1) rows go to Amount1, undelivered (credit, 2) rows to Amount2, and any other
                 ' order type to Amount3.
-                If rdr.GetInt32(0) = JSPOS.OrderType.Invoice Then
+                If rdr.GetInt32(0) = OrderType.Cash Then
                     t.Amount1 += rdr.GetDecimal(3)
-                ElseIf rdr.GetInt32(0) = JSPOS.OrderType.UnDeliveredOrder Then
+                ElseIf rdr.GetInt32(0) = OrderType.Credit Then
                     t.Amount2 += rdr.GetDecimal(3)
                 Else
                     t.Amount3 += rdr.GetDecimal(3)
@@ -391,9 +391,9 @@ Partial Public Class RelayServer
                     t.Name = rdr.GetString(2)
                     dictMainGroup1.Add(id, t)
                 End If
-                If rdr.GetInt32(0) = JSPOS.OrderType.Invoice Then
+                If rdr.GetInt32(0) = OrderType.Cash Then
                     t.Amount1 += rdr.GetDecimal(3)
-                ElseIf rdr.GetInt32(0) = JSPOS.OrderType.UnDeliveredOrder Then
+                ElseIf rdr.GetInt32(0) = OrderType.Credit Then
                     t.Amount2 += rdr.GetDecimal(3)
                 Else
                     t.Amount3 += rdr.GetDecimal(3)
