@@ -21,12 +21,19 @@ Partial Public Class ElectronicVouchers
     Partial Public Class VismaEAccounting
 
         ''' <summary>
-        ''' These defaults stay until RefreshConnectionInfo replaces them. The client id and secret, the
-        ''' portal redirect and the authorisation address stand in the other piece of this class
-        ''' (ElectronicVouchers.16.2.vb).
+        ''' These defaults stay until RefreshConnectionInfo replaces them. mAltalioRedirectUri is never
+        ''' replaced and is used only by the e-mail overload of GetAuthorizationLink.
         ''' </summary>
+        Private Shared mClientId As String = "<CLIENT_ID>"
+        Private Shared mClientSecret As String = "<CLIENT_SECRET>"
         Private Shared mRedirectUri As String = "https://localhost:44300/callback"
+        Private Shared mAltalioRedirectUri As String = "https://portal.example/eAccounting.aspx"
         Private Shared mTokenUri As String = "https://identity.vismaonline.com/connect/token"
+        ''' <summary>
+        ''' Format placeholders are {0} for the client id, {1} for the URL-encoded redirect URI and
+        ''' {2} for the URL-encoded state.
+        ''' </summary>
+        Private Shared mAuthPath As String = "https://identity.vismaonline.com/connect/authorize?client_id={0}&redirect_uri={1}&scope=ea:api+offline_access+ea:accounting+ea:sales&state={2}&response_type=code&acr_values=service:<SERVICE_ID>+forceselectcompany:true"
         Private Shared mApiBaseUrl As String = "https://eaccountingapi.vismaonline.com/v2"
 
 
