@@ -164,6 +164,19 @@ Partial Public Class ElectronicVouchers
 "&scope=ea:api+offline_access+ea:accounting+ea:sales" &
 "&state={2}" &
 "&response_type=code&acr_values=service:YOUR_SERVICE_ID+forceselectcompany:true"
+        Private Shared mRedirectUri As String = "https://localhost:44300/callback"
+        Private Shared mTokenUri As String = "https://identity.vismaonline.com/connect/token"
+        Private Shared mApiBaseUrl As String = "https://eaccountingapi.vismaonline.com/v2"
+        Private mClient As RestClient
+        Private mCustomers As New Dictionary(Of Integer, String)
+        Private mFiscalYears() As FiscalYear
+        Private mAccounts() As Account
+        Private mTermsOfPayments() As TermsOfPaymentApi
+        Private mVatCodes() As VatCode
+        Private mBearer As String
+        Public LastError As String
+        Private ProjectCache As New Dictionary(Of Integer, String)
+        Private CostCenterItemCache As Dictionary(Of Integer, Dictionary(Of String, String))
 
 #End Region
 

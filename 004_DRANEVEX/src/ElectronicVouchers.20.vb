@@ -35,6 +35,7 @@ Partial Public Class ElectronicVouchers
             ''' Stored to satisfy both RestSharp interfaces, but neither method here reads it, so
             ''' date text follows Newtonsoft's handling.
             ''' </summary>
+            Public Property [Namespace] As String Implements IDeserializer.Namespace, ISerializer.Namespace
             Public Property DateFormat As String Implements IDeserializer.DateFormat, ISerializer.DateFormat
             Public Property ContentType As String Implements ISerializer.ContentType
 

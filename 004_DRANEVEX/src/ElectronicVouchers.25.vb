@@ -515,11 +515,6 @@ Partial Public Class ElectronicVouchers
         ' CUSTOMER CREATION
         ' ===================================================================================================================
         Partial Public Class AssociateCreation
-            ''' <summary>
-            ''' Matches the associate_create field under useCompany, from which CreateCustomer reads
-            ''' affectedRows.
-            ''' </summary>
-            Public Property associate_create As AffectedRows(Of Associate)
         End Class
 
     End Class
