@@ -71,7 +71,7 @@ Public Class ExportTests
         Dim t As New DRANEVEX.SAF_T.auditfileCompanyLocationCashregisterCashtransaction
         t.nr = "1" : t.transID = "1" : t.transDate = New Date(2025, 3, 4) : t.transTime = New Date(2025, 3, 4, 14, 5, 9, 750)
         Dim xml As New StringWriter
-        New XmlSerializer(GetType(DRANEVEX.SAF_T.auditfileCompanyLocationCashregisterCashtransaction)).Serialize(xml, t)
+        Call New XmlSerializer(GetType(DRANEVEX.SAF_T.auditfileCompanyLocationCashregisterCashtransaction)).Serialize(xml, t)
         Dim text = xml.ToString()
         Assert.Contains(">14:05:09</transTime>", text)
         Assert.True(text.IndexOf("<transDate") < text.IndexOf("<transTime"))
