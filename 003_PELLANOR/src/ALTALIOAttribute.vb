@@ -36,6 +36,13 @@ Public Class ALTALIOAttribute
     End Sub
 
     ''' <summary>
+    ''' The form DRANEVEXAttribute hands on: the caption with the number and class of its text.
+    ''' </summary>
+    Public Sub New(ByVal PropertyType As PropertyType, ByVal Format As String, ByVal Width As Integer, ByVal Name As String, ByVal MessageID As Integer, ByVal [Object] As String)
+        Me.New(PropertyType, Format, Width, Name, False, False)
+    End Sub
+
+    ''' <summary>
     ''' Every argument may be left out; Saveable False keeps a Native property out of the standard values.
     ''' </summary>
     Public Sub New(Optional ByVal PropertyType As PropertyType = PropertyType.Native, Optional ByVal Format As String = "", Optional ByVal Width As Integer = 100, Optional ByVal Name As String = "", Optional ByVal [Readonly] As Boolean = False, Optional ByVal Editable As Boolean = False, Optional ByVal Saveable As Boolean = True)
@@ -80,10 +87,13 @@ Public Class ALTALIOAttribute
         End Get
     End Property
 
-    Public ReadOnly Property [Readonly]() As Boolean
+    Public Property [Readonly]() As Boolean
         Get
             Return mReadonly
         End Get
+        Set(ByVal value As Boolean)
+            mReadonly = value
+        End Set
     End Property
 
     Public ReadOnly Property Saveable() As Boolean

@@ -102,7 +102,7 @@ Public MustInherit Class ObjectBase
    End Sub
 #Region " properties and Events "
    <ALTALIOAttribute(PropertyType.Identity, "", 50, "(ID)")>
-   Public Property ID As Integer
+   Public Overridable Property ID As Integer
       Get
          Return mID
       End Get

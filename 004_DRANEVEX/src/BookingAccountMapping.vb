@@ -66,6 +66,10 @@ Public Class BookingAccountMapping
 		mFreeAccount = 0
 	End Sub
 
+	Protected Overrides Sub DeleteMe()
+		Throw New NotImplementedException
+	End Sub
+
 	Protected Overrides Sub InitMe()
 	End Sub
 

@@ -130,6 +130,9 @@ Public Class LogReminderInvoice
     Private mInvoiceId As Integer
     Private mAmount As Decimal
 
+    Public Sub New()
+    End Sub
+
     Public Sub New(invoiceId As Integer, amount As Decimal)
         mInvoiceId = invoiceId
         mAmount = amount

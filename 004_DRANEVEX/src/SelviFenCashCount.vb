@@ -151,7 +151,7 @@ Implements IChild
       End If
    End Sub
 
-   Public Function fill(ByRef Reader As SqlClient.SqlDataReader, ByVal Parent As IObjectBase) As Boolean
+   Public Function fill(ByRef Reader As SqlClient.SqlDataReader, ByVal Parent As IObjectBase) As Boolean Implements IChild.Fill
 
       If Parent Is Nothing Then Throw New Exception("Oppgjør ikke angitt")
 

@@ -283,7 +283,7 @@ Public Class SelviFenCurrency
     ''' Reads the next row belonging to Parent from Reader, opening the query on the first call;
     ''' returns False once the rows run out. A missing parent throws before any SQL runs.
     ''' </summary>
-    Public Function fill(ByRef Reader As SqlClient.SqlDataReader, Parent As IObjectBase) As Boolean
+    Public Function fill(ByRef Reader As SqlClient.SqlDataReader, Parent As IObjectBase) As Boolean Implements IChild.Fill
         If Parent Is Nothing Then
             Throw New Exception("Oppgjør ikke angitt")
         End If

@@ -211,9 +211,9 @@ Public Class StockChangeLine
   End Property
 
   <ALTALIOAttribute(PropertyType.Object, "", 100, "Ordre", True)>
-  Public ReadOnly Property Order As StockChangeOrder Implements IChild.Parent
+  Public ReadOnly Property Order As StockChangeOrder
     Get
-      ' Also serves as IChild.Parent. It is built from mParentID on first access and is not
+      ' It is built from mParentID on first access and is not
       ' rebuilt when a later fill changes mParentID.
       If mParent Is Nothing Then
         mParent = New StockChangeOrder(mParentID)
@@ -388,7 +388,7 @@ Public Class StockChangeLine
   ''' Loads the lines of one parent order through a PurchaseOrderID filter. The lowercase name
   ''' still overloads Fill, because Visual Basic names are case-insensitive.
   ''' </summary>
-  Public Overloads Function fill(ByRef SqlReader As System.Data.SqlClient.SqlDataReader, ByVal Parent As IObjectBase) As Boolean
+  Public Overloads Function fill(ByRef SqlReader As System.Data.SqlClient.SqlDataReader, ByVal Parent As IObjectBase) As Boolean Implements IChild.Fill
     Return Fill(SqlReader, "PurchaseOrderID=" & Parent.ID)
   End Function
 

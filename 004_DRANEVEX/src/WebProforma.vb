@@ -30,7 +30,7 @@ Public Class WebProforma
     ''' state and the column layout that is reused on every page.
     ''' </summary>
     Private Class WebProformaPrintDocument
-        Inherits PrintDocument
+        Inherits Printing.PrintDocument
 
         Private mOrderShipment As OrderShipment
         ''' <summary>
