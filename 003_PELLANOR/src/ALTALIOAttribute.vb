@@ -260,7 +260,7 @@ Public Class ALTALIOClassAttribute
         mDefaultColumns = DefaultColumns
     End Sub
 
-    Public Sub New(ByVal DefaultColumns As String, ByVal DefaultSort As String)
+    Public Sub New(ByVal DefaultColumns As String, Optional ByVal DefaultSort As String = Nothing)
         mDefaultColumns = DefaultColumns
         mDefaultSort = DefaultSort
     End Sub
@@ -291,5 +291,21 @@ Public Class ALTALIOClassAttribute
         Get
             Return mLocalizedPluralClassName
         End Get
+    End Property
+    Public Property DataText() As String
+        Get
+            Return mLocalizedClassName
+        End Get
+        Set(ByVal value As String)
+            mLocalizedClassName = value
+        End Set
+    End Property
+    Public Property DataTextPlural() As String
+        Get
+            Return mLocalizedPluralClassName
+        End Get
+        Set(ByVal value As String)
+            mLocalizedPluralClassName = value
+        End Set
     End Property
 End Class

@@ -44,6 +44,7 @@ Public Enum PropertyType
     ObjectX = ALTALIOObject
     DraneVex = ALTALIOObject
     LinkedObject = ALTALIOObject
+    IDAttribute = ALTALIOObject
     LinkLocked = ALTALIOObject
     oList = ALTALIOObject
     OneToMany = ALTALIOObject
@@ -75,6 +76,8 @@ Public Enum PropertyType
     Blank = Native
     [Char] = Native
     Combo = Native
+    NumericTextBox = Native
+    StringField = Native
     Combobox = Native
     Count = Native
     Data = Native

@@ -179,4 +179,27 @@ Public Class ArticleAnalysis
 		End Get
 	End Property
 
+	''' <summary>
+	''' A row of the analysis is computed by GetInfo and has no table of its own: there is nothing to
+	''' fetch, save or delete.
+	''' </summary>
+	Public Sub New()
+	End Sub
+
+	Protected Overrides Sub InitMe()
+	End Sub
+
+	Protected Overrides Sub ClearMe()
+	End Sub
+
+	Protected Overrides Sub DeleteMe()
+	End Sub
+
+	Protected Overrides Sub SaveMe()
+	End Sub
+
+	Protected Overrides Function FetchMe(ByRef SqlReader As SqlClient.SqlDataReader, ByVal Filter As String, ByVal CloseReader As Boolean) As Boolean
+		Return False
+	End Function
+
 End Class

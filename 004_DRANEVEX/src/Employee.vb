@@ -3,7 +3,6 @@ Imports PELLANOR
 Imports System.Data.SqlClient
 Imports PELLANOR.JSEnum
 Imports PELLANOR.ObjectBase
-Imports PELLANOR.IObjectBase
 
 <ALTALIOClass("Name,Phone","Name")> Public Class Employee
     Inherits ObjectBase

@@ -323,6 +323,7 @@ Public Enum LogTypeEnum
     InvoiceCanceled = 45
     PickingListMessagePrinted = 46
     OrderTemplateChanged = 47
+    ParkOnRoomSettleOrder = 48
 End Enum
 
 <System.ComponentModel.TypeConverterAttribute(GetType(DRANEVEX.LocalizedEnumConverter))>
@@ -954,4 +955,12 @@ Public Enum modeOfPaymentTYPE
     TP20
     AVTGIRO
     EFAKTURA
+End Enum
+
+''' <summary>
+''' Whether the customer pays invoices by direct debit (Customers.DirectDebit; above 0 means yes).
+''' </summary>
+Public Enum DirectDebitMode
+    No = 0
+    Yes = 1
 End Enum

@@ -625,8 +625,6 @@ Partial Public Class Setup
 		End Set
 	End Property
 
-	Private Property mNextWebJournalNo As Integer
-
 	Private _NoEplToCount As Boolean
 
     Public Property NoEplToCount() As Boolean

@@ -674,14 +674,6 @@ Partial Public Class Setup
     End Property
 
     ''' <summary>
-    ''' LoginButtonForeColor and LoginButtonBackColor are System.Drawing.Color structures, so before
-    ''' any assignment they hold Color.Empty rather than Nothing.
-    ''' </summary>
-    Public Property LoginName As String
-    Public Property LoginButtonForeColor As System.Drawing.Color
-    Public Property LoginButtonBackColor As System.Drawing.Color
-
-    ''' <summary>
     ''' LicenceCode, LicenceCode2 and LicenceCode3 are stored independently and raise no event. Only
     ''' LicenceNo, Users, ExternalUsers and ExpireDate in the licence values notify listeners.
     ''' </summary>

@@ -517,7 +517,7 @@ Public Class SizeColor
 #End Region
 
 #Region " FetchMe() "
-    Protected Overrides Function FetchMe(ByRef SqlReader As SqlDataReader, ByVal Filter As String, Optional ByVal CloseReader As Boolean = True) As Boolean
+    Protected Overrides Function FetchMe(ByRef SqlReader As SqlDataReader, ByVal Filter As String, ByVal CloseReader As Boolean) As Boolean
         ' With no reader supplied, the method runs its own query; with a reader supplied, the
         ' Filter is ignored and the next row of that reader is consumed.
         If SqlReader Is Nothing Then

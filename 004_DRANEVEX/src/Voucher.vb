@@ -688,7 +688,7 @@ Public Class Voucher
     ''' measured once per instance and reused.
     ''' </summary>
     Public Class VouchersPrintDocument
-        Inherits PrintDocument
+        Inherits System.Drawing.Printing.PrintDocument
 
         Private mVouchers As List(Of Voucher)
         Private mCreditTotal As Decimal
