@@ -863,6 +863,16 @@ End Enum
 ''' the call.
 ''' </summary>
 Public Interface IItu
+    Event Display As EventHandler(Of ItuDisplayEventArgs)
+    Event Result As EventHandler(Of ItuResultEventArgs)
+    Event Print As EventHandler(Of ItuPrintEventArgs)
+    Event InputWanted As EventHandler(Of InputWantedEventArgs)
+    Property Host As String
+    Property PoiId As String
+    Property Ip As Boolean
+    Property BaudRate As Integer
+    Property ComPort As Integer
+    Property OperatorId As Integer
     Sub Connect()
     Sub Disconnect()
     Sub Purchase(ByVal amount As Decimal, ByVal cashBackAmount As Decimal)

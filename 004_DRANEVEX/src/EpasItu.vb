@@ -39,6 +39,10 @@ Public Class EpasItu
 
     Public Property Host As String Implements IItu.Host
     Public Property PoiId As String Implements IItu.PoiId
+    Public Property Ip As Boolean Implements IItu.Ip
+    Public Property BaudRate As Integer Implements IItu.BaudRate
+    Public Property ComPort As Integer Implements IItu.ComPort
+    Public Property OperatorId As Integer Implements IItu.OperatorId
 
     ''' <summary>
     ''' Declared WithEvents so that its ConnectionChanged and MessageReceived events reach the

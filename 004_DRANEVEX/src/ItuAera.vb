@@ -196,6 +196,12 @@ Public Class ItuAera
     Public Event Result As EventHandler(Of ItuResultEventArgs) Implements IItu.Result
     Public Event [Print] As EventHandler(Of ItuPrintEventArgs) Implements IItu.Print
     Public Event InputWanted As EventHandler(Of InputWantedEventArgs) Implements IItu.InputWanted
+    Public Property Host As String Implements IItu.Host
+    Public Property PoiId As String Implements IItu.PoiId
+    Public Property Ip As Boolean Implements IItu.Ip
+    Public Property BaudRate As Integer Implements IItu.BaudRate
+    Public Property ComPort As Integer Implements IItu.ComPort
+    Public Property OperatorId As Integer Implements IItu.OperatorId
 
     ''' <summary>
     ''' Owns the terminal connection; its MessageReceived and ResponseReceived events are handled

@@ -68,6 +68,8 @@ Public Class ItuBaxi
     Property BaudRate As Integer Implements IItu.BaudRate
     Property ComPort As Integer Implements IItu.ComPort
     Property OperatorId As Integer Implements IItu.OperatorId
+    Property Host As String Implements IItu.Host
+    Property PoiId As String Implements IItu.PoiId
 
     ''' <summary>
     ''' Created by Connect and cleared by Disconnect; no method checks it for Nothing, so any

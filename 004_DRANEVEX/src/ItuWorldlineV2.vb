@@ -10,7 +10,16 @@ Public Class ItuWorldlineV2
     Public Event Print As EventHandler(Of ItuPrintEventArgs) Implements IItu.Print
     Public Event InputWanted As EventHandler(Of InputWantedEventArgs) Implements IItu.InputWanted
 
-    Public Property Ip As String Implements IItu.Ip
+    ''' <summary>
+    ''' The terminal's address ("host" or "host:port"), set through IItu.Host; the connection is
+    ''' always over IP.
+    ''' </summary>
+    Public Property Ip As String Implements IItu.Host
+    Private Property IpConnection As Boolean = True Implements IItu.Ip
+    Public Property PoiId As String Implements IItu.PoiId
+    Public Property BaudRate As Integer Implements IItu.BaudRate
+    Public Property ComPort As Integer Implements IItu.ComPort
+    Public Property OperatorId As Integer Implements IItu.OperatorId
 
     Private mClient As RestClient
     Private mAuthenticator As IAuthenticator
