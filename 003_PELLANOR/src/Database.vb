@@ -256,8 +256,15 @@ Public Class Database
     ''' change data as well as read it.
     ''' </summary>
     Public Shared Function AddDbUser(ByVal Name As String, ByVal Password As String) As String
+        Return AddDbUser(Name, Password, True, CurrentDatabase)
+    End Function
+    ''' <summary>
+    ''' Adds the user to the database that ConnectionString names (such as the image database beside
+    ''' the current one). CanWrite adds db_datawriter to db_datareader; without it the user only reads.
+    ''' </summary>
+    Public Shared Function AddDbUser(ByVal Name As String, ByVal Password As String, ByVal CanWrite As Boolean, ByVal ConnectionString As String) As String
         Try
-            Using con As New SqlClient.SqlConnection(CurrentDatabase)
+            Using con As New SqlClient.SqlConnection(ConnectionString)
                 Dim cmd As SqlClient.SqlCommand = con.CreateCommand
                 cmd.CommandText = "SELECT SERVERPROPERTY('productversion')"
                 con.Open()
@@ -296,6 +303,7 @@ Public Class Database
                 End If
                 ' Both role grants go to the server as one batch of two exec statements.
                 cmd.CommandText = "exec sp_addrolemember 'db_datareader', @Name;exec sp_addrolemember 'db_datawriter', @Name"
+                If Not CanWrite Then cmd.CommandText = "exec sp_addrolemember 'db_datareader', @Name"
                 cmd.ExecuteNonQuery()
                 con.Close()
             End Using

@@ -37,6 +37,11 @@ namespace MobilePayment
         public string QR { get; set; }
     }
 
+    /// <summary>Asks the caller for payment details a provider lacks (the code declares the event and sets no member).</summary>
+    public class PaymentInfoNeededEventArgs : EventArgs
+    {
+    }
+
     public class UnitInfo
     {
         public string quantity { get; set; }
