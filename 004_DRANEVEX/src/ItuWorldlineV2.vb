@@ -54,7 +54,7 @@ Public Class ItuWorldlineV2
 
             Dim bytes() As Byte = System.Text.Encoding.UTF8.GetBytes(toSign)
 
-            Using hasher As Security.Cryptography.SHA256 = Security.Cryptography.SHA256.Create
+            Using hasher As System.Security.Cryptography.SHA256 = System.Security.Cryptography.SHA256.Create
                 Dim hash = Convert.ToBase64String(hasher.ComputeHash(bytes))
                 request.AddHeader("Authorization", String.Format("{0} {1} {2}", AuthMethod, timestamp, hash))
             End Using

@@ -420,43 +420,43 @@ Public Class Taxfree
         ' n of the element names, so each pair of Add calls must stay together and in step.
         For Each line As OrderLine In Lines
             Dim values As New List(Of String)
-            Dim Items As New List(Of ItemsChoiceType)
+            Dim Items As New List(Of GlobalBlue.ItemsChoiceType)
 
             values.Add(line.VatPercentage)
-            Items.Add(ItemsChoiceType.VATRate)
+            Items.Add(GlobalBlue.ItemsChoiceType.VATRate)
 
             values.Add(line.Amount)
-            Items.Add(ItemsChoiceType.GrossAmount)
+            Items.Add(GlobalBlue.ItemsChoiceType.GrossAmount)
 
             ' Quantity is formatted with no decimal places, so fractional counts are rounded to a
             ' whole number.
             values.Add(line.Count.ToString("0"))
-            Items.Add(ItemsChoiceType.Quantity)
+            Items.Add(GlobalBlue.ItemsChoiceType.Quantity)
 
             ' Descriptions are split across two fields. For a 120-character text, the first 50
             ' characters go to GoodDescription and the remaining 70 to DetailedGoodDescription;
             ' anything beyond 150 characters is dropped.
             values.Add(Left(line.Description, 50))
-            Items.Add(ItemsChoiceType.GoodDescription)
+            Items.Add(GlobalBlue.ItemsChoiceType.GoodDescription)
 
             If line.Description.Length > 50 Then
                 values.Add(Left(line.Description.Substring(50), 100))
-                Items.Add(ItemsChoiceType.DetailedGoodDescription)
+                Items.Add(GlobalBlue.ItemsChoiceType.DetailedGoodDescription)
             End If
 
             values.Add(line.ArticleNo)
-            Items.Add(ItemsChoiceType.ProductCode)
+            Items.Add(GlobalBlue.ItemsChoiceType.ProductCode)
 
             ' ReceiptNumber is the main order's ID, even for lines taken from the additional
             ' order.
             values.Add(Order.ID)
-            Items.Add(ItemsChoiceType.ReceiptNumber)
+            Items.Add(GlobalBlue.ItemsChoiceType.ReceiptNumber)
 
             ' The receipt date is sent in the sortable s pattern, and only when the order has an
             ' invoice date.
             If Order.InvoiceDate.HasValue Then
                 values.Add(Order.InvoiceDate.Value.ToString("s"))
-                Items.Add(ItemsChoiceType.ReceiptDate)
+                Items.Add(GlobalBlue.ItemsChoiceType.ReceiptDate)
             End If
 
 
@@ -548,7 +548,7 @@ Public Class Taxfree
         If Not String.IsNullOrWhiteSpace(My.Settings.GBDenyProperty) Then
             Dim ItemProp = Lines.GetItemProperties.Find(My.Settings.GBDenyProperty, True)
             If ItemProp IsNot Nothing Then
-                LineFilter = New FilterRule(Of OrderLine)(New FilterExpression(FilterOperation.NotEquals, ItemProp, My.Settings.GBDenyValue), Nothing)
+                LineFilter = New FilterRule(Of OrderLine)(New FilterExpression(FilterOperation.NotEquals, ItemProp, My.Settings.GBDenyValue))
             End If
         End If
         For Each line As OrderLine In Lines
