@@ -41,7 +41,8 @@ Namespace My
         End Property
 
         <Global.System.Configuration.UserScopedSettingAttribute(),
-         Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1:8731/24so/CompanyService.asmx")>
         Public Property DRANEVEX_m24sevenoffice_CompanyService_CompanyService() As String
             Get
                 Return CType(Me("DRANEVEX_m24sevenoffice_CompanyService_CompanyService"), String)
