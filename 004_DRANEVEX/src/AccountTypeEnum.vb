@@ -1,8 +1,9 @@
 Public Enum AccountTypeEnum
     ''' <summary>
-    ''' Values are explicit and skip 1. Casting 1 to this enum gives an unnamed value, not an error.
+    ''' Values are explicit; None (1) is a line without an account type.
     ''' </summary>
     Customer = -1
     Sales = 0
+    None = 1
     CashBankOther = 2
 End Enum

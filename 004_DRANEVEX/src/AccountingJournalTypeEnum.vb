@@ -62,4 +62,7 @@ Public Enum AccountingJournalTypeEnum
     UniEika
     UniSbSor
     TripletexNewApi
+    Systima
+    Akelius
+    UniAzetsComplete
 End Enum

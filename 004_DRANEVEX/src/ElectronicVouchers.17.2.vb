@@ -450,6 +450,12 @@ Partial Public Class ElectronicVouchers
 		''' </summary>
 		Private Shared mCredentials As String = Convert.ToBase64String(Encoding.ASCII.GetBytes(mConsumerName & ":" & mConsumerToken))
 
+		Private Shared mApiBaseUrl As String = "https://tripletex.no/v2/"
+		Private mClient As RestClient
+		Public LastErrorMessage As String
+		Private mUsername As String
+		Private AccountCache As Dictionary(Of Integer, Long)
+
 		Private Shared mNewtonsoftJsonDeserializer As New NewtonsoftJsonDeserializer
 
 		'Cache av ID-er, så vi slipper gjentatte spørringer mot Tripletex

@@ -58,7 +58,7 @@ Partial Public Class ElectronicVouchers
     ''' with the same VoucherNo are adjacent, because grouping only looks at the previous line. The
     ''' attachments dictionary is keyed by voucher number.
     ''' </summary>
-    Private Shared Function SendToWS_Voucher(vouchers As List(Of Voucher), journalNo As Integer, url As String, userName As String, password As String, attachments As Dictionary(Of Integer, List(Of no.galderel.webservices.EmailAttachment))) As String
+    Private Shared Function SendToWS_Voucher(vouchers As List(Of Voucher), journalNo As Integer, url As String, userName As String, password As String, attachments As Dictionary(Of Integer, List(Of PELLANOR.no.galderel.webservices.EmailAttachment))) As String
 
         'Siste vouchertype
         Dim vtGeneral As Integer
@@ -336,7 +336,7 @@ Partial Public Class ElectronicVouchers
                 Dim vedlegg As New VUXMLVouchersVoucherAttachment
                 vedlegg.fileName = attachment.Name
                 vedlegg.description = attachment.Name
-                vedlegg.content = attachment.Data
+                vedlegg.fileContent = attachment.Data
                 vedlegg.fileType = "pdf"
                 vedlegg.mimeCode = "application/pdf"
                 lVedlegg.Add(vedlegg)
@@ -394,7 +394,7 @@ Partial Public Class ElectronicVouchers
                             Dim vedlegg As New VUXMLVouchersVoucherAttachment
                             vedlegg.fileName = attachment.Name
                             vedlegg.description = attachment.Name
-                            vedlegg.content = attachment.Data
+                            vedlegg.fileContent = attachment.Data
                             vedlegg.fileType = "pdf"
                             vedlegg.mimeCode = "application/pdf"
                             lVedlegg.Add(vedlegg)

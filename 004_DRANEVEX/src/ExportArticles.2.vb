@@ -15,9 +15,9 @@ Public Class ExportArticles
 						Dim bolWrote As Boolean = False
 						If Article.EanNos.Count > 0 Then
 							For Each EanNo As EanNo In Article.EanNos
-								If IsNumeric(EanNo.lu) Then
+								If IsNumeric(EanNo.Eannr) Then
 									bolWrote = True
-									SW.WriteLine(Article.ArticleNo & ";" & EanNo.lu & ";" & Article.Name.Replace(";", " ") & ";" & Article.SalesPrice.ToString("0.00"))
+									SW.WriteLine(Article.ArticleNo & ";" & EanNo.Eannr & ";" & Article.Name.Replace(";", " ") & ";" & Article.SalesPrice.ToString("0.00"))
 								End If
 							Next
 						End If
@@ -25,9 +25,9 @@ Public Class ExportArticles
 							For Each SizeColor As SizeColor In Article.SizeColors
 								If SizeColor.EanNos.Count > 0 Then
 									For Each EanNo As EanNo In SizeColor.EanNos
-										If IsNumeric(EanNo.lu) Then
+										If IsNumeric(EanNo.Eannr) Then
 											bolWrote = True
-											SW.WriteLine(Article.ArticleNo & ";" & EanNo.lu & ";" & Article.Name.Replace(";", " ") & " " & SizeColor.ToString.Replace(";", " ") & ";" & Article.SalesPrice.ToString("0.00"))
+											SW.WriteLine(Article.ArticleNo & ";" & EanNo.Eannr & ";" & Article.Name.Replace(";", " ") & " " & SizeColor.ToString.Replace(";", " ") & ";" & Article.SalesPrice.ToString("0.00"))
 										End If
 									Next
 								End If

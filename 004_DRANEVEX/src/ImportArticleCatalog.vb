@@ -599,8 +599,8 @@ Public Class ImportArticleCatalog
                                 ' carrying any of them then joins this article without another
                                 ' database query.
                                 For Each xEan As EanNo In a.EanNos
-                                    If Not DictionaryEan.ContainsKey(xEan.EanNo) Then
-                                        DictionaryEan.Add(xEan.EanNo, a)
+                                    If Not DictionaryEan.ContainsKey(xEan.Eannr) Then
+                                        DictionaryEan.Add(xEan.Eannr, a)
                                     End If
                                 Next
                                 NewArticle = True
@@ -621,7 +621,7 @@ Public Class ImportArticleCatalog
                             ' with the same master join this article.
                             If EanNr <> String.Empty Then
                                 With a.EanNos.AddNew
-                                    .EanNo = EanNr
+                                    .Eannr = EanNr
                                     If Not DictionaryEan.ContainsKey(EanNr) Then
                                         DictionaryEan.Add(EanNr, a)
                                     End If
@@ -635,7 +635,7 @@ Public Class ImportArticleCatalog
                             a.ArticleNo = "+"
                             If EanNr <> String.Empty Then
                                 With a.EanNos.AddNew
-                                    .EanNo = EanNr
+                                    .Eannr = EanNr
                                     If Not DictionaryEan.ContainsKey(EanNr) Then
                                         DictionaryEan.Add(EanNr, a)
                                     End If
@@ -863,7 +863,7 @@ Public Class ImportArticleCatalog
                             ' entry instead of adding another.
                             For Each tsc As SizeColor In a.SizeColors
                                 For Each tEan As EanNo In tsc.EanNos
-                                    If tEan.EanNo = n.Item("GlobalTradeItemNumber").InnerText Then
+                                    If tEan.Eannr = n.Item("GlobalTradeItemNumber").InnerText Then
                                         sc = tsc
                                         Exit For
                                     End If
@@ -889,7 +889,7 @@ Public Class ImportArticleCatalog
                                     sc.Color.ID = color.ID
                                 End If
                                 Dim newEan As EanNo = sc.EanNos.AddNew
-                                newEan.EanNo = n.Item("GlobalTradeItemNumber").InnerText
+                                newEan.Eannr = n.Item("GlobalTradeItemNumber").InnerText
                                 If Not newEan.IsValid Then sc.EanNos.Remove(newEan)
                             End If
                             ' Set for every item that resolved a size or colour, so one such item
@@ -902,14 +902,14 @@ Public Class ImportArticleCatalog
                         ' added.
                         Dim HasEAN As Boolean = False
                         For Each tEan As EanNo In a.EanNos
-                            If tEan.EanNo = n.Item("GlobalTradeItemNumber").InnerText Then
+                            If tEan.Eannr = n.Item("GlobalTradeItemNumber").InnerText Then
                                 HasEAN = True
                                 Exit For
                             End If
                         Next
                         If HasEAN = False Then
                             Dim newEan As EanNo = a.EanNos.AddNew
-                            newEan.EanNo = n.Item("GlobalTradeItemNumber").InnerText
+                            newEan.Eannr = n.Item("GlobalTradeItemNumber").InnerText
                             If Not newEan.IsValid Then a.EanNos.Remove(newEan)
                         End If
                     End If
@@ -1086,14 +1086,14 @@ Public Class ImportArticleCatalog
                         Else
                             a.ArticleNo = "+"
                             With a.EanNos.AddNew
-                                .EanNo = Linedata(2)
+                                .Eannr = Linedata(2)
                             End With
                         End If
                         ' Every EAN of the article is cached, so other lines carrying any of them
                         ' merge into the same instance.
                         For Each xEan As EanNo In a.EanNos
-                            If Not Dictionary.ContainsKey(xEan.EanNo) Then
-                                Dictionary.Add(xEan.EanNo, a)
+                            If Not Dictionary.ContainsKey(xEan.Eannr) Then
+                                Dictionary.Add(xEan.Eannr, a)
                             End If
                         Next
                         NewArticle = True
@@ -1520,7 +1520,7 @@ Public Class ImportArticleCatalog
                                             Dim sc As SizeColor = Nothing
                                             For Each tsc As SizeColor In a.SizeColors
                                                 For Each tEan As EanNo In tsc.EanNos
-                                                    If tEan.EanNo = ItemNode.Item("ItemID", "http://www.nrf-arts.org/IXRetail/namespace/").InnerText Then
+                                                    If tEan.Eannr = ItemNode.Item("ItemID", "http://www.nrf-arts.org/IXRetail/namespace/").InnerText Then
                                                         sc = tsc
                                                         Exit For
                                                     End If
@@ -1543,7 +1543,7 @@ Public Class ImportArticleCatalog
                                                     sc.Color.ID = oColor.ID
                                                 End If
                                                 Dim ean As EanNo = sc.EanNos.AddNew
-                                                ean.EanNo = ItemNode.Item("ItemID", "http://www.nrf-arts.org/IXRetail/namespace/").InnerText
+                                                ean.Eannr = ItemNode.Item("ItemID", "http://www.nrf-arts.org/IXRetail/namespace/").InnerText
                                                 If Not ean.IsValid Then sc.EanNos.Remove(ean)
                                             End If
                                             sc.SizeInfo = sSizeInfo
@@ -1553,14 +1553,14 @@ Public Class ImportArticleCatalog
                                         ' No size or color, add main EAN to article
                                         Dim haveEAN As Boolean = False
                                         For Each tEan As EanNo In a.EanNos
-                                            If tEan.EanNo = ItemNode.Item("ItemID", "http://www.nrf-arts.org/IXRetail/namespace/").InnerText Then
+                                            If tEan.Eannr = ItemNode.Item("ItemID", "http://www.nrf-arts.org/IXRetail/namespace/").InnerText Then
                                                 haveEAN = True
                                                 Exit For
                                             End If
                                         Next
                                         If Not haveEAN Then
                                             Dim ean As EanNo = a.EanNos.AddNew
-                                            ean.EanNo = ItemNode.Item("ItemID", "http://www.nrf-arts.org/IXRetail/namespace/").InnerText
+                                            ean.Eannr = ItemNode.Item("ItemID", "http://www.nrf-arts.org/IXRetail/namespace/").InnerText
                                             If Not ean.IsValid Then a.EanNos.Remove(ean)
                                         End If
                                     End If

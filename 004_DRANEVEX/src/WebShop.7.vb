@@ -162,7 +162,7 @@ Partial Public Class WebShop
             If oArticle.EanNos.Count > 0 Then
                 Dim eanList As New List(Of String)
                 For Each ean As EanNo In oArticle.EanNos
-                    eanList.Add(ean.Ean)
+                    eanList.Add(ean.Eannr)
                 Next
                 wsArticle.eans = eanList.ToArray
             End If
@@ -212,7 +212,7 @@ Partial Public Class WebShop
                     If oSizeColor.EanNos.Count > 0 Then
                         Dim eanList As New List(Of String)
                         For Each ean As EanNo In oSizeColor.EanNos
-                            eanList.Add(ean.Ean)
+                            eanList.Add(ean.Eannr)
                         Next
                         wsSizeColor.eans = eanList.ToArray
                     End If
