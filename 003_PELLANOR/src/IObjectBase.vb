@@ -140,6 +140,7 @@ Public Interface IObjectBase
     Event IdChanged As EventHandler(Of IdChangedEventArgs)
     ReadOnly Property IsValid As Boolean
     ReadOnly Property ObjectState As ObjectStateEnum
+    Property ID As Integer
     Sub Save()
     Sub Clear()
     Sub Delete()

@@ -102,7 +102,7 @@ Public MustInherit Class ObjectBase
    End Sub
 #Region " properties and Events "
    <ALTALIOAttribute(PropertyType.Identity, "", 50, "(ID)")>
-   Public Overridable Property ID As Integer
+   Public Overridable Property ID As Integer Implements IObjectBase.ID
       Get
          Return mID
       End Get
@@ -405,7 +405,7 @@ Public MustInherit Class ObjectBase
    ''' </summary>
    ''' <param name="prop">property name</param>
    ''' <remarks>Should be called whenever setting a property</remarks>
-   Protected Sub OnPropertyChange(ByVal prop As String)
+   Protected Sub OnPropertyChange(<System.Runtime.CompilerServices.CallerMemberName> Optional ByVal prop As String = "")
       If mRaiseOnPropertyChanged Then
          RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(prop))
       End If
@@ -426,6 +426,18 @@ Public MustInherit Class ObjectBase
    ''' <returns>True if value changed, false if not</returns>
    ''' <remarks>Does NOT call OnPropertyChanged discouraged to do it in a shared function,should be done by the 
    ''' property owner</remarks>
+   ''' <summary>
+   ''' The same for a field of a known type, so files with Option Strict On can pass their fields.
+   ''' </summary>
+   Protected Function ChangeProperty(Of T)(ByRef privateProperty As T, ByVal value As T) As Boolean
+      Dim Field As Object = privateProperty
+      If ChangeProperty(Field, CObj(value)) Then
+         privateProperty = value
+         Return True
+      End If
+      Return False
+   End Function
+
    Protected Function ChangeProperty(ByRef privateProperty As Object, ByVal value As Object) As Boolean
       If privateProperty <> value Then
          If [Protected] Then

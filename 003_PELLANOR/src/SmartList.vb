@@ -758,6 +758,23 @@ nextprop:
         If Me.RaiseListChangedEvents Then RaiseEvent NewAdded(Me, item)
     End Sub
 
+    ''' <summary>
+    ''' Deletes every item, filtered-out and queued ones too, from the database in one transaction
+    ''' that the items' own deletes join (SqlManager): all rows go, or none. The list is not changed.
+    ''' </summary>
+    Public Sub DeleteAllOrNoneFromDb()
+        Using Sql As New SqlManager(True)
+            Dim All As IList = If(mOriginal, CType(Me.Items, IList))
+            For Each Item As Object In All
+                DirectCast(Item, ObjectBase).DeleteFromDb()
+            Next
+            For Each Item As Object In DeletedItems
+                DirectCast(Item, ObjectBase).DeleteFromDb()
+            Next
+            Sql.Commit()
+        End Using
+    End Sub
+
     Public Sub AcceptChanges() Implements IChangeTracking.AcceptChanges
         If Not IsValid Then
             Throw New System.ComponentModel.WarningException("Listen er ikke OK")

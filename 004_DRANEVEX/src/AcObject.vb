@@ -150,7 +150,7 @@ Public Class AcObject
 
             ' State and validation are settled before the events below, so listeners see a
             ' complete object.
-            SetObjectState(ObjectStateEnum.Clean)
+            SetObjectState(IObjectBase.ObjectStateEnum.Clean)
             SetIsChanged(False)
             ValidateMe()
 

@@ -499,7 +499,7 @@ Partial Public Class Article
 
             ' The object is marked unchanged only after every field and reference has been
             ' set. Otherwise the loaded values would count as edits.
-            SetObjectState(ObjectStateEnum.IsUnchanged)
+            SetObjectState(PELLANOR.IObjectBase.ObjectStateEnum.IsUnchanged)
             SetIsChanged(False)
 
             ' The UseSizeColor entry is removed from the rules before ValidateMe runs.

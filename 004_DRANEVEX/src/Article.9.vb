@@ -538,7 +538,7 @@ Partial Public Class Article
     ''' </summary>
     Protected Sub LinkedIdChanged(ByVal sender As Object, ByVal e As IdChangedEventArgs)
         SetIsChanged(True)
-        SetObjectState(ObjectStateEnum.Changed)
+        SetObjectState(IObjectBase.ObjectStateEnum.Changed)
         OnPropertyChange("")
     End Sub
 
@@ -548,7 +548,7 @@ Partial Public Class Article
     ''' </summary>
     Protected Sub LinkedIdWithCheckChanged(ByVal sender As Object, ByVal e As IdChangedEventArgs)
         SetIsChanged(True)
-        SetObjectState(ObjectStateEnum.Changed)
+        SetObjectState(IObjectBase.ObjectStateEnum.Changed)
         ValidateMe()
         OnPropertyChange("")
     End Sub
@@ -559,7 +559,7 @@ Partial Public Class Article
     ''' </summary>
     Protected Sub PostingGroupIdChanged(ByVal sender As Object, ByVal e As IdChangedEventArgs)
         SetIsChanged(True)
-        SetObjectState(ObjectStateEnum.Changed)
+        SetObjectState(IObjectBase.ObjectStateEnum.Changed)
         ValidateMe()
         OnPropertyChange("")
     End Sub
@@ -569,7 +569,7 @@ Partial Public Class Article
     ''' </summary>
     Protected Sub CurrencyIdChanged(ByVal sender As Object, ByVal e As IdChangedEventArgs)
         SetIsChanged(True)
-        SetObjectState(ObjectStateEnum.Changed)
+        SetObjectState(IObjectBase.ObjectStateEnum.Changed)
         OnPropertyChange("")
     End Sub
 
@@ -587,7 +587,7 @@ Partial Public Class Article
     Protected Sub ListIsChanged(sender As Object, e As IsChangedChangedEventArgs)
         If e.NewState Then
             SetIsChanged(True)
-            SetObjectState(ObjectStateEnum.Changed)
+            SetObjectState(IObjectBase.ObjectStateEnum.Changed)
         End If
     End Sub
 

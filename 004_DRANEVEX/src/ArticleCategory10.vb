@@ -109,7 +109,7 @@ Public Class ArticleCategory10
             mName = CStr(IsNull(SqlReader(1), String.Empty))
 
             If CloseReader Then SqlReader.Close()
-            SetObjectState(ObjectStateEnum.IsClean)
+            SetObjectState(PELLANOR.IObjectBase.ObjectStateEnum.IsClean)
             SetIsChanged(False)
             ValidateMe()
             If PropChanged Then OnIdChanged()
@@ -219,6 +219,6 @@ Public Class ArticleCategory10
         ' When a linked object's ID changes, this object is marked changed and set to IsLoaded
         ' rather than IsClean.
         SetIsChanged(True)
-        SetObjectState(ObjectStateEnum.IsLoaded)
+        SetObjectState(PELLANOR.IObjectBase.ObjectStateEnum.IsLoaded)
     End Sub
 End Class

@@ -122,7 +122,7 @@ Public Class ArticleCategory13
             ' The state is reset before validating and notifying, so listeners see an unchanged,
             ' normal object. The empty property name then signals that every property may have
             ' changed.
-            SetObjectState(ObjectStateEnum.Normal)
+            SetObjectState(IObjectBase.ObjectStateEnum.Normal)
             SetIsChanged(False)
             ValidateMe()
             If IDChanged Then
@@ -224,7 +224,7 @@ Public Class ArticleCategory13
         ' A change to a linked property's ID marks this object as changed, so that it will be
         ' saved again.
         SetIsChanged(True)
-        SetObjectState(ObjectStateEnum.Changed)
+        SetObjectState(IObjectBase.ObjectStateEnum.Changed)
     End Sub
 
 End Class

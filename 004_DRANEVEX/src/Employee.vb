@@ -420,7 +420,7 @@ Private mFullName As String
             If mDepartment IsNot Nothing Then
                 mDepartment.ID = mDepartmentID
             End If
-		    SetObjectState(ObjectStateEnum.Loaded)
+		    SetObjectState(IObjectBase.ObjectStateEnum.Loaded)
 		    SetIsChanged(False)
 		    ValidateMe()
 		    OnIdChanged()
@@ -509,7 +509,7 @@ Private mFullName As String
 
 	Protected Sub LinkedIdChanged(sender As Object,e As IdChangedEventArgs)
 		SetIsChanged(True)
-		SetObjectState(ObjectStateEnum.LoadedChanged)
+		SetObjectState(IObjectBase.ObjectStateEnum.LoadedChanged)
 		OnPropertyChange(String.Empty)
     End Sub
 

@@ -171,7 +171,7 @@ Public Class MainGroup
 #Region " Events "
     Protected Sub DepartmentChanged(Sender As Object, e As IdChangedEventArgs)
         SetIsChanged(True)
-        SetObjectState(ObjectStateEnum.Changed)
+        SetObjectState(IObjectBase.ObjectStateEnum.Changed)
     End Sub
 
     Protected Sub ListIsChanged(sender As Object, e As IsChangedChangedEventArgs)
@@ -179,7 +179,7 @@ Public Class MainGroup
         ' clears this record's changed state.
         If e.NewState Then
             SetIsChanged(True)
-            SetObjectState(ObjectStateEnum.Changed)
+            SetObjectState(IObjectBase.ObjectStateEnum.Changed)
         End If
     End Sub
 
@@ -254,7 +254,7 @@ Public Class MainGroup
 
             ' State is reset after all fields are set, so a freshly loaded record reads as
             ' unchanged, with its validity computed from the loaded values.
-            SetObjectState(ObjectStateEnum.Nothing)
+            SetObjectState(IObjectBase.ObjectStateEnum.Nothing)
             ValidateMe()
             SetIsChanged(False)
             If mID <> oldId Then
@@ -298,7 +298,7 @@ Public Class MainGroup
                 mAlternatives.AcceptChanges()
             End If
 
-            If ObjectState = ObjectStateEnum.Inserted Then
+            If ObjectState = IObjectBase.ObjectStateEnum.Inserted Then
                 OnPropertyChange("ID")
                 OnIdChanged()
             End If

@@ -177,7 +177,7 @@ Public Class Manufacturer
                ' overwritten.
                mCountry.ID = mCountryId
             End If
-            SetObjectState(ObjectStateEnum.ObjectStable)
+            SetObjectState(IObjectBase.ObjectStateEnum.ObjectStable)
             SetIsChanged(False)
             ValidateMe()
             If IdChanged Then OnIdChanged()
@@ -270,7 +270,7 @@ Public Class Manufacturer
    ''' </summary>
    Protected Sub LinkedIdChanged(sender As Object, e As IdChangedEventArgs)
       SetIsChanged(True)
-      SetObjectState(ObjectStateEnum.ObjectModified)
+      SetObjectState(IObjectBase.ObjectStateEnum.ObjectModified)
       OnPropertyChange(String.Empty)
    End Sub
 #End Region

@@ -269,7 +269,7 @@ Public Class OrderShipmentLine
             If mOrderShipment IsNot Nothing Then
                 mOrderShipment.ID = mOrderShipmentID
             End If
-            SetObjectState(ObjectStateEnum.Normal)
+            SetObjectState(IObjectBase.ObjectStateEnum.Normal)
             SetIsChanged(False)
             OnPropertyChange(String.Empty)
             Return True
@@ -395,7 +395,7 @@ Public Class OrderShipmentLine
     Protected Sub ChildrenIdChanged(ByVal sender As Object, ByVal e As IdChangedEventArgs)
         ValidateMe()
         SetIsChanged(True)
-        SetObjectState(ObjectStateEnum.Changed)
+        SetObjectState(IObjectBase.ObjectStateEnum.Changed)
         OnPropertyChange(String.Empty)
     End Sub
 
@@ -429,11 +429,11 @@ Public Class OrderShipmentLine
     ''' </summary>
     Protected Sub SerialNumbersChanged(ByVal sender As Object, ByVal e As ListChangedEventArgs)
         SetIsChanged(True)
-        SetObjectState(ObjectStateEnum.Changed)
+        SetObjectState(IObjectBase.ObjectStateEnum.Changed)
     End Sub
     Protected Sub SerialNumbersIsChanged(ByVal sender As Object, ByVal e As IsChangedChangedEventArgs)
         SetIsChanged(True)
-        SetObjectState(ObjectStateEnum.Changed)
+        SetObjectState(IObjectBase.ObjectStateEnum.Changed)
     End Sub
 
     ''' <summary>

@@ -147,7 +147,7 @@ Public Class PostalCode
          ' has been filled.
          ValidateMe()
          SetIsChanged(False)
-         SetObjectState(ObjectStateEnum.ObjectStable)
+         SetObjectState(IObjectBase.ObjectStateEnum.ObjectStable)
          OnIdChanged()
          OnPropertyChange(String.Empty)
          Return True

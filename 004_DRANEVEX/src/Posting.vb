@@ -170,7 +170,7 @@ Imports PELLANOR
 
             ' The fields were written directly, bypassing the setters, so the object is marked
             ' unchanged and validity is recomputed from the loaded values.
-            SetObjectState(ObjectStateEnum.oUnchanged)
+            SetObjectState(IObjectBase.ObjectStateEnum.oUnchanged)
             SetIsChanged(False)
             Me.ValidateMe()
 
@@ -297,7 +297,7 @@ Imports PELLANOR
 
         ' A change in any line marks the whole template as changed and dirty.
         SetIsChanged(e.NewState)
-        SetObjectState(ObjectStateEnum.oDirty)
+        SetObjectState(IObjectBase.ObjectStateEnum.oDirty)
     End Sub
 
     Protected Sub PostingTemplateLinesIsValid(ByVal sender As Object, ByVal e As IsValidChangedEventArgs)
@@ -455,7 +455,7 @@ End Class
 
             If CloseReader Then SqlReader.Close()
 
-            SetObjectState(ObjectStateEnum.oUnchanged)
+            SetObjectState(IObjectBase.ObjectStateEnum.oUnchanged)
             SetIsChanged(False)
             Me.ValidateMe()
 

@@ -125,7 +125,7 @@ Public Class ProductLine
 
          If CloseReader Then SqlReader.Close()
 
-         SetObjectState(ObjectStateEnum.ObjectStable)
+         SetObjectState(IObjectBase.ObjectStateEnum.ObjectStable)
          SetIsChanged(False)
          ValidateMe()
          If IdChanged Then OnIdChanged()

@@ -120,7 +120,7 @@ Public Class ResourceAllocationGroup1
             mName = CStr(IsNull(SqlReader(1), String.Empty))
 
             If CloseReader Then SqlReader.Close()
-            SetObjectState(ObjectStateEnum.LoadingCompleted)
+            SetObjectState(IObjectBase.ObjectStateEnum.LoadingCompleted)
             SetIsChanged(False)
             ValidateMe()
             If IDChanged Then

@@ -74,7 +74,7 @@ Imports PELLANOR
             End If
             mName = IsNull(SqlReader(1), String.Empty)
             If CloseReader Then SqlReader.Close()
-            SetObjectState(ObjectStateEnum.LoadedState)
+            SetObjectState(IObjectBase.ObjectStateEnum.LoadedState)
             SetIsChanged(False)
 
             ' Loaded rows are validated too, so a stored empty or null Name loads as invalid.

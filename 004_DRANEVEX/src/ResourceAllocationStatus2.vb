@@ -76,7 +76,7 @@ Imports PELLANOR
             End If
             mName = IsNull(SqlReader(1), String.Empty)
             If CloseReader Then SqlReader.Close()
-            SetObjectState(ObjectStateEnum.LoadedState)
+            SetObjectState(IObjectBase.ObjectStateEnum.LoadedState)
             SetIsChanged(False)
 
             ValidateMe()

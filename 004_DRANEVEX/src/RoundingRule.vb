@@ -154,7 +154,7 @@ Public Class RoundingRule
             mAdjustment = CType(IsNull(SqlReader(5), 0), Decimal)
             If CloseReader Then SqlReader.Close()
             SetIsChanged(False)
-            SetObjectState(ObjectStateEnum.LoadingCompleted)
+            SetObjectState(IObjectBase.ObjectStateEnum.LoadingCompleted)
             ValidateMe()
             ' The ID-changed event is raised on every successful read, even when the same ID is
             ' loaded again.

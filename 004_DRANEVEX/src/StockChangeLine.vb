@@ -281,7 +281,7 @@ Public Class StockChangeLine
       If mSizeColor IsNot Nothing Then mSizeColor.ID = mSizeColorID
       If mLocation IsNot Nothing Then mLocation.ID = mLocationID
 
-      SetObjectState(ObjectStateEnum.Read)
+      SetObjectState(IObjectBase.ObjectStateEnum.Read)
       SetIsChanged(False)
       Return True
     End If
@@ -330,7 +330,7 @@ Public Class StockChangeLine
       ' The ordered sum was not read, so the flag is cleared and OrderedCount fetches it on
       ' demand.
       mOrderedUpdated = False
-      SetObjectState(ObjectStateEnum.Read)
+      SetObjectState(IObjectBase.ObjectStateEnum.Read)
       SetIsChanged(False)
 
       ' Raised only after all fields and the object state are set, so handlers see the loaded

@@ -468,7 +468,7 @@ Public Class StockOrderLine : Inherits ObjectBase : Implements System.ComponentM
       If CloseReader Then SqlReader.Close()
       ' An Article already created is pointed at the loaded ID instead of being replaced.
       If mArticle IsNot Nothing Then mArticle.ID = mArticleID
-      SetObjectState(ObjectStateEnum.NotNew)
+      SetObjectState(IObjectBase.ObjectStateEnum.NotNew)
       SetIsChanged(False)
       ValidateMe()
       OnIdChanged()

@@ -128,7 +128,7 @@ Public Class WebPaymentType
             End If
             ' The state is reset to Normal and unchanged before the notifications are raised, so
             ' listeners see a freshly loaded, clean object.
-            SetObjectState(ObjectStateEnum.Normal)
+            SetObjectState(IObjectBase.ObjectStateEnum.Normal)
             SetIsChanged(False)
             ValidateMe()
             OnIdChanged()
