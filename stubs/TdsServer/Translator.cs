@@ -1,7 +1,8 @@
 // Stand-in for Microsoft SQL Server, part 2: turns the T-SQL that the project's code sends into
 // MariaDB SQL. Only the common forms are handled: [names], N'..' literals, GETDATE, ISNULL, LEN,
 // CHARINDEX, NEWID, SCOPE_IDENTITY/@@IDENTITY, TOP n, table hints, DATEADD/DATEDIFF/DATEPART,
-// CONVERT/CAST types, '..' + x concatenation, INSERT/DELETE .. OUTPUT, SELECT .. WHERE without FROM,
+// CONVERT/CAST types, PATINDEX, '..' + x concatenation, INSERT/DELETE .. OUTPUT, a CTE of TOP n rows
+// deleted with OUTPUT, SELECT .. WHERE without FROM,
 // and the column types and IDENTITY of CREATE/ALTER TABLE.
 using System.Text;
 
@@ -207,6 +208,7 @@ public static class Translator
     public static string Translate(List<Tok> src)
     {
         var t = new List<Tok>(src);
+        CteDelete(t);
         // Names that MariaDB reserves become quoted names; dbo. and db..table lose the schema part.
         for (int i = 0; i < t.Count; i++)
         {
@@ -261,6 +263,24 @@ public static class Translator
                 case "db_name": t[i] = X("DATABASE", k.Sp); break;
                 case "iif": t[i] = X("IF", k.Sp); break;
                 case "replicate": t[i] = X("REPEAT", k.Sp); break;
+                case "patindex":
+                    {
+                        // PATINDEX('%[^0-9]%', x): the LIKE pattern becomes a regular expression for REGEXP_INSTR.
+                        var a = Args(t, i + 1, close); if (a.Count != 2 || a[0].Count != 1 || a[0][0].K != 's') break;
+                        string like = a[0][0].T.Substring(1, a[0][0].T.Length - 2).Replace("''", "'").Replace("\\\\", "\\");
+                        var re = new StringBuilder(like.StartsWith("%") ? "" : "^");
+                        for (int j = like.StartsWith("%") ? 1 : 0; j < like.Length; j++)
+                        {
+                            char ch = like[j];
+                            if (ch == '%' && j == like.Length - 1) break;
+                            if (ch == '%') re.Append(".*"); else if (ch == '_') re.Append('.');
+                            else if (ch == '[') { int e = like.IndexOf(']', j); if (e < 0) e = like.Length - 1; re.Append(like, j, e - j + 1); j = e; }
+                            else re.Append(System.Text.RegularExpressions.Regex.Escape(ch.ToString()));
+                        }
+                        if (!like.EndsWith("%")) re.Append('$');
+                        var r = new List<Tok> { X("REGEXP_INSTR(", k.Sp) }; r.AddRange(a[1]); r.Add(X(",")); r.Add(new Tok(Quote(re.ToString()), 's', true)); r.Add(X(")"));
+                        t.RemoveRange(i, close - i + 1); t.InsertRange(i, r); i--; break;
+                    }
                 case "serverproperty":
                     {
                         string p = Join(t.GetRange(i + 2, close - i - 2)).Trim('\'').ToLowerInvariant();
@@ -319,6 +339,26 @@ public static class Translator
         if (t.Count >= 4 && t[0].Is("insert") && t[^2].Is("default") && t[^1].Is("values")) { t.RemoveRange(t.Count - 2, 2); t.Add(X("() VALUES ()", true)); }
         extra.Insert(0, Join(t));
         return string.Join(";\n", extra);
+    }
+
+    /// <summary>WITH c AS (SELECT TOP (n) .. FROM t [WHERE ..] [ORDER BY ..]) DELETE [FROM] c [OUTPUT ..]
+    /// becomes DELETE FROM t [WHERE ..] [ORDER BY ..] LIMIT n [OUTPUT ..].</summary>
+    static void CteDelete(List<Tok> t)
+    {
+        if (t.Count < 6 || !t[0].Is("with") || !t[2].Is("as") || !t[3].Is("(")) return;
+        int close = Match(t, 3), del = close + 1;
+        if (del >= t.Count || !t[del].Is("delete") || !t[4].Is("select") || !t[5].Is("top")) return;
+        int n = del + 1 < t.Count && t[del + 1].Is("from") ? del + 2 : del + 1;
+        if (n >= t.Count || !t[n].T.Trim('`', '[', ']').Equals(t[1].T.Trim('`', '[', ']'), StringComparison.OrdinalIgnoreCase)) return;
+        int f = 6; List<Tok> top;
+        if (t[f].Is("(")) { int c = Match(t, f); top = t.GetRange(f + 1, c - f - 1); f = c + 1; } else { top = new List<Tok> { t[f] }; f++; }
+        while (f < close && !t[f].Is("from")) f++;
+        var r = new List<Tok> { X("DELETE") };
+        r.AddRange(t.GetRange(f, close - f));
+        r.Add(X("LIMIT", true));
+        foreach (var x in top) r.Add(new Tok(x.T, x.K, true));
+        r.AddRange(t.GetRange(n + 1, t.Count - n - 1));
+        t.Clear(); t.AddRange(r);
     }
 
     /// <summary>SELECT/UPDATE/DELETE TOP n become a LIMIT n at the end of that statement or subquery.</summary>
