@@ -147,7 +147,7 @@ Partial Public Class ElectronicVouchers
             End Select
             ' Four random bytes from the cryptographic generator fill one Int32.
             Dim nonceBytes(3) As Byte
-            Using rng As New Security.Cryptography.RNGCryptoServiceProvider
+            Using rng As New System.Security.Cryptography.RNGCryptoServiceProvider
                 rng.GetBytes(nonceBytes)
             End Using
             ' Masking with Integer.MaxValue clears the sign bit, so the nonce is never negative;

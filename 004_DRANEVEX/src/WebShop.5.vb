@@ -220,7 +220,7 @@ Partial Public Class WebShop
                 If L.SerialNumbers.Count > 0 Then
                     Dim S As New List(Of String)
                     For Each SN As SerialNumber In L.SerialNumbers
-                        S.Add(SN.SerialNo)
+                        S.Add(SN.SerialNumber)
                     Next
                     OLU.info = "Serienr: " & String.Join(", ", S.ToArray)
                 End If

@@ -37,7 +37,7 @@ Partial Public Class WebShop
                 If OrderShipmentLine.SerialNumbers.Count > 0 Then
                     Dim lstSN As New List(Of String)
                     For Each sn As SerialNumber In OrderShipmentLine.SerialNumbers
-                        lstSN.Add(sn.SerialNo)
+                        lstSN.Add(sn.SerialNumber)
                     Next
                     OrderLine.info = "Serienr: " & Join(lstSN.ToArray, ", ")
                 End If

@@ -283,7 +283,7 @@ Partial Public Class WebShop
 
             ' VAT percentage from the posting group; the second call with an extra True asks for
             ' the alternative percentage.
-            wsArticle.vat = oArticle.PostingGroup.GetPercentage(True)
+            wsArticle.vat = oArticle.PostingGroup.GetPercentage(True, False)
             If oArticle.PostingGroup.AlternativeVatDefined Then
                 wsArticle.alternativeVat = oArticle.PostingGroup.GetPercentage(True, True)
                 ' An alternative rate equal to the normal rate is reset to its type's default.
@@ -327,16 +327,16 @@ Partial Public Class WebShop
             ' Each of the ten price levels is converted to a VAT-inclusive price using the
             ' article's VAT base and purchase price. The result is rounded to two decimals with
             ' midpoints away from zero: 12.345 becomes 12.35 and 12.344 becomes 12.34.
-            wsArticle.price1 = Decimal.Round(oArticle.PostingGroup.ToVatPrice(oArticle.Price1, True, , oArticle.VatBase, oArticle.PurchasePrice), 2, MidpointRounding.AwayFromZero)
-            wsArticle.price2 = Decimal.Round(oArticle.PostingGroup.ToVatPrice(oArticle.Price2, True, , oArticle.VatBase, oArticle.PurchasePrice), 2, MidpointRounding.AwayFromZero)
-            wsArticle.price3 = Decimal.Round(oArticle.PostingGroup.ToVatPrice(oArticle.Price3, True, , oArticle.VatBase, oArticle.PurchasePrice), 2, MidpointRounding.AwayFromZero)
-            wsArticle.price4 = Decimal.Round(oArticle.PostingGroup.ToVatPrice(oArticle.Price4, True, , oArticle.VatBase, oArticle.PurchasePrice), 2, MidpointRounding.AwayFromZero)
-            wsArticle.price5 = Decimal.Round(oArticle.PostingGroup.ToVatPrice(oArticle.Price5, True, , oArticle.VatBase, oArticle.PurchasePrice), 2, MidpointRounding.AwayFromZero)
-            wsArticle.price6 = Decimal.Round(oArticle.PostingGroup.ToVatPrice(oArticle.Price6, True, , oArticle.VatBase, oArticle.PurchasePrice), 2, MidpointRounding.AwayFromZero)
-            wsArticle.price7 = Decimal.Round(oArticle.PostingGroup.ToVatPrice(oArticle.Price7, True, , oArticle.VatBase, oArticle.PurchasePrice), 2, MidpointRounding.AwayFromZero)
-            wsArticle.price8 = Decimal.Round(oArticle.PostingGroup.ToVatPrice(oArticle.Price8, True, , oArticle.VatBase, oArticle.PurchasePrice), 2, MidpointRounding.AwayFromZero)
-            wsArticle.price9 = Decimal.Round(oArticle.PostingGroup.ToVatPrice(oArticle.Price9, True, , oArticle.VatBase, oArticle.PurchasePrice), 2, MidpointRounding.AwayFromZero)
-            wsArticle.price10 = Decimal.Round(oArticle.PostingGroup.ToVatPrice(oArticle.Price10, True, , oArticle.VatBase, oArticle.PurchasePrice), 2, MidpointRounding.AwayFromZero)
+            wsArticle.price1 = Decimal.Round(oArticle.PostingGroup.ToVatPrice(oArticle.Price1, True, False, oArticle.VatBase, oArticle.PurchasePrice), 2, MidpointRounding.AwayFromZero)
+            wsArticle.price2 = Decimal.Round(oArticle.PostingGroup.ToVatPrice(oArticle.Price2, True, False, oArticle.VatBase, oArticle.PurchasePrice), 2, MidpointRounding.AwayFromZero)
+            wsArticle.price3 = Decimal.Round(oArticle.PostingGroup.ToVatPrice(oArticle.Price3, True, False, oArticle.VatBase, oArticle.PurchasePrice), 2, MidpointRounding.AwayFromZero)
+            wsArticle.price4 = Decimal.Round(oArticle.PostingGroup.ToVatPrice(oArticle.Price4, True, False, oArticle.VatBase, oArticle.PurchasePrice), 2, MidpointRounding.AwayFromZero)
+            wsArticle.price5 = Decimal.Round(oArticle.PostingGroup.ToVatPrice(oArticle.Price5, True, False, oArticle.VatBase, oArticle.PurchasePrice), 2, MidpointRounding.AwayFromZero)
+            wsArticle.price6 = Decimal.Round(oArticle.PostingGroup.ToVatPrice(oArticle.Price6, True, False, oArticle.VatBase, oArticle.PurchasePrice), 2, MidpointRounding.AwayFromZero)
+            wsArticle.price7 = Decimal.Round(oArticle.PostingGroup.ToVatPrice(oArticle.Price7, True, False, oArticle.VatBase, oArticle.PurchasePrice), 2, MidpointRounding.AwayFromZero)
+            wsArticle.price8 = Decimal.Round(oArticle.PostingGroup.ToVatPrice(oArticle.Price8, True, False, oArticle.VatBase, oArticle.PurchasePrice), 2, MidpointRounding.AwayFromZero)
+            wsArticle.price9 = Decimal.Round(oArticle.PostingGroup.ToVatPrice(oArticle.Price9, True, False, oArticle.VatBase, oArticle.PurchasePrice), 2, MidpointRounding.AwayFromZero)
+            wsArticle.price10 = Decimal.Round(oArticle.PostingGroup.ToVatPrice(oArticle.Price10, True, False, oArticle.VatBase, oArticle.PurchasePrice), 2, MidpointRounding.AwayFromZero)
             wsArticle.price1Specified = True
             wsArticle.price2Specified = True
             wsArticle.price3Specified = True

@@ -1,7 +1,8 @@
 // Stand-in for the outside accounting services the integrations call, on one HTTP listener on
 // 127.0.0.1 (port 8731, or the first argument). It answers 24SevenOffice's SOAP services under
 // /24so/ as the web service references call them: Authenticate (Login, GetIdentities,
-// SetIdentity), CompanyService (GetCompanies, SaveCompanies) and AccountService (SaveBundleList).
+// SetIdentity), CompanyService (GetCompanies, SaveCompanies) and AccountService (SaveBundleList),
+// and e-conomic's books under /economic/ as the e-conomic SDK stand-in (stubs/Economic) calls them.
 // Everything is kept in memory and answered from what was sent; any other path (the licence
 // service among them) gets 404, so a licence check is always refused.
 using System;
@@ -28,6 +29,7 @@ namespace IntegrationServer
             listener.Prefixes.Add("http://127.0.0.1:" + port + "/");
             listener.Start();
             var office = new TwentyFourSevenOffice();
+            var economic = new Economic();
             var loop = new Thread(() =>
             {
                 try
@@ -35,7 +37,7 @@ namespace IntegrationServer
                     while (listener.IsListening)
                     {
                         HttpListenerContext context = listener.GetContext();
-                        ThreadPool.QueueUserWorkItem(_ => Serve(office, context));
+                        ThreadPool.QueueUserWorkItem(_ => Serve(office, economic, context));
                     }
                 }
                 catch (HttpListenerException) { }
@@ -45,13 +47,15 @@ namespace IntegrationServer
             return listener;
         }
 
-        private static void Serve(TwentyFourSevenOffice office, HttpListenerContext context)
+        private static void Serve(TwentyFourSevenOffice office, Economic economic, HttpListenerContext context)
         {
             try
             {
                 string path = context.Request.Url.AbsolutePath.ToLowerInvariant();
                 if (path.StartsWith("/24so/") && context.Request.HttpMethod == "POST")
                     office.Handle(context);
+                else if (path.StartsWith("/economic/") && context.Request.HttpMethod == "POST")
+                    economic.Handle(context);
                 else
                     Reply(context, 404, "text/plain", "not served here");
             }

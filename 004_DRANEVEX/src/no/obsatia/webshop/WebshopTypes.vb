@@ -1,11 +1,23 @@
 ' Message types and completion delegates of the web shop service that WebshopWSService and
 ' article name but that no other file of the reference holds: the article group and category
 ' links, an article alternative, the stock update with its per-warehouse details, and the size,
-' colour, size/colour, manufacturer and product line records.
+' colour, size/colour (with its stock per warehouse), manufacturer and product line records, and
+' the result codes of an insert or update.
 Imports System.Xml.Schema
 Imports System.Xml.Serialization
 
 Namespace no.obsatia.webshop
+
+    ' The result codes of an insert or update (insertUpdateResponse.operationResult): 0 is done,
+    ' the others say whether to send again and when.
+    Public Enum operationResult
+        ok = 0
+        success = 0
+        error_permanent = 1
+        error_temporary_tryAgainSoon = 2
+        error_temporary_tryAgainLater = 3
+        error_temporary_tryAgainTomorrow = 4
+    End Enum
 
     <XmlType([Namespace]:="http://webservice.webshop.obsatia.no/")>
     Public Class articleGroup
@@ -99,6 +111,7 @@ Namespace no.obsatia.webshop
         <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property expectedDeliveryDate As Date
         <XmlIgnore> Public Property expectedDeliveryDateSpecified As Boolean
         <XmlElement(Form:=XmlSchemaForm.Unqualified)> Public Property confirmedDelivery As Boolean
+        <XmlElement("stockDetails", Form:=XmlSchemaForm.Unqualified)> Public Property stockDetails As stockDetail()
     End Class
 
     Public Delegate Sub sendImageColorCompletedEventHandler(ByVal sender As Object, ByVal e As sendImageColorCompletedEventArgs)
