@@ -294,7 +294,7 @@ CREATE TABLE [CleanCash] (
     [PosId] nvarchar(255) NULL,
     [UnitId] nvarchar(255) NULL,
     [ControlCode] nvarchar(255) NULL,
-    [CopyPrinted] nvarchar(255) NULL
+    [CopyPrinted] bit NULL DEFAULT 0
 );
 CREATE TABLE [ClientRules] (
     [ClientRuleID] int IDENTITY(1,1) PRIMARY KEY,
@@ -782,6 +782,26 @@ CREATE TABLE [OrderDocuments] (
     [PrintComponentLines] bit NULL DEFAULT 0,
     [HideCommentLines] bit NULL DEFAULT 0,
     [StatusQR] bit NULL DEFAULT 0
+);
+CREATE TABLE [orderhistory] (
+    [sortorder] int NULL DEFAULT 0,
+    [articleid] int NULL,
+    [ohlid] int NULL,
+    [sizecolorid] int NULL,
+    [description] nvarchar(max) NULL,
+    [count] decimal(18,4) NULL DEFAULT 0,
+    [price] decimal(18,4) NULL DEFAULT 0,
+    [discount] decimal(18,4) NULL DEFAULT 0,
+    [ohid] int NULL
+);
+CREATE TABLE [orderhistoryorder] (
+    [orderid] int NULL,
+    [delivered] bit NULL DEFAULT 0,
+    [ohid] int NULL
+);
+CREATE TABLE [OrderHistoryOrderLine] (
+    [orderlineid] int NULL,
+    [ohlid] int NULL
 );
 CREATE TABLE [OrderLineArticleNoSearchOrders] (
     [OrderLineArticleNoSearchOrderId] int IDENTITY(1,1) PRIMARY KEY,
