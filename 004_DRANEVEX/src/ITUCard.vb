@@ -208,7 +208,7 @@ Public Class ITUCard
             If CloseReader Then SqlReader.Close()
 			' Loading marks the object Loaded and unchanged, then validates it and raises a
 			' property change with an empty name so bound views refresh every property.
-			SetObjectState(ObjectStateEnum.Loaded)
+			SetObjectState(IObjectBase.ObjectStateEnum.Loaded)
 			SetIsChanged(False)
 			ValidateMe()
 			OnIdChanged()
