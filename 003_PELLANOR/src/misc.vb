@@ -376,6 +376,16 @@ Public Class ValueWantedEventArgs
     End Sub
 
     ''' <summary>
+    ''' Format is the display format of the value (such as "n2"), for the form that asks.
+    ''' </summary>
+    Public Sub New(Description As String, Value As Object, ValueType As Type, Format As String)
+        Me.New(Description, Value, ValueType)
+        Me.Format = Format
+    End Sub
+
+    Public ReadOnly Property Format As String
+
+    ''' <summary>
     ''' Starts False and stays False when no handler runs.
     ''' </summary>
     Public Cancelled As Boolean

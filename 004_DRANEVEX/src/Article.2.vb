@@ -190,9 +190,9 @@ Partial Public Class Article
             ' serial-number-controlled type; the other cases throw WarningException and point the
             ' user to stock counting.
             If Not mUseSizeColor Then
-                ' Relies on the enum's ordering: any SerialNumberType value below Serienummerstyrt
+                ' Relies on the enum's ordering: any SerialNumberType value below Sales
                 ' counts as not serial controlled.
-                If mSerialNumbers < SerialNumberType.Serienummerstyrt Then
+                If mSerialNumbers < SerialNumberType.Sales Then
                     ' Without stock control the assignment is silently ignored.
                     If mStockControl AndAlso value <> mStock Then
                         ' The difference is accumulated, not replaced: stock 10 set to 7 adds -3,
@@ -738,7 +738,7 @@ Partial Public Class Article
         Get
             ' Mirrors the first entry in EanNos; with no entries it reads as an empty string.
             If EanNos.Count > 0 Then
-                Return EanNos(0).EanNo
+                Return EanNos(0).Eannr
             Else
                 Return String.Empty
             End If
@@ -748,10 +748,10 @@ Partial Public Class Article
             ' non-blank input, so clearing the value with no entries adds nothing. With an empty
             ' list, a Nothing value fails on Trim.
             If EanNos.Count > 0 Then
-                EanNos(0).EanNo = value
+                EanNos(0).Eannr = value
             Else
                 If value.Trim <> String.Empty Then
-                    EanNos.AddNew().EanNo = value
+                    EanNos.AddNew().Eannr = value
                 End If
             End If
         End Set

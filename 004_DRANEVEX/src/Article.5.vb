@@ -134,7 +134,7 @@ Partial Public Class Article
     mSplitComponent = If(SqlReader.IsDBNull(100), False, SqlReader.GetBoolean(100))
     ' The enum fields here receive the raw integer from the column, so any value stored in the
     ' database is kept, even one with no matching enum member.
-    mLimitOfferPrice = If(SqlReader.IsDBNull(101), LimitOfferPrice.OnlyLines, SqlReader.GetInt32(101))
+    mLimitOfferPrice = If(SqlReader.IsDBNull(101), 0, SqlReader.GetInt32(101))
     mLoyaltyProgramId = If(SqlReader.IsDBNull(102), 0, SqlReader.GetInt32(102))
     mNonStockItem = If(SqlReader.IsDBNull(103), False, SqlReader.GetBoolean(103))
     mPurchaseLeadTime = If(SqlReader.IsDBNull(104), 0, SqlReader.GetInt32(104))

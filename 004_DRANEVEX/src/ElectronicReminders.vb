@@ -175,7 +175,7 @@ Public Class ElectronicReminders
         Dim SetupFactoring As New SetupFactoring
         ' This check runs before any folder or file is created, so a missing layout leaves nothing
         ' on disk.
-        If SetupFactoring.FactoringLayout = FactoringLayoutEnum.NoFactoring Then
+        If SetupFactoring.FactoringLayout = FactoringLayoutEnum.None Then
             Return (New FunctionResult(Result.Warning, "Det er fakturaer som er skrevet ut med factoring, men Factoringoppsettet er satt til (ingen)" & vbNewLine & "Korriger factoringoppsett og kjør en kopi"))
         End If
         Dim WritePath As String = setup.AccountingJournalPath

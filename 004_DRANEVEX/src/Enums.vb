@@ -974,3 +974,24 @@ Public Enum DirectDebitMode
     No = 0
     Yes = 1
 End Enum
+
+''' <summary>
+''' OrderLine.LineType: 0 an ordinary line, 1 a kit (article sold as its components), 2 a kit
+''' within a kit, 3 a component line of a kit; a text line (4) is not written by this version.
+''' </summary>
+Public Enum OrderLineTypeEnum
+    Normal = 0
+    Kit = 1
+    SubKit = 2
+    ComponentLine = 3
+    CommentLine = 4
+End Enum
+
+''' <summary>
+''' Debit or credit of a posting group line that stands for the order's customer (1) or the
+''' article's supplier (2) instead of an account number.
+''' </summary>
+Public Enum PostAccountEnum
+    Customer = 1
+    Supplier = 2
+End Enum

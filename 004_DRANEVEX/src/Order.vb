@@ -1937,7 +1937,7 @@ Public Class Order
                             ' as the number.
                             If ol.SerialNumbers.Count > 0 Then
                                 If ol.SerialNumbers.Count <> ol.Count Then Throw New WarningException("Feil antall predefinerte sentrale gavekortnr!")
-                                nr = ol.SerialNumbers(i).SN
+                                nr = ol.SerialNumbers(i).SerialNumber
                             End If
                             ' One sale per unit at the line's amount divided by its count; the
                             ' caller is identified as computer name and user name, plus an
@@ -2897,7 +2897,7 @@ LetsContinue:
                 RaiseEvent RecalcOrder(Me, cArgs)
                 If Not cArgs.Cancel Then
                     For Each ol As OrderLine In OrderLines
-                        ol.ReloadPrice()
+                        ol.ReloadPrice(True, False)
                     Next
                 Else
                     mOrderLines.ResetBindings()
@@ -3005,9 +3005,9 @@ LetsContinue:
                         emptyValue = Activator.CreateInstance(propDesc.PropertyType)
                     End If
 
-                    ' A field is applied when its UpdateCondition is Never, or when it is IsEmpty
+                    ' A field is applied when its UpdateCondition is Always, or when it is IsEmpty
                     ' and the current value equals the empty value.
-                    If atf.UpdateCondition = OrderTemplateAutoField.UpdateConditionEnum.Never OrElse _
+                    If atf.UpdateCondition = OrderTemplateAutoField.UpdateConditionEnum.Always OrElse _
                             (atf.UpdateCondition = OrderTemplateAutoField.UpdateConditionEnum.IsEmpty AndAlso propDesc.GetValue(Me) = emptyValue) Then
                         Select Case atf.UpdateType
                             Case OrderTemplateAutoField.UpdateTypeEnum.SetValue

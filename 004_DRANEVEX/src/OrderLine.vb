@@ -56,7 +56,7 @@ Public Class OrderLine
 
     ''' <summary>
     ''' Raised after placeholder serial numbers have been added to SerialNumbers, so the UI can fill
-    ''' in the empty Nummer values. SetArticleInternal, ReloadArticle and SetCount raise it.
+    ''' in the empty SerialNumber values. SetArticleInternal, ReloadArticle and SetCount raise it.
     ''' </summary>
     Public Custom Event SerialNumbersWanted As SerialNumbersWantedDelegate
         AddHandler(ByVal value As SerialNumbersWantedDelegate)
@@ -577,7 +577,7 @@ Public Class OrderLine
             ' needs serial numbers, empty placeholders are added up to the absolute count, so a
             ' credit line of -2 gets two, and the UI is asked to fill them.
             SerialNumbers.MarkItemsDeleted()
-            If CType(mArticle.SerialNumbers, SerialNumberSetupEnum) > SerialNumberSetupEnum.None Then
+            If mArticle.SerialNumbers > SerialNumberType.None Then
                 Do While (SerialNumbers.Count < Math.Abs(mCount))
                     SerialNumbers.AddNew()
                 Loop
@@ -1659,7 +1659,7 @@ Public Class OrderLine
             If SerialNumbers.Count > 0 Then
                 Dim numbers(SerialNumbers.Count - 1) As String
                 For i As Integer = 0 To SerialNumbers.Count - 1
-                    numbers(i) = SerialNumbers(i).Nummer
+                    numbers(i) = SerialNumbers(i).SerialNumber
                 Next
                 Return String.Join(", ", numbers)
             Else
@@ -1807,7 +1807,7 @@ Public Class OrderLine
 
         RefreshSubOrderLines()
 
-        If CType(mArticle.SerialNumbers, SerialNumberSetupEnum) > SerialNumberSetupEnum.None Then
+        If mArticle.SerialNumbers > SerialNumberType.None Then
             If SerialNumbers.Count <> Math.Abs(mCount) Then
                 Do While SerialNumbers.Count < Math.Abs(mCount)
                     SerialNumbers.AddNew()
@@ -2134,10 +2134,10 @@ Public Class OrderLine
             ' Surplus entries are removed blanks first, then from the end, and missing ones are
             ' added as placeholders. After a sign change, each number is assigned to itself so the
             ' serial number's setter runs again against the new direction.
-            If Order.OrderType <> OrderType.Webshop AndAlso CType(Article.SerialNumbers, SerialNumberSetupEnum) > SerialNumberSetupEnum.None Then
+            If Order.OrderType <> OrderType.Webshop AndAlso Article.SerialNumbers > SerialNumberType.None Then
                 If SerialNumbers.Count > Math.Abs(mCount) Then
                     For i As Integer = mSerialNumbers.Count - 1 To 0 Step -1
-                        If SerialNumbers(i).Nummer = String.Empty Then
+                        If SerialNumbers(i).SerialNumber = String.Empty Then
                             SerialNumbers.RemoveAt(i)
                         End If
                     Next
@@ -2150,7 +2150,7 @@ Public Class OrderLine
 
                 If signChanged Then
                     For Each sn As SerialNumber In SerialNumbers
-                        sn.Nummer = sn.Nummer
+                        sn.SerialNumber = sn.SerialNumber
                     Next
                 End If
 
@@ -2378,7 +2378,7 @@ Public Class OrderLine
     Private Function SetVatPercentageInternal() As Boolean
         If LineType < 2 Then
             If Not [Protected] Then
-                If Order.OrderType = OrderType.Offer OrElse (Order.OrderType = OrderType.Credit AndAlso Order.InvoiceNo = 0) Then
+                If Order.OrderType = OrderType.None OrElse (Order.OrderType = OrderType.Credit AndAlso Order.InvoiceNo = 0) Then
                     If UpdateVatInfo() Then
 
                         If Article.NetPrice = 0 Then
@@ -3248,7 +3248,7 @@ Public Class OrderLine
 
             OnIdChanged()
 
-            If Order.OrderType = OrderType.Offer OrElse (Order.OrderType = OrderType.Credit AndAlso Order.InvoiceNo = 0) Then
+            If Order.OrderType = OrderType.None OrElse (Order.OrderType = OrderType.Credit AndAlso Order.InvoiceNo = 0) Then
                 If Not [Protected] Then
                     SetVatPercentageInternal()
                 End If
@@ -3356,7 +3356,7 @@ Public Class OrderLine
 
                 ' A positive count books each serial number out to this sales line, and a zero or
                 ' negative count books it back in.
-                If CType(Article.SerialNumbers, SerialNumberSetupEnum) > SerialNumberSetupEnum.None Then
+                If Article.SerialNumbers > SerialNumberType.None Then
                     For Each sn As SerialNumber In SerialNumbers
                         If mCount > 0 Then
                             sn.OutId = mID

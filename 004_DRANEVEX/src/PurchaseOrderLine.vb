@@ -329,6 +329,7 @@ Implements IChild
             Return mArticle
         End Get
     End Property
+    Private mLineID As Integer
     Private mArticle As Article
     Private mArticleID As Integer
 
@@ -518,7 +519,7 @@ Implements IChild
             If Not mArticle Is Nothing Then
                 ' With the article loaded, the posting group computes VAT on the discounted goods
                 ' amount, and a quarter of the receive freight is added on top.
-                Return Article.PostingGroup.GetVatAmount((mRecieveCount * mRecievePrice * (100 - mDiscount)) / 100) + mRecieveFreight * 0.25
+                Return Article.PostingGroup.GetVatAmount((mRecieveCount * mRecievePrice * (100 - mDiscount)) / 100, True, False, VatBase.SalesAmount, 0) + mRecieveFreight * 0.25
             End If
             ' Without the article, VatTax * Percentage from Fill's join is used on the goods
             ' amount only. Example: goods 360 at 25 gives 90.

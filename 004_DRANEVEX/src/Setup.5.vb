@@ -381,7 +381,7 @@ Partial Public Class Setup
           ' Each character becomes its ANSI code as two lowercase hex digits. For example, a
           ' carriage return followed by a line feed yields "0d0a".
           For i As Integer = 0 To My.Settings.WeightReceiveTerminator.Length - 1
-            s &= Convert.ToString(Asc(My.Settings.WeightReceiveTerminator(i)), 16).PadLeft(2, CChar("0"))
+            s &= System.Convert.ToString(Asc(My.Settings.WeightReceiveTerminator(i)), 16).PadLeft(2, CChar("0"))
           Next
           Me.WeightReceiveTerminator = s
         Else
@@ -396,7 +396,7 @@ Partial Public Class Setup
         If String.IsNullOrEmpty(My.Settings.WeightSendSuffixHEX) Then
           Dim s As String = String.Empty
           For i As Integer = 0 To My.Settings.WeightSendSuffix.Length - 1
-            s &= Convert.ToString(Asc(My.Settings.WeightSendSuffix(i)), 16).PadLeft(2, CChar("0"))
+            s &= System.Convert.ToString(Asc(My.Settings.WeightSendSuffix(i)), 16).PadLeft(2, CChar("0"))
           Next
           Me.WeightSendSuffix = s
         Else

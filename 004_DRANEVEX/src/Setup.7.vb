@@ -117,7 +117,7 @@ Partial Public Class Setup
         ' The value comes from ISNullID on mStandardDepartment given the stored ID. It is bound to
         ' the column StandardDepartment through the placeholder @StandardDepartmentId; the column
         ' name and the parameter name differ.
-        command.Parameters.AddWithValue("StandardDepartmentID", mStandardDepartment.ISNullID(mStandardDepartmentID))
+        command.Parameters.AddWithValue("StandardDepartmentID", ObjectBase.ISNullID(mStandardDepartment, mStandardDepartmentID))
         command.Parameters.AddWithValue("AdminPassword", mAdminPassword)
         command.Parameters.AddWithValue("HiddenSelviFen", mHiddenSelviFen)
         command.Parameters.AddWithValue("DoNotMergeOrderLines", mDoNotMergeOrderLines)
@@ -194,7 +194,7 @@ Partial Public Class Setup
         command.Parameters.AddWithValue("RefundNoteLimit", mRefundNoteLimit)
         ' The label layout ID is produced by IsNullIDDB on mArticleLabelLayout, following the same
         ' pattern as the standard department above.
-        command.Parameters.AddWithValue("ArticleLabelLayoutId", mArticleLabelLayout.IsNullIDDB(mArticleLabelLayoutId))
+        command.Parameters.AddWithValue("ArticleLabelLayoutId", ObjectBase.IsNullIDDB(mArticleLabelLayout, mArticleLabelLayoutId))
         command.Parameters.AddWithValue("InitInvoiceDate", InitInvoiceDate)
         command.Parameters.AddWithValue("NewSaveGetButton", mNewSaveGetButton)
         command.Parameters.AddWithValue("ReducedVatName", ReducedVatName)
@@ -588,7 +588,7 @@ Partial Public Class Setup
         My.Settings.ShowA4Button = mShowA4Button
         ' The local department ID comes from ISNullID on mDepartment, in the same way as the
         ' shared standard department, but it is kept on this workstation only.
-        My.Settings.DepartmentID = mDepartment.ISNullID(mDepartmentID)
+        My.Settings.DepartmentID = ObjectBase.ISNullID(mDepartment, mDepartmentID)
         My.Settings.AutoOpenForm = mAutoOpenForm
         My.Settings.OrderImportFileName = mOrderImportFileName
         My.Settings.DisplayHandshake = mDisplayHandshake
@@ -646,8 +646,8 @@ Partial Public Class Setup
         ' Both SMS passwords pass through Encrypt before storing, each with its own fixed second
         ' argument. Whatever reads them back has to use the matching argument for the matching
         ' setting.
-        My.Settings.SMSPassword = Encrypt(mSMSPassword, "8Hy4G")
-        My.Settings.SMSPasswordSelviFenReport = Encrypt(mSMSPasswordSelviFenReport, "6jFHy")
+        My.Settings.SMSPassword = PELLANOR.Encrypting.Encrypt(mSMSPassword, "8Hy4G")
+        My.Settings.SMSPasswordSelviFenReport = PELLANOR.Encrypting.Encrypt(mSMSPasswordSelviFenReport, "6jFHy")
         My.Settings.SMSNumbersSelviFenReport = mSMSNumbersSelviFenReport
 
         ' Cash machine type and connection string are stored per workstation, separate from the

@@ -874,7 +874,7 @@ Public Class SetupPrinting
             DataReader.Read()
 
             If DataReader.IsDBNull(0) Then
-                mSharedTelreToring = TelreTorEnum.DoNotPrint
+                mSharedTelreToring = 0
             Else
                 mSharedTelreToring = DataReader.GetInt32(0)
             End If
@@ -1108,9 +1108,9 @@ Public Class SetupPrinting
             Else
                 PickingListFullBongOnChange = DataReader.GetBoolean(61)
             End If
-            ' NULL TelreToring means DoNotPrint, the same fallback RefreshStatic uses.
+            ' NULL TelreToring means no flag (0), the same fallback RefreshStatic uses.
             If DataReader.IsDBNull(62) Then
-                TelreToring = TelreTorEnum.DoNotPrint
+                TelreToring = 0
             Else
                 TelreToring = DataReader.GetInt32(62)
             End If
