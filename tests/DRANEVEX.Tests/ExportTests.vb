@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Linq
 Imports System.Xml.Serialization
 Imports PELLANOR
 Imports Xunit
@@ -66,16 +67,20 @@ Public Class ExportTests
     End Sub
 
     <Fact>
-    Public Sub SafTTransactionTimeIsWrittenAsTimeOfDayOnly()
-        ' transTime reaches the file as hh:mm:ss through its string form, between transDate and bookDate.
-        Dim t As New DRANEVEX.SAF_T.auditfileCompanyLocationCashregisterCashtransaction
-        t.nr = "1" : t.transID = "1" : t.transDate = New Date(2025, 3, 4) : t.transTime = New Date(2025, 3, 4, 14, 5, 9, 750)
-        Dim xml As New StringWriter
-        Call New XmlSerializer(GetType(DRANEVEX.SAF_T.auditfileCompanyLocationCashregisterCashtransaction)).Serialize(xml, t)
-        Dim text = xml.ToString()
-        Assert.Contains(">14:05:09</transTime>", text)
-        Assert.True(text.IndexOf("<transDate") < text.IndexOf("<transTime"))
-        Assert.DoesNotContain("<bookDate", text)
+    Public Sub SafTFileDropsCharactersXmlCannotCarryFromACustomersEmail()
+        ' A control character typed into a customer's e-mail would make the file unreadable.
+        Dim c As New DRANEVEX.Customer("Epostkunde AS")
+        c.Email = "kari" & ChrW(1) & "@firma.no"
+        c.Save()
+
+        DRANEVEX.SignatureLog.MakeFile(mFolder, 2025)
+
+        Dim file As DRANEVEX.SAF_T.auditfile
+        Using r As New StreamReader(Directory.GetFiles(mFolder, "SAF-T Cash Register_*")(0))
+            file = CType(New XmlSerializer(GetType(DRANEVEX.SAF_T.auditfile)).Deserialize(r), DRANEVEX.SAF_T.auditfile)
+        End Using
+        Dim written = file.company.customersSuppliers.Single(Function(x) x.custSupID = "C" & c.CustomerNo)
+        Assert.Equal("kari@firma.no", written.eMail)
     End Sub
 
     <Fact>

@@ -6,7 +6,8 @@ Imports Xunit
 ''' <summary>
 ''' The accounting integrations against their stand-ins in stubs/IntegrationServer, which this class
 ''' starts on 127.0.0.1:8731 (the address the web service settings point at). A journal goes
-''' through ElectronicVouchers.VouchersToDisk as the journal run sends it; the database is the SQL
+''' through ElectronicVouchers.VouchersToDisk as the journal run sends it, to 24SevenOffice and (through
+''' the e-conomic SDK stand-in, stubs/Economic) to e-conomic's books; the database is the SQL
 ''' Server stand-in (bash stubs/TdsServer/start.sh; TDS_SERVER, TDS_DATABASE, TDS_USER, TDS_PASSWORD).
 ''' </summary>
 Public Class IntegrationTests
@@ -56,7 +57,7 @@ Public Class IntegrationTests
     <Fact>
     Public Sub CashJournalIsSavedIn24SevenOffice()
         Dim receipt As String = SendTo24SevenOffice(CashSale(Environment.TickCount, 250D), 7, "hemmelig")
-        Dim text As String = File.ReadAllText(receipt, Text.Encoding.GetEncoding(1252))
+        Dim text As String = File.ReadAllText(receipt, System.Text.Encoding.GetEncoding(1252))
         Assert.Contains("lagret i 24SevenOffice", text)
         Assert.Contains("debit 250.00", text)
     End Sub
@@ -73,6 +74,42 @@ Public Class IntegrationTests
     Public Sub MissingPasswordIsRefusedAtLogin()
         Dim ex = Assert.ThrowsAny(Of WarningException)(Sub() SendTo24SevenOffice(CashSale(Environment.TickCount + 2, 10D), 9, String.Empty))
         Assert.Contains("Feil brukernavn eller passord", ex.Message)
+    End Sub
+
+    Private Shared Function SendToEconomic(vouchers As List(Of DRANEVEX.Voucher), agreementNo As Integer) As String
+        Dim fileName As String = Path.Combine(Path.GetTempPath(), "economic_" & Guid.NewGuid().ToString("N") & ".txt")
+        Return DRANEVEX.ElectronicVouchers.VouchersToDisk(fileName, vouchers, DRANEVEX.AccountingJournalTypeEnum.economic, 3, "kasse1", "hemmelig", agreementNo.ToString(), Nothing, Nothing)(0)
+    End Function
+
+    Private Shared Function PostedAmount(books As IntegrationServer.Economic.AgreementBooks, account As String) As Decimal
+        Dim entry = books.Entries.Single(Function(e) e.Attribute("account").Value = account)
+        Return Decimal.Parse(entry.Attribute("amount").Value, Globalization.CultureInfo.InvariantCulture)
+    End Function
+
+    <Fact>
+    Public Sub CashJournalIsPostedToTheEconomicCashBook()
+        Dim books = IntegrationServer.Economic.Books("4711")
+        books.Add("cashbook", "1", "GaldeRel")
+        books.Add("account", "1920", "Bank")
+        books.Add("account", "3000", "Salg")
+
+        Dim receipt As String = SendToEconomic(CashSale(Environment.TickCount, 120D), 4711)
+
+        Assert.Contains("Data sendt til e-conomic", File.ReadAllText(receipt, System.Text.Encoding.GetEncoding(1252)))
+        Assert.Equal(2, books.Entries.Count)
+        Assert.Equal(120D, PostedAmount(books, "1920"))
+        Assert.Equal(-120D, PostedAmount(books, "3000"))
+    End Sub
+
+    <Fact>
+    Public Sub EconomicWithoutTheCashBookIsRefusedAndNothingPosted()
+        Dim books = IntegrationServer.Economic.Books("4712")
+        books.Add("account", "1920", "Bank")
+        books.Add("account", "3000", "Salg")
+
+        Dim ex = Assert.ThrowsAny(Of WarningException)(Sub() SendToEconomic(CashSale(Environment.TickCount, 50D), 4712))
+        Assert.Contains("Fant ikke kassekladden", ex.Message)
+        Assert.Empty(books.Entries)
     End Sub
 
 End Class
