@@ -24,7 +24,7 @@ namespace Economic.Api.Exceptions
 
 namespace Economic.Api
 {
-    public enum VatZone { Domestic, EU, Abroad, HomeCountry = Domestic }
+    public enum VatZone { Domestic, EU, Abroad }
     public enum CashBookEntryType { FinanceVoucher, DebtorPayment, CreditorInvoice, CreditorPayment, Customer, Cash, Supplier }
 
     public interface IEntity { string Number { get; } string Name { get; } }
