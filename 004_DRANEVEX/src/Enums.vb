@@ -760,6 +760,7 @@ Public Enum EHFDeliveryMethodEnum
     FTP
     SFTP
     SCP
+    ALTALIO
 End Enum
 
 <System.ComponentModel.TypeConverterAttribute(GetType(DRANEVEX.LocalizedEnumConverter))>

@@ -103,6 +103,13 @@ Public Class Log
         Public ReadOnly Property XmlData As String
     End Class
 
+    ''' <summary>
+    ''' An entry without an amount or DTG id.
+    ''' </summary>
+    Public Shared Function WriteLog(logType As LogTypeEnum, machineName As String, userName As String, RefId As Integer, EmployeeId As Integer, EmployeeName As String, CustomerId As Integer, CustomerNo As Integer, Info As String) As LogItem
+        Return WriteLog(logType, machineName, userName, RefId, EmployeeId, EmployeeName, CustomerId, CustomerNo, Info, 0D, 0)
+    End Function
+
     Public Shared Function WriteLog(logType As LogTypeEnum, machineName As String, userName As String, RefId As Integer, EmployeeId As Integer, EmployeeName As String, CustomerId As Integer, CustomerNo As Integer, Info As String, Amount As Decimal, DtgId As Integer, Optional PrintLog As Boolean = True, Optional XmlData As String = Nothing) As LogItem
         Using cn As New SqlConnection(Database.CurrentDatabase)
             Using cmd As SqlCommand = cn.CreateCommand

@@ -414,6 +414,7 @@ Public Class Order
     ''' </summary>
     Private mDoNotMergeLines As Boolean
     Private mDoNotCheckComboDiscounts As Boolean
+    Private mDoNotCheckPickedLines As Boolean
 
 #Region "Kid-felt"
     Private mKidCode As String
@@ -925,6 +926,13 @@ Public Class Order
     End Sub
 
     ''' <summary>
+    ''' Lines deleted while this is set (moved to another order) are not kept in DeletedPickedLines.
+    ''' </summary>
+    Public Sub SetDoNotCheckPickedLines(ByVal value As Boolean)
+        mDoNotCheckPickedLines = value
+    End Sub
+
+    ''' <summary>
     ''' Empty input is ignored; later entries are joined with a blank line. Example: "A" then "B"
     ''' gives "A", CRLF, CRLF, "B".
     ''' </summary>
@@ -1309,7 +1317,7 @@ Public Class Order
     ''' </summary>
     Protected Sub OrderLineDeleted(ByVal sender As Object, ByVal e As ItemDeletedEventArgs)
         Dim ol As OrderLine = sender
-        If Not e.DoNotLog Then
+        If Not e.DoNotLog AndAlso Not mDoNotCheckPickedLines Then
             If ol.PickingListCount <> 0 Then
                 Me.DeletedPickedLines.Add(ol.Clone())
             End If
