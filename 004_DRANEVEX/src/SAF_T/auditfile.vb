@@ -180,6 +180,7 @@ Namespace SAF_T
     Public Class auditfileCompanyLocationCashregisterCashtransactionDiscount
         Public dscTp As String
         Public dscAmnt As Decimal
+        Public empID As String
         Public dscRefID As String
     End Class
 
@@ -187,6 +188,7 @@ Namespace SAF_T
     Public Class auditfileCompanyLocationCashregisterCashtransactionRaise
         Public raiseType As String
         Public raiseAmnt As Decimal
+        Public empID As String
         Public raiseRefID As String
     End Class
 
@@ -201,6 +203,7 @@ Namespace SAF_T
     Public Class auditfileCompanyLocationCashregisterCashtransactionCtLineDiscount
         Public dscTp As String
         Public dscAmnt As Decimal
+        Public empID As String
         Public dscRefID As String
     End Class
 
@@ -208,12 +211,14 @@ Namespace SAF_T
     Public Class auditfileCompanyLocationCashregisterCashtransactionCtLineRaise
         Public raiseType As String
         Public raiseAmnt As Decimal
+        Public empID As String
         Public raiseRefID As String
     End Class
 
     <System.SerializableAttribute(), System.Xml.Serialization.XmlTypeAttribute(AnonymousType:=True, [Namespace]:="urn:StandardAuditFile-Taxation-CashRegister:NO")>
     Public Class auditfileCompanyLocationCashregisterCashtransactionRounding
         Public roundingAmnt As Decimal
+        <XmlIgnore()> Public roundingAmntSpecified As Boolean
         Public roundingAccID As String
     End Class
 
