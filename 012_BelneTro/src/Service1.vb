@@ -40,7 +40,7 @@ Public Class Service1
 
         EventLog.WriteEntry("Current config: Server:" & My.Settings.Server & " Database:" & My.Settings.Database & " SelvifenGroupId: " & My.Settings.SelvifenGroupId)
         If Not String.IsNullOrEmpty(My.Settings.Server) Then
-            PELLANOR.Database.CurrentDatabase = "Server=" & My.Settings.Server & ";Database=" & My.Settings.Database & ";User=ALTALIOHandHeld;Password=<password>;Connection Timeout=5"
+            PELLANOR.Database.CurrentDatabase = "Server=" & My.Settings.Server & ";Database=" & My.Settings.Database & ";User=" & My.Settings.DbUser & ";Password=" & My.Settings.DbPassword & ";Connection Timeout=5"
             Try
                 Dim currentSetup = New Setup()
             Catch ex As Exception

@@ -534,7 +534,7 @@ Public Class WaiterService
                 If ar.UseSizeColor = True Then
                     Continue For
                 End If
-                If ar.Status = ArticleStatusEnum.Discontinued Then
+                If ar.Status = ArticleStatusEnum.Expired Then
                     Continue For
                 End If
                 If ar.Status <> ArticleStatusEnum.Active AndAlso Not d.ContainsKey(ar.ArticleNo) Then
@@ -700,7 +700,7 @@ Public Class WaiterService
                 Try
                     Dim setup As New Setup
                     ws.DepartmentId = setup.Department.ID
-                    ws.Receipt = Not setup.DoNotPrintCashReceipt
+                    ws.Receipt = Not New SetupPrinting().DoNotPrintReceipt
                     ws.CashPrinter = setup.CashPrinter
                     ws.Printer = setup.Printer
                     ws.LabelPrinter = setup.LabelPrinter
@@ -750,7 +750,7 @@ Public Class WaiterService
             My.Settings.Database = setup.Database
             My.Settings.SelvifenGroupId = setup.SelviFenGroupId
             My.Settings.Save()
-            Database.CurrentDatabase = "Server=" & My.Settings.Server & ";Database=" & My.Settings.Database & ";User=ALTALIOHandHeld;Password=YOUR_DB_PASSWORD;Connection Timeout=5"
+            Database.CurrentDatabase = "Server=" & My.Settings.Server & ";Database=" & My.Settings.Database & ";User=" & My.Settings.DbUser & ";Password=" & My.Settings.DbPassword & ";Connection Timeout=5"
             EventLog.WriteEntry("ALTALIO Service", "Config changed: Server:" & My.Settings.Server & " Database:" & My.Settings.Database & " SelvifenGroupId: " & My.Settings.SelvifenGroupId)
             If ConnectionStringOK(netStream, key, FrameId, 111) = False Then
                 Exit Sub
@@ -758,7 +758,9 @@ Public Class WaiterService
             Try
                 Dim setupBO = New Setup()
                 setupBO.Department.ID = setup.DepartmentId
-                setupBO.DoNotPrintCashReceipt = Not setup.Receipt
+                Dim setupPrinting As New SetupPrinting
+                setupPrinting.DoNotPrintReceipt = Not setup.Receipt
+                setupPrinting.Save()
                 setupBO.CashPrinter = setup.CashPrinter
                 setupBO.Printer = setup.Printer
                 setupBO.LabelPrinter = setup.LabelPrinter
@@ -950,11 +952,11 @@ Public Class WaiterService
                 order.Reference = pckorder.Reference
 
                 If order.Customer.Department.ID > 0 Then
-                    order.Department = order.Customer.Department
+                    order.Department.ID = order.Customer.Department.ID
                 ElseIf order.Employee.Department.ID > 0 Then
-                    order.Department = order.Employee.Department
+                    order.Department.ID = order.Employee.Department.ID
                 ElseIf setup.Department.ID > 0 Then
-                    order.Department = setup.Department
+                    order.Department.ID = setup.Department.ID
                 End If
                 newOrder = False
             End If
@@ -1116,11 +1118,11 @@ Public Class WaiterService
                 order.Customer.CustomerNo = Setup.CashCustomer
                 order.Employee.ID = pckorder.EmployeeId
                 If order.Customer.Department.ID > 0 Then
-                    order.Department = order.Customer.Department
+                    order.Department.ID = order.Customer.Department.ID
                 ElseIf order.Employee.Department.ID > 0 Then
-                    order.Department = order.Employee.Department
+                    order.Department.ID = order.Employee.Department.ID
                 ElseIf Setup.Department.ID > 0 Then
-                    order.Department = Setup.Department
+                    order.Department.ID = Setup.Department.ID
                 End If
                 order.Reference = pckorder.Reference
                 If Not String.IsNullOrEmpty(pckorder.Info) Then
@@ -1696,7 +1698,7 @@ Public Class WaiterService
                         End If
 
                         If Setup.SharedWaiters > mKeys.Count Then
-                            Dim loginResult = New LoginResult(employee.ID, True, Not setup.DoNotPrintCashReceipt)
+                            Dim loginResult = New LoginResult(employee.ID, True, Not New SetupPrinting().DoNotPrintReceipt)
                             Dim User_serializer2 As New XmlSerializer(GetType(LoginResult))
                             Dim login_stream As New System.IO.MemoryStream
                             User_serializer2.Serialize(login_stream, loginResult, namesp_asUser)

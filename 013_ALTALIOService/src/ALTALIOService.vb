@@ -62,7 +62,7 @@ Public Class ALTALIOService
             ' The connection string is replaced only when the Server setting is non-empty;
             ' otherwise CurrentDatabase keeps whatever value it already had. Opening a connection
             ' waits at most 5 seconds.
-            PELLANOR.Database.CurrentDatabase = "Server=" + My.Settings.Server + ";Database=" + My.Settings.Database + ";User=ALTALIOHandHeld;Password=<PASSWORD>;Connection Timeout=5"
+            PELLANOR.Database.CurrentDatabase = "Server=" + My.Settings.Server + ";Database=" + My.Settings.Database + ";User=" + My.Settings.DbUser + ";Password=" + My.Settings.DbPassword + ";Connection Timeout=5"
         End If
         ' This is logged whether or not Server was set, and the password is left out of the entry.
         EventLog.WriteEntry("Current config: Server:" & My.Settings.Server & " Database:" & My.Settings.Database & " SelvifenGroupId: " & My.Settings.SelvifenGroupId)

@@ -433,7 +433,7 @@ Public Class Altalio
                 Try
                     Dim setup As New Bo.Setup
                     config.DepartmentId = setup.Department.ID
-                    config.Receipt = Not setup.DoNotPrintCashReceipt
+                    config.Receipt = Not New Bo.SetupPrinting().DoNotPrintReceipt
                     config.CashPrinter = setup.CashPrinter
                     config.Printer = setup.Printer
                     config.LabelPrinter = setup.LabelPrinter
@@ -482,8 +482,8 @@ Public Class Altalio
             Dim connectionBuilder As New SqlClient.SqlConnectionStringBuilder()
             connectionBuilder.DataSource = My.Settings.Server
             connectionBuilder.InitialCatalog = My.Settings.Database
-            connectionBuilder.UserID = "ALTALIOHandHeld"
-            connectionBuilder.Password = "PASSWORD_PLACEHOLDER"
+            connectionBuilder.UserID = My.Settings.DbUser
+            connectionBuilder.Password = My.Settings.DbPassword
             connectionBuilder.ConnectTimeout = 5
             Database.CurrentDatabase = connectionBuilder.ConnectionString
             EventLog.WriteEntry("ALTALIO Service", "Config changed: Server:" & My.Settings.Server & " Database:" & My.Settings.Database & " SelvifenGroupId: " & My.Settings.SelvifenGroupId)
@@ -491,7 +491,9 @@ Public Class Altalio
             Try
                 Dim setup As New Bo.Setup
                 setup.Department.ID = config.DepartmentId
-                setup.DoNotPrintCashReceipt = Not config.Receipt
+                Dim setupPrinting As New Bo.SetupPrinting
+                setupPrinting.DoNotPrintReceipt = Not config.Receipt
+                setupPrinting.Save()
                 setup.CashPrinter = config.CashPrinter
                 setup.Printer = config.Printer
                 setup.LabelPrinter = config.LabelPrinter
@@ -1337,7 +1339,7 @@ Public Class Altalio
                             Exit Sub
                         End If
                         If Bo.Setup.SharedWaiters > mKeys.Count Then
-                            Dim result As New LoginResult(employee.ID, True, Not setup.DoNotPrintCashReceipt)
+                            Dim result As New LoginResult(employee.ID, True, Not New Bo.SetupPrinting().DoNotPrintReceipt)
                             Dim xmlRS As New XmlSerializer(GetType(LoginResult))
                             Dim stream As New MemoryStream
                             xmlRS.Serialize(stream, result, xmlNS)

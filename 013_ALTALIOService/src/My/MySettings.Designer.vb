@@ -101,6 +101,30 @@ Namespace My
             End Set
         End Property
         
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("ALTALIOHandHeld")>  _
+        Public Property DbUser() As String
+            Get
+                Return CType(Me("DbUser"),String)
+            End Get
+            Set
+                Me("DbUser") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property DbPassword() As String
+            Get
+                Return CType(Me("DbPassword"),String)
+            End Get
+            Set
+                Me("DbPassword") = value
+            End Set
+        End Property
+        
         Private Sub MySettings_SettingsLoaded(ByVal sender As Object, ByVal e As Global.System.Configuration.SettingsLoadedEventArgs) Handles Me.SettingsLoaded
             If CBool(My.Settings.MustUpgrade) Then
                 My.Settings.Upgrade()
