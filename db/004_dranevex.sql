@@ -308,6 +308,19 @@ CREATE TABLE [Colors] (
     [Name] nvarchar(255) NULL,
     [Code] nvarchar(255) NULL
 );
+CREATE TABLE [ComboDiscountArticles] (
+    [ComboDiscountID] int NULL,
+    [ArticleID] int NULL
+);
+CREATE TABLE [ComboDiscounts] (
+    [ComboDiscountID] int IDENTITY(1,1) PRIMARY KEY,
+    [Name] nvarchar(255) NULL,
+    [ArticleID] int NULL,
+    [Count] decimal(18,4) NULL DEFAULT 0,
+    [DiscountLimit] decimal(18,4) NULL DEFAULT 0,
+    [DiscountType] int NULL DEFAULT 0,
+    [Amount] decimal(18,4) NULL DEFAULT 0
+);
 CREATE TABLE [Commissions] (
     [CommissionID] int IDENTITY(1,1) PRIMARY KEY,
     [EmployeeID] int NULL,
@@ -587,13 +600,17 @@ CREATE TABLE [IntegratedUnits] (
     [VensafePort] int NULL DEFAULT 0
 );
 CREATE TABLE [InvoicePayments] (
-    [InvoiceId] int IDENTITY(1,1) PRIMARY KEY,
-    [Amount] decimal(18,4) NULL DEFAULT 0
+    [InvoicePaymentID] int IDENTITY(1,1) PRIMARY KEY,
+    [InvoiceId] int NULL,
+    [Amount] decimal(18,4) NULL DEFAULT 0,
+    [DateTime] datetime NULL,
+    [PaymentType] int NULL DEFAULT 0,
+    [Reference] nvarchar(255) NULL
 );
-CREATE TABLE [invoices] (
+CREATE TABLE [Invoices] (
     [invoiceid] int IDENTITY(1,1) PRIMARY KEY,
     [InvoiceNo] int NULL DEFAULT 0,
-    [state] nvarchar(255) NULL,
+    [state] int NULL DEFAULT 0,
     [CustomerID] int NULL
 );
 CREATE TABLE [ITUCards] (
@@ -734,6 +751,12 @@ CREATE TABLE [NutritionFacts] (
     [Diet] int NULL DEFAULT 0,
     [Spiciness] int NULL DEFAULT 0
 );
+CREATE TABLE [ObjectVerifications] (
+    [ObjectID] int NOT NULL,
+    [ObjectType] int NOT NULL,
+    [RowVersion] varbinary(8) NULL,
+    PRIMARY KEY (ObjectType, ObjectID)
+);
 CREATE TABLE [OpeningHours] (
     [OpeningHourId] int IDENTITY(1,1) PRIMARY KEY,
     [Weekday] int NULL DEFAULT 0,
@@ -860,12 +883,12 @@ CREATE TABLE [OrderNotificationPrograms] (
     [LogRetentionDays] int NULL DEFAULT 0
 );
 CREATE TABLE [OrderNotificationQueue] (
-    [OrderId] int NULL,
+    [OrderNotificationQueueId] int IDENTITY(1,1) PRIMARY KEY,
     [returnmessage] nvarchar(max) NULL,
     [retrytime] datetime NULL,
     [OkTime] datetime NULL,
-    [ProgramId] int NULL,
-    [OrderNotificationQueueId] int NULL
+    [OrderId] int NULL,
+    [ProgramId] int NULL
 );
 CREATE TABLE [Orders] (
     [orderid] int IDENTITY(1,1) PRIMARY KEY,
