@@ -97,6 +97,23 @@ Public MustInherit Class ObjectBase
    ''' <remarks>Selfcreated and set IsValid to false if multiple rows, or the filter returned nothing</remarks>
    Protected MustOverride Function FetchMe(ByRef SqlReader As SqlDataReader, filter As String, closeReader As Boolean) As Boolean 'Henter objektet som matcher criteriet
 
+   ''' <summary>
+   ''' The shorter forms the classes call: without a reader (the object reads its own row), with a
+   ''' reader and closing it after the row, or by ID through the key column mSqlId.
+   ''' </summary>
+   Protected Function FetchMe(filter As String, Optional closeReader As Boolean = True) As Boolean
+      Return FetchMe(Nothing, filter, closeReader)
+   End Function
+
+   Protected Function FetchMe(ByRef SqlReader As SqlDataReader, filter As String) As Boolean
+      Return FetchMe(SqlReader, filter, True)
+   End Function
+
+   Protected Function FetchMe(ID As Integer) As Boolean
+      If mSqlId Is Nothing Then InitMe()
+      Return FetchMe(Nothing, mSqlId & "=" & ID, True)
+   End Function
+
    Protected Sub New()
       Me.mSqlConnection = New SqlConnection(Database.CurrentDatabase)
    End Sub

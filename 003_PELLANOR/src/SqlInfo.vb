@@ -5,10 +5,10 @@ Imports System.Data.SqlClient
 ''' </summary>
 Public Class SqlInfo
     Public Property ServerVersion As String
-    Public Property ServerGuid As String
+    Public Property ServerGuid As Guid
     Public Property ServerName As String
     Public Property DbName As String
-    Public Property DbGuid As String
+    Public Property DbGuid As Guid
 End Class
 
 Partial Public Class Database
@@ -21,10 +21,11 @@ Partial Public Class Database
             Using con As New SqlConnection(CurrentDatabase)
                 con.Open()
                 Dim cmd As SqlCommand = con.CreateCommand
-                cmd.CommandText = "SELECT CONVERT(nvarchar(50), SERVERPROPERTY('MachineName'))"
-                info.ServerGuid = Convert.ToString(cmd.ExecuteScalar)
-                cmd.CommandText = "SELECT CONVERT(nvarchar(50), DB_NAME())"
-                info.DbGuid = Convert.ToString(cmd.ExecuteScalar)
+                ' The service broker GUIDs of master (the server) and of the current database.
+                cmd.CommandText = "select service_broker_guid from sys.databases where name='master'"
+                Guid.TryParse(Convert.ToString(cmd.ExecuteScalar), info.ServerGuid)
+                cmd.CommandText = "select service_broker_guid from sys.databases where name=db_name()"
+                Guid.TryParse(Convert.ToString(cmd.ExecuteScalar), info.DbGuid)
             End Using
         Catch ex As SqlException
         End Try

@@ -72,7 +72,7 @@ Public Class ArticleAnalysis
 						If locationIds.Contains(0) Then
 							' The IN list is built from Integer values and inlined as text instead
 							' of being bound as parameters.
-							Dim where As String = Join((From l In locationIds Where l > 0 Select l.ToString).ToArray, ",")
+							Dim where As String = Join((From l In locationIds Where l > 0 Select CStr(l)).ToArray, ",")
 							sqlCmd.CommandText = "select articles.articleid, articleNo, name, firstIn, lastOut, avgStock, avgDays, purchase-sales, sales from articles inner join " & _
 																			"(select articleid, sum((Purchase-Sales)*datediff(d,datetime,@dateTime))/datediff(d,min(purchasedate),@dateTime) as avgStock, min(purchasedate) as firstIn, max(salesDate) as lastOut, sum(purchase) as purchase, sum(sales) as sales, sum((purchase-sales)*datediff(d,datetime,@dateTime))/nullif(sum(sales),0) as avgDays from " & _
 																			"(select articleid, purchasedate as datetime, count as purchase, 0 as sales, purchasedate, null as salesDate from purchaseorderlines where (locationid is null or locationid in (" & where & ")) and linetype=2 and purchasedate<@datetime union all select articleid, invoicedate, 0, count, null, invoicedate from orderlines inner join orders on orderlines.orderid=orders.orderid where (orderlines.locationid is null or orderlines.locationid in (" & where & ")) and invoicedate<@datetime and (orders.ordertype=1 or orders.ordertype=3 or (orders.ordertype=2 and invoiceno>0)) and (LineType=0 or LineType=3)) as a group by articleid) as a on articles.articleid=a.articleid " & _
@@ -80,7 +80,7 @@ Public Class ArticleAnalysis
 						Else
 							' Without 0, every id goes into the IN list unchanged, so lines with
 							' no location are excluded.
-							Dim where As String = Join((From l In locationIds Select l.ToString).ToArray, ",")
+							Dim where As String = Join((From l In locationIds Select CStr(l)).ToArray, ",")
 							sqlCmd.CommandText = "select articles.articleid, articleNo, name, firstIn, lastOut, avgStock, avgDays, purchase-sales, sales from articles inner join " & _
 																			"(select articleid, sum((Purchase-Sales)*datediff(d,datetime,@dateTime))/datediff(d,min(purchasedate),@dateTime) as avgStock, min(purchasedate) as firstIn, max(salesDate) as lastOut, sum(purchase) as purchase, sum(sales) as sales, sum((purchase-sales)*datediff(d,datetime,@dateTime))/nullif(sum(sales),0) as avgDays from " & _
 																			"(select articleid, purchasedate as datetime, count as purchase, 0 as sales, purchasedate, null as salesDate from purchaseorderlines where locationid in (" & where & ") and linetype=2 and purchasedate<@datetime union all select articleid, invoicedate, 0, count, null, invoicedate from orderlines inner join orders on orderlines.orderid=orders.orderid where orderlines.locationid in (" & where & ") and invoicedate<@datetime and (orders.ordertype=1 or orders.ordertype=3 or (orders.ordertype=2 and invoiceno>0)) and (LineType=0 or LineType=3)) as a group by articleid) as a on articles.articleid=a.articleid " & _

@@ -247,7 +247,7 @@ Public Class ElectronicReminders
             End If
             ' For e-mail delivery, a PDF list of the invoices is attached first, followed by each
             ' generated data file.
-            Dim Attachments As New List(Of no.galderel.webservices.EmailAttachment)
+            Dim Attachments As New List(Of PELLANOR.no.galderel.webservices.EmailAttachment)
             Try
                 Dim PdfStream As New IO.MemoryStream
                 ' FactoringGetPDF prints the list to preview images. It returns Nothing when no

@@ -553,6 +553,7 @@ Public Enum InvoiceLanguage
     Norwegian
     Swedish
     EnglishIsoDate
+    Chinese
 End Enum
 
 <System.ComponentModel.TypeConverterAttribute(GetType(DRANEVEX.LocalizedEnumConverter))>
@@ -616,6 +617,7 @@ Public Enum PaymentTypeEnum
     ALTALIOCreditNote = -11
     Booking = -12
     mCash = -13
+    CustomPaymentMethod = -14
 End Enum
 
 <System.ComponentModel.TypeConverterAttribute(GetType(DRANEVEX.LocalizedEnumConverter))>

@@ -6,7 +6,7 @@ Public Class ExtraAmount
     Public Sub New(ByVal selvifenGroups As Dictionary(Of Integer, Decimal), ByVal employees As Dictionary(Of Integer, Decimal))
         ' or we can implement a private class (inside the ExtraAmount-Class) which implement IDictionary<int,decimal>
         For Each tb As KeyValuePair(Of Integer, Decimal) In selvifenGroups
-            SelviFenGroups.Add(New ExtraAmountDtg(tb.Key, tb.Value))
+            Me.SelviFenGroups.Add(New ExtraAmountDtg(tb.Key, tb.Value))
             ' Only group shares feed Amount, e.g. groups of 10 and 15 give 25; later edits to the
             ' lists leave it unchanged.
             _Amount = Amount + tb.Value

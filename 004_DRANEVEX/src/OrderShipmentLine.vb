@@ -167,7 +167,7 @@ Public Class OrderShipmentLine
                     ' The loop walks backwards so each RemoveAt does not shift the indices still
                     ' to be visited.
                     For n = mSerialNumbers.Count - 1 To 0 Step -1
-                        If SerialNumbers(n).nh = String.Empty Then
+                        If SerialNumbers(n).SerialNumber = String.Empty Then
                             SerialNumbers.RemoveAt(n)
                         End If
                     Next

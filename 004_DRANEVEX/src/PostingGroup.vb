@@ -239,8 +239,8 @@ Public Class PostingGroup
             If mPostingGroupLines Is Nothing Then
                 mPostingGroupLines = New PELLANOR.SmartList(Of PostingGroupLine)(Me)
 
-                AddHandler mPostingGroupLines.IsChangedChanged, New PELLANOR.SmartList(Of PostingGroupLine).IsChangedChangedEventHandler(AddressOf PostingGroupLinesIsChanged)
-                AddHandler mPostingGroupLines.IsValidChanged, New PELLANOR.SmartList(Of PostingGroupLine).IsValidChangedEventHandler(AddressOf PostingGroupLinesIsValid)
+                AddHandler mPostingGroupLines.IsChangedChanged, AddressOf PostingGroupLinesIsChanged
+                AddHandler mPostingGroupLines.IsValidChanged, AddressOf PostingGroupLinesIsValid
             End If
 
             Return mPostingGroupLines

@@ -202,7 +202,7 @@ Public Class StockChangeLine
       If SerialNumbers.Count > 0 Then
         Dim l(SerialNumbers.Count - 1) As String
         For i As Integer = 0 To SerialNumbers.Count - 1
-          l(i) = SerialNumbers(i).Serial
+          l(i) = SerialNumbers(i).SerialNumber
         Next
         Return String.Join(", ", l)
       End If

@@ -649,7 +649,7 @@ Public Class StockTransferOrderLine
                 ' incoming row. It carries the same SerialNr and is committed on its own.
                 For Each SerialNumber As SerialNumber In Me.SerialNumbers
                     Dim NewSerialNumber As New SerialNumber(Me)
-                    NewSerialNumber.SerialNr = SerialNumber.SerialNr
+                    NewSerialNumber.SerialNumber = SerialNumber.SerialNumber
                     NewSerialNumber.InType = SerialNumberInType.StockTransfer
                     NewSerialNumber.InID = NewID
                     NewSerialNumber.AcceptChanges()
