@@ -6,6 +6,10 @@ Partial Public Class Convert
         Return System.Convert.ToInt32(value)
     End Function
 
+    Public Shared Function ToInt32(ByVal value As String, ByVal fromBase As Integer) As Integer
+        Return System.Convert.ToInt32(value, fromBase)
+    End Function
+
     Public Shared Function ToInt64(ByVal value As Object) As Long
         Return System.Convert.ToInt64(value)
     End Function

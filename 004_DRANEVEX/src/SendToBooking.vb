@@ -1109,7 +1109,7 @@ Public Class SendToBooking
             If order.OrderLines.Count > 0 AndAlso order.IsValid Then
                 Dim hasGiftCardPayment As Boolean = False
                 For Each payment As CashPayment In order.CashPayments
-                    If payment.CashPaymentType = CashPayments.GiftCard Then
+                    If payment.CashPaymentType = PaymentTypeEnum.GiftCard Then
                         hasGiftCardPayment = True
                         Exit For
                     End If
