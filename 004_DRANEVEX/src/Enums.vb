@@ -324,6 +324,11 @@ Public Enum LogTypeEnum
     PickingListMessagePrinted = 46
     OrderTemplateChanged = 47
     ParkOnRoomSettleOrder = 48
+    ErrorMessage = 49
+    OrderAborted = 50
+    CashReceiptPaid = 51
+    ReprintCashReceipt = 52
+    OrderCreated = 53
 End Enum
 
 <System.ComponentModel.TypeConverterAttribute(GetType(DRANEVEX.LocalizedEnumConverter))>
