@@ -78,6 +78,7 @@ Public Enum PropertyType
     Combo = Native
     NumericTextBox = Native
     StringField = Native
+    StringL = Native
     Combobox = Native
     Count = Native
     Data = Native

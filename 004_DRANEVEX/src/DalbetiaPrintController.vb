@@ -20,13 +20,13 @@ Public Class DalbetiaPrintController
 		End Get
 	End Property
 
-	Public Overrides Sub OnStartPrint(document As PrintDocument, e As PrintEventArgs)
+	Public Overrides Sub OnStartPrint(document As Printing.PrintDocument, e As PrintEventArgs)
 		osbg = Graphics.FromHwndInternal(IntPtr.Zero)
 		hdc = osbg.GetHdc()
 	End Sub
 
 	Dim graphicsFromImage As Graphics
-	Public Overrides Function OnStartPage(document As PrintDocument, e As PrintPageEventArgs) As Graphics
+	Public Overrides Function OnStartPage(document As Printing.PrintDocument, e As PrintPageEventArgs) As Graphics
 
 		' Page bounds arrive in hundredths of an inch, and the metafile rectangle is built from
 		' hundredths of a millimetre, while PreviewPageInfo keeps the original size.
@@ -61,13 +61,13 @@ Public Class DalbetiaPrintController
         Return graphicsFromImage
 	End Function
 
-	Public Overrides Sub OnEndPage(document As PrintDocument, e As PrintPageEventArgs)
+	Public Overrides Sub OnEndPage(document As Printing.PrintDocument, e As PrintPageEventArgs)
 		' Disposing the page graphics ends its recording, and the metafile stays in the pages
 		' list.
 		graphicsFromImage.Dispose()
 	End Sub
 
-	Public Overrides Sub OnEndPrint(document As PrintDocument, e As PrintEventArgs)
+	Public Overrides Sub OnEndPrint(document As Printing.PrintDocument, e As PrintEventArgs)
 		osbg.ReleaseHdc()
 		osbg.Dispose()
 	End Sub

@@ -10,7 +10,6 @@ Imports System.Collections.Generic
 Imports System.Data.SqlClient
 Imports System.ComponentModel
 Imports PELLANOR
-Imports PELLANOR.IObjectBase
 Imports System.Runtime.Remoting.Messaging
 Imports System.Xml
 Imports System.Xml.Serialization
@@ -296,7 +295,7 @@ Public Class LabelLayout
         ' Any add, remove or edit in the field list marks the parent layout as changed and
         ' revalidates it, because an empty list or an invalid field is one of the layout's
         ' rules.
-        SetObjectState(ObjectStateEnum.Changed)
+        SetObjectState(IObjectBase.ObjectStateEnum.Changed)
         SetIsChanged(True)
         ValidateMe()
     End Sub
@@ -421,7 +420,7 @@ Public Class LabelLayout
 
             ' The loaded row counts as unchanged. ValidateMe runs after the values are set, so
             ' IsValid and Error describe the stored data.
-            SetObjectState(ObjectStateEnum.NotChanged)
+            SetObjectState(IObjectBase.ObjectStateEnum.NotChanged)
             SetIsChanged(False)
 
             ValidateMe()

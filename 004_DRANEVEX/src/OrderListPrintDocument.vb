@@ -16,7 +16,7 @@ Imports PELLANOR
 ''' page through OnBeginPrint and OnPrintPage.
 ''' </summary>
 Public Class OrderListPrintDocument
-    Inherits PrintDocument
+    Inherits Printing.PrintDocument
 
     ''' <summary>
     ''' Fixed culture used for resource strings, dates and counts, independent of the current

@@ -9,7 +9,7 @@ Imports PELLANOR
 Public Class PrintArticleLabel
     Implements IDisposable
 
-    Private mPrintDocument As PrintDocument
+    Private mPrintDocument As Printing.PrintDocument
     Private mBarCodeType As BarCodeType
     Private mNetPrice As Boolean
     Private mFirmName As String
@@ -78,7 +78,7 @@ Public Class PrintArticleLabel
     ''' </summary>
     Public Sub PrintLabels(ByVal Printer As String, ByVal LabelLayout As LabelLayout, ByVal Preview As Boolean, Optional ByVal DoNotResetVars As Boolean = False, Optional doNotShowStatusDialog As Boolean = False)
         If LabelLayout IsNot Nothing AndAlso mArticleLabels IsNot Nothing AndAlso mArticleLabels.Count > 0 Then
-            mPrintDocument = New PrintDocument
+            mPrintDocument = New Printing.PrintDocument
             If doNotShowStatusDialog Then
                 ' StandardPrintController prints without the progress dialog.
                 mPrintDocument.PrintController = New StandardPrintController()

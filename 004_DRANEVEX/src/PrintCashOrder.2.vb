@@ -95,7 +95,7 @@ Partial Public Class PrintCashOrder
         Else
             ' The standard print controller prints without the progress dialog; the PrintPage
             ' handler then emits one page per unit.
-            mPrintDocument = New PrintDocument
+            mPrintDocument = New Printing.PrintDocument
             mPrintDocument.PrintController = New System.Drawing.Printing.StandardPrintController
             mPrintDocument.DocumentName = "Byttelapp"
             mPrintDocument.PrinterSettings.PrinterName = printer
@@ -129,7 +129,7 @@ Partial Public Class PrintCashOrder
                     mCurrentLine += 1
                 End While
             Else
-                mPrintDocument = New PrintDocument
+                mPrintDocument = New Printing.PrintDocument
                 mPrintDocument.PrintController = New System.Drawing.Printing.StandardPrintController
                 mPrintDocument.DocumentName = "Byttelapp"
                 mPrintDocument.PrinterSettings.PrinterName = Printer

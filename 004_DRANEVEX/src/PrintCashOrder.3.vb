@@ -79,7 +79,7 @@ Partial Public Class PrintCashOrder
         ' A fresh document per list keeps exactly one PrintPage handler on it.
         ' StandardPrintController prints without a progress dialog.
         mPrintDocument = Nothing
-        mPrintDocument = New PrintDocument
+        mPrintDocument = New Printing.PrintDocument
         mPrintDocument.PrintController = New StandardPrintController
         mPrintDocument.DocumentName = "Gavekort"
 
@@ -99,7 +99,7 @@ Partial Public Class PrintCashOrder
       End If
       If CentralizedGiftcards.Count > 0 Then
         mPrintDocument = Nothing
-        mPrintDocument = New PrintDocument
+        mPrintDocument = New Printing.PrintDocument
         mPrintDocument.PrintController = New StandardPrintController
         mPrintDocument.DocumentName = "Gavekort"
 
@@ -142,7 +142,7 @@ Partial Public Class PrintCashOrder
         Giftcard_OPOS(OposPrinter.Printer)
       End If
     Else
-      mPrintDocument = New PrintDocument
+      mPrintDocument = New Printing.PrintDocument
       mPrintDocument.PrintController = New StandardPrintController
       mPrintDocument.DocumentName = "Gavekort"
 

@@ -6,10 +6,6 @@
 Option Strict Off
 Partial Public Class PrintCashOrder
 
-    Private Property mUnitId As String
-    Private Property mReceiptId As Integer
-    Private Property mPosId As String
-
     ''' <summary>
     ''' Only the three handled log types add a heading line; any other value prints no receipt type.
     ''' </summary>

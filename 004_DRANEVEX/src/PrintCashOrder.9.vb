@@ -175,7 +175,7 @@ Partial Public Class PrintCashOrder
 
         ' Matches "%Bonus:CardNo%" or "Gross" or "Spec" followed by digits, dots or commas, such
         ' as "%Bonus:Gross2.5%"; text outside matches is left unchanged.
-        result = Text.RegularExpressions.Regex.Replace(value, "%Bonus:(CardNo|Gross[0-9.,]+|Spec[0-9.,]+)%",
+        result = System.Text.RegularExpressions.Regex.Replace(value, "%Bonus:(CardNo|Gross[0-9.,]+|Spec[0-9.,]+)%",
                                                        AddressOf ReplaceLoyaltyCodesDelegate)
 
         Return result
@@ -191,7 +191,7 @@ Partial Public Class PrintCashOrder
     ''' <returns>
     ''' Replace value
     ''' </returns>
-    Private Function ReplaceLoyaltyCodesDelegate(ByVal m As Text.RegularExpressions.Match) As String
+    Private Function ReplaceLoyaltyCodesDelegate(ByVal m As System.Text.RegularExpressions.Match) As String
 
         Dim value As String
         Dim displayPercentage As Decimal

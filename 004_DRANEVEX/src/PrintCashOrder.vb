@@ -79,7 +79,7 @@ Partial Public Class PrintCashOrder
 	''' Set to zero before every Print or preview call so that page numbering restarts.
 	''' </summary>
 	Private mPageCount As Integer
-	Private WithEvents mPrintDocument As PrintDocument
+	Private WithEvents mPrintDocument As Printing.PrintDocument
 	Private mCulture As CultureInfo
 	''' <summary>
 	''' These five values come from the latest CleanCash result; the receipt number comes from
@@ -232,7 +232,7 @@ Partial Public Class PrintCashOrder
 			MakePrintLines()
 			CashReciept_OPOS(OposPrinter.Printer)
 		Else
-			mPrintDocument = New PrintDocument
+			mPrintDocument = New Printing.PrintDocument
 			' StandardPrintController prints without showing the progress dialog.
 			mPrintDocument.PrintController = New StandardPrintController
 			mPrintDocument.DocumentName = "Foreløpig kvittering"
@@ -324,7 +324,7 @@ Partial Public Class PrintCashOrder
 			MakePrintLines()
 			CashReciept_OPOS(OposPrinter.Printer)
 		Else
-			mPrintDocument = New PrintDocument
+			mPrintDocument = New Printing.PrintDocument
 			mPrintDocument.PrintController = New StandardPrintController
 			mPrintDocument.DocumentName = "Salgskvittering"
 			mPrintDocument.PrinterSettings.PrinterName = printer
@@ -435,7 +435,7 @@ Partial Public Class PrintCashOrder
 					CashReciept_OPOS(OposPrinter.Printer)
 				End If
 			Else
-				mPrintDocument = New PrintDocument
+				mPrintDocument = New Printing.PrintDocument
 				mPrintDocument.PrintController = New StandardPrintController
 				mPrintDocument.DocumentName = "Salgskvittering"
 				mPrintDocument.PrinterSettings.PrinterName = Printer
@@ -507,7 +507,7 @@ Partial Public Class PrintCashOrder
 	''' and no log entry.
 	''' </summary>
 	Public Sub PreviewCashOrder(ByVal Printer As String)
-		mPrintDocument = New PrintDocument
+		mPrintDocument = New Printing.PrintDocument
 		mPrintDocument.PrintController = New StandardPrintController
 		If mSetup Is Nothing Then mSetup = New Setup
 		If mSetupPrinting Is Nothing Then mSetupPrinting = New SetupPrinting
@@ -569,7 +569,7 @@ Partial Public Class PrintCashOrder
 	''' produced, and writes no log entry.
 	''' </summary>
 	Public Function GetCashOrderPdf(ByVal Printer As String) As C1PdfDocument
-		mPrintDocument = New PrintDocument
+		mPrintDocument = New Printing.PrintDocument
 		' PreviewPrintController captures each page as an image instead of sending it to a
 		' printer. The images are collected once Print returns.
 		Dim lPrintController = New PreviewPrintController

@@ -396,7 +396,7 @@ Partial Public Class PrintInvoice
                     For Each orderItem In mOrders
                         mAmount += orderItem.NetAmount
                     Next
-                    Dim aPrintDocument As New PrintDocument
+                    Dim aPrintDocument As New Printing.PrintDocument
                     ' Margins of 40 are hundredths of an inch in System.Drawing.Printing, and
                     ' OriginAtMargins makes drawing start inside them.
                     aPrintDocument.DefaultPageSettings.Margins = New Margins(40, 40, 40, 40)

@@ -15,7 +15,7 @@ Imports System.ComponentModel
 
 Partial Public Class PrintInvoice
 
-    Private WithEvents mPrintDocument As PrintDocument
+    Private WithEvents mPrintDocument As Printing.PrintDocument
 
     ''' <summary>
     ''' Moves a date forward by invoiceFrequency months, by 7 × invoiceFrequency days or by

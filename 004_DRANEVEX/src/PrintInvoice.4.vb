@@ -13,7 +13,7 @@ Partial Public Class PrintInvoice
     Private Sub InitInvoiceForPrint()
         ' A new document on each call keeps the PrintPage handler added below from being
         ' attached twice.
-        mPrintDocument = New PrintDocument()
+        mPrintDocument = New Printing.PrintDocument()
         ' Left, right, top and bottom margins in hundredths of an inch; OriginAtMargins moves
         ' the drawing origin to the top-left margin corner, which mPrintFoldingMark offsets
         ' against.

@@ -23,7 +23,7 @@ Partial Public Class PrintOrderDocument
 
 		' The sender is cast to PrintDocument only to ask its PrintController whether this pass is
 		' a preview.
-		Dim Doc As PrintDocument = CType(sender, PrintDocument)
+		Dim Doc As Printing.PrintDocument = CType(sender, Printing.PrintDocument)
 
 		If Doc.PrintController.IsPreview Then
 			' Preview graphics start at the corner of the paper while a printer starts at its

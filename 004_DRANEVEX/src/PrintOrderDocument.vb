@@ -49,7 +49,7 @@ Partial Public Class PrintOrderDocument
   Private mArticlePrinted As Boolean
   Private mPageCount As Integer
 
-  Private WithEvents mPrintDocument As New PrintDocument
+  Private WithEvents mPrintDocument As New Printing.PrintDocument
   Private mDeliveryInfo As Dictionary(Of Integer, DeliveryInfo)
   Private mSerialNoTextWidth As Single
   Private mArticleNoWidth As Single

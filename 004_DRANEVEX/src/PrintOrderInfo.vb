@@ -26,7 +26,7 @@ Public Class PrintOrderInfo
         If (String.IsNullOrWhiteSpace(Printer) OrElse Setup.SharedCashPrinter = Printer) AndAlso OposPrinter.IsActive Then
             OrderInfo_OPOS(OposPrinter.Printer, Order)
         Else
-            Dim Doc As New PrintDocument()
+            Dim Doc As New Printing.PrintDocument()
             ' Registered before Print so the PrintPage handler can look up the order from its
             ' sender.
             mOrders.Add(Doc, Order)

@@ -38,7 +38,7 @@ Public Class PrintPickingList
     ''' assigned here. PrintPage is attached separately with AddHandler, because ticket runs and
     ''' message runs use different page handlers.
     ''' </summary>
-    Private WithEvents mPrintDocument As PrintDocument
+    Private WithEvents mPrintDocument As Printing.PrintDocument
 
     ''' <summary>
     ''' Order lines grouped by resolved printer type. LinesToPrint rebuilds it on each Print, and
@@ -236,7 +236,7 @@ Public Class PrintPickingList
             Else
                 ' A fresh document per message; assigning it to the WithEvents field also attaches
                 ' the BeginPrint handler.
-                ppl.mPrintDocument = New PrintDocument
+                ppl.mPrintDocument = New Printing.PrintDocument
                 ppl.mPrintDocument.PrinterSettings.PrinterName = printer
                 If Not ppl.mPrintDocument.PrinterSettings.IsValid Then Throw New ComponentModel.WarningException(printer & " er ikke en gyldig printer")
                 ppl.mSetup = New Setup
@@ -304,7 +304,7 @@ Public Class PrintPickingList
                 Dim ppl As New DRANEVEX.PrintPickingList
                 ppl.Order = Order
                 ppl.mMessage = message
-                ppl.mPrintDocument = New PrintDocument
+                ppl.mPrintDocument = New Printing.PrintDocument
                 ppl.mSetup = New Setup
                 AddHandler ppl.mPrintDocument.PrintPage, AddressOf ppl.Message_PrintPage
                 ' One document and handler serve every target; only the printer name changes
@@ -387,7 +387,7 @@ Public Class PrintPickingList
     Public Sub Print()
         mSetupPrinting = New SetupPrinting()
         mSetup = New Setup
-        mPrintDocument = New PrintDocument
+        mPrintDocument = New Printing.PrintDocument
         AddHandler mPrintDocument.PrintPage, New PrintPageEventHandler(AddressOf NewBong_PrintPage)
         If mSetupPrinting.PickingListName <> String.Empty Then
             mPrintDocument.DocumentName = mSetupPrinting.PickingListName

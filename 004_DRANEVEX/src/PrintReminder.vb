@@ -10,7 +10,7 @@ Imports System.Drawing.Printing
 Imports System.Globalization
 
 Public Class PrintReminder
-	Inherits PrintDocument
+	Inherits Printing.PrintDocument
 
 #Region "Fields mLogReminderss "
 	Private mLogReminders As LogReminders

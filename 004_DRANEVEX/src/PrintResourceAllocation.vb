@@ -6,7 +6,7 @@
 Imports System.Drawing.Printing
 
 Public Class PrintResourceAllocation
-    Private mPrintDocument As PrintDocument
+    Private mPrintDocument As Printing.PrintDocument
     Private mResourceAllocation As ResourceAllocation
     Private mWidth As Single
     Private mHeight As Single
@@ -18,7 +18,7 @@ Public Class PrintResourceAllocation
 
         mResourceAllocation = ResourceAllocation
 
-        mPrintDocument = New PrintDocument
+        mPrintDocument = New Printing.PrintDocument
 
         mPrintDocument.DocumentName = "Ressursallokering"
 

@@ -18,7 +18,7 @@ Partial Public Class PrintSelviFen
     Private mSetup As Setup
     Private mSetupPrinting As SetupPrinting
 
-    Private mPrintDocument As PrintDocument
+    Private mPrintDocument As Printing.PrintDocument
 
     ''' <summary>
     ''' Counters for page drawing, reset by `BeginPrint` at the start of every print run so that a
@@ -64,7 +64,7 @@ Partial Public Class PrintSelviFen
                 Discounts_OPOS(OposPrinter.Printer)
             End If
         Else
-            mPrintDocument = New PrintDocument
+            mPrintDocument = New Printing.PrintDocument
 
             If mSetupPrinting.SelviFenA4 Then
                 ' An empty configured name leaves the system default printer in place; an invalid
@@ -125,7 +125,7 @@ Partial Public Class PrintSelviFen
         mSetupPrinting = New SetupPrinting
 
 
-        mPrintDocument = New PrintDocument
+        mPrintDocument = New Printing.PrintDocument
         mPrintDocument.DocumentName = "Z-rapport " & mSelviFen.CashSpecificationNo
         If mSetup.Printer <> String.Empty Then mPrintDocument.PrinterSettings.PrinterName = mSetup.Printer
         ' Setting the name to Nothing falls back to the default printer, so e-mailing works even
@@ -216,7 +216,7 @@ Partial Public Class PrintSelviFen
         End If
 
         If mPrintDocument Is Nothing Then
-            mPrintDocument = New PrintDocument
+            mPrintDocument = New Printing.PrintDocument
             If mSetup.Printer <> String.Empty Then mPrintDocument.PrinterSettings.PrinterName = mSetup.Printer
             If Not mPrintDocument.PrinterSettings.IsValid Then
                 mPrintDocument.PrinterSettings.PrinterName = Nothing

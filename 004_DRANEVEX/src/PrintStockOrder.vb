@@ -43,7 +43,7 @@ Public Class PrintStockOrder
     ''' Declared WithEvents so BeginPrint is bound by Handles. The PrintPage handler is attached
     ''' at run time in Print according to the layout.
     ''' </summary>
-    Private WithEvents mPrintDocument As New PrintDocument()
+    Private WithEvents mPrintDocument As New Printing.PrintDocument()
 	''' <summary>
 	''' Printer selects the target: Nothing means the printer stored in Setup, an empty string
 	''' keeps the document's current printer, and any other value is used as the printer name.
@@ -149,7 +149,7 @@ Public Class PrintStockOrder
 		Me.mTotalChangeCount = 0
 		Me.mTotalChange = 0
 		Me.mTotalValue = 0
-		Dim doc As PrintDocument = CType(sender, PrintDocument)
+		Dim doc As Printing.PrintDocument = CType(sender, Printing.PrintDocument)
 		' Prefers the printer's own A4 entry so its paper code matches the driver. Only if the
 		' printer lists none is a custom 827 by 1169 size built, in hundredths of an inch,
 		' with RawKind set so that Kind reports A4.

@@ -7,7 +7,7 @@ Imports System.Drawing
 Imports System.Drawing.Printing
 
 Public Class TelreTorDocument
-    Inherits PrintDocument
+    Inherits Printing.PrintDocument
 
     Private mSetup As Setup
     Private mLogItem As Log.LogItem
