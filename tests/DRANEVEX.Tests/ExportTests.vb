@@ -30,14 +30,19 @@ Public Class ExportTests
         Directory.Delete(mFolder, True)
     End Sub
 
-    ''' <summary>A saved customer with a company number and an order for it with the given reference.</summary>
+    ''' <summary>A saved customer with a company number and an invoiced order for it with the given reference.</summary>
     Private Shared Function OrderFor(companyNo As String, yourRef As String) As DRANEVEX.Order
         Dim c As New DRANEVEX.Customer("Mottaker AS")
+        c.AutoNewNo = True
         c.CompanyNo = companyNo
         c.Save()
         Dim o As New DRANEVEX.Order
         o.Customer.ID = c.ID
         o.YourRef = yourRef
+        ' Invoiced as the invoice run does it: date, due date and the next invoice number.
+        o.InvoiceDate = Date.Today
+        o.DueDate = Date.Today.AddDays(14)
+        o.SetInvoiceNo(New DRANEVEX.Setup().NextInvoiceNo)
         Return o
     End Function
 
@@ -70,6 +75,7 @@ Public Class ExportTests
     Public Sub SafTFileDropsCharactersXmlCannotCarryFromACustomersEmail()
         ' A control character typed into a customer's e-mail would make the file unreadable.
         Dim c As New DRANEVEX.Customer("Epostkunde AS")
+        c.AutoNewNo = True
         c.Email = "kari" & ChrW(1) & "@firma.no"
         c.Save()
 
