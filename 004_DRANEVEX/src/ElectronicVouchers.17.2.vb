@@ -450,7 +450,7 @@ Partial Public Class ElectronicVouchers
 		''' </summary>
 		Private Shared mCredentials As String = Convert.ToBase64String(Encoding.ASCII.GetBytes(mConsumerName & ":" & mConsumerToken))
 
-		Private Shared mApiBaseUrl As String = "https://tripletex.no/v2/"
+		Private Shared mApiBaseUrl As String = My.Settings.TripletexApiUrl
 		Private mClient As RestClient
 		Public LastErrorMessage As String
 		Private mUsername As String

@@ -1,4 +1,4 @@
-' The addresses of the web services the references call, as user settings of My.Settings next to
+' The addresses of the web services the references call, and of Tripletex's REST API, as user settings of My.Settings next to
 ' the ones in My/Settings.Designer.vb. By default they point at this machine (127.0.0.1:8731, the
 ' IntegrationServer stand-in in stubs/IntegrationServer); a service it doesn't answer fails there, and
 ' the licence service is one of those, so every licence check is refused. DoNotDownloadWeborders is the
@@ -6,6 +6,17 @@
 Namespace My
 
     Partial Friend NotInheritable Class MySettings
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1:8731/tripletex/v2/")>
+        Public Property TripletexApiUrl() As String
+            Get
+                Return CType(Me("TripletexApiUrl"), String)
+            End Get
+            Set
+                Me("TripletexApiUrl") = value
+            End Set
+        End Property
 
         <Global.System.Configuration.UserScopedSettingAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1:8731/24so/AuthenticateService/Authenticate.asmx")>

@@ -2,7 +2,8 @@
 // 127.0.0.1 (port 8731, or the first argument). It answers 24SevenOffice's SOAP services under
 // /24so/ as the web service references call them: Authenticate (Login, GetIdentities,
 // SetIdentity), CompanyService (GetCompanies, SaveCompanies) and AccountService (SaveBundleList),
-// and e-conomic's books under /economic/ as the e-conomic SDK stand-in (stubs/Economic) calls them.
+// e-conomic's books under /economic/ as the e-conomic SDK stand-in (stubs/Economic) calls them, and
+// Tripletex's REST API under /tripletex/v2/ (session, accounts, VAT types, vouchers).
 // Everything is kept in memory and answered from what was sent; any other path (the licence
 // service among them) gets 404, so a licence check is always refused.
 using System;
@@ -30,6 +31,7 @@ namespace IntegrationServer
             listener.Start();
             var office = new TwentyFourSevenOffice();
             var economic = new Economic();
+            var tripletex = new Tripletex();
             var loop = new Thread(() =>
             {
                 try
@@ -37,7 +39,7 @@ namespace IntegrationServer
                     while (listener.IsListening)
                     {
                         HttpListenerContext context = listener.GetContext();
-                        ThreadPool.QueueUserWorkItem(_ => Serve(office, economic, context));
+                        ThreadPool.QueueUserWorkItem(_ => Serve(office, economic, tripletex, context));
                     }
                 }
                 catch (HttpListenerException) { }
@@ -47,7 +49,7 @@ namespace IntegrationServer
             return listener;
         }
 
-        private static void Serve(TwentyFourSevenOffice office, Economic economic, HttpListenerContext context)
+        private static void Serve(TwentyFourSevenOffice office, Economic economic, Tripletex tripletex, HttpListenerContext context)
         {
             try
             {
@@ -56,6 +58,8 @@ namespace IntegrationServer
                     office.Handle(context);
                 else if (path.StartsWith("/economic/") && context.Request.HttpMethod == "POST")
                     economic.Handle(context);
+                else if (path.StartsWith("/tripletex/v2/"))
+                    tripletex.Handle(context);
                 else
                     Reply(context, 404, "text/plain", "not served here");
             }

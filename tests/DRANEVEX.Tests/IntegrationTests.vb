@@ -7,7 +7,7 @@ Imports Xunit
 ''' The accounting integrations against their stand-ins in stubs/IntegrationServer, which this class
 ''' starts on 127.0.0.1:8731 (the address the web service settings point at). A journal goes
 ''' through ElectronicVouchers.VouchersToDisk as the journal run sends it, to 24SevenOffice and (through
-''' the e-conomic SDK stand-in, stubs/Economic) to e-conomic's books; the database is the SQL
+''' the e-conomic SDK stand-in, stubs/Economic) to e-conomic's books, and to Tripletex's REST API; the database is the SQL
 ''' Server stand-in (bash stubs/TdsServer/start.sh; TDS_SERVER, TDS_DATABASE, TDS_USER, TDS_PASSWORD).
 ''' </summary>
 Public Class IntegrationTests
@@ -110,6 +110,36 @@ Public Class IntegrationTests
         Dim ex = Assert.ThrowsAny(Of WarningException)(Sub() SendToEconomic(CashSale(Environment.TickCount, 50D), 4712))
         Assert.Contains("Fant ikke kassekladden", ex.Message)
         Assert.Empty(books.Entries)
+    End Sub
+
+    Private Shared Sub SendToTripletex(vouchers As List(Of DRANEVEX.Voucher), employeeToken As String)
+        Dim fileName As String = Path.Combine(Path.GetTempPath(), "tripletex_" & Guid.NewGuid().ToString("N") & ".txt")
+        DRANEVEX.ElectronicVouchers.VouchersToDisk(fileName, vouchers, DRANEVEX.AccountingJournalTypeEnum.TripletexApi, 5, employeeToken, String.Empty, String.Empty, Nothing, Nothing)
+    End Sub
+
+    <Fact>
+    Public Sub CashJournalIsPostedAsATripletexVoucher()
+        Dim company = IntegrationServer.Tripletex.Company("ansatt-1")
+        company.Add("account", "1500")
+        company.Add("account", "1920")
+        company.Add("account", "3000")
+
+        SendToTripletex(CashSale(Environment.TickCount, 80D), "ansatt-1")
+
+        Dim voucher = Assert.Single(company.Vouchers)
+        Assert.StartsWith("Kassejournal 5 (B", CStr(voucher("description")))
+        Assert.Equal(2, CType(voucher("postings"), Object()).Length)
+    End Sub
+
+    <Fact>
+    Public Sub TripletexWithoutTheSalesAccountIsRefusedAndNothingPosted()
+        Dim company = IntegrationServer.Tripletex.Company("ansatt-2")
+        company.Add("account", "1500")
+        company.Add("account", "1920")
+
+        Dim ex = Assert.ThrowsAny(Of WarningException)(Sub() SendToTripletex(CashSale(Environment.TickCount, 30D), "ansatt-2"))
+        Assert.Contains("Mangler konto 3000 i Tripletex", ex.Message)
+        Assert.Empty(company.Vouchers)
     End Sub
 
 End Class
