@@ -1132,7 +1132,7 @@ nextprop:
     Public Class SmartListFilterDescriptor
 
     End Class
-    Public Function GetSortedList(ByVal sorts As SmartListSortDescriptor()) As List(Of T)
+    Public Function GetSortedList(ByVal ParamArray sorts As SmartListSortDescriptor()) As List(Of T)
         Dim Tmp As List(Of T) = DirectCast(Me.Items, System.Collections.Generic.List(Of T))
         ' Without sorts, the internal list itself is returned, not a copy, and changes to it
         ' raise no list events.
