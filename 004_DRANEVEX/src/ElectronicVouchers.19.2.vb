@@ -106,8 +106,8 @@ Partial Public Class ElectronicVouchers
         ''' </summary>
         Private mBearer As String
         Private Shared mApplicationKey As String = "YOUR_POWEROFFICE_APPLICATION_KEY"
-        Private Shared mApiBaseUrl As String = "https://api.poweroffice.net/"
-        Private Shared mTokenUri As String = "https://api.poweroffice.net/OAuth/token"
+        Private Shared mApiBaseUrl As String = My.Settings.PowerOfficeGoApiUrl
+        Private Shared mTokenUri As String = My.Settings.PowerOfficeGoApiUrl & "OAuth/token"
 
         ''' <summary>
         ''' One instance serves all requests that opt into it, since it holds no per-request state.

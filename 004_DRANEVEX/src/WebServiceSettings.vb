@@ -1,6 +1,7 @@
-' The addresses of the web services the references call, and of Tripletex's REST API, as user settings of My.Settings next to
-' the ones in My/Settings.Designer.vb. By default they point at this machine (127.0.0.1:8731, the
-' IntegrationServer stand-in in stubs/IntegrationServer); a service it doesn't answer fails there, and
+' The addresses of the web services the references call, and of Tripletex's and PowerOffice Go's
+' REST APIs, as user settings of My.Settings next to the ones in My/Settings.Designer.vb. By default
+' they point at this machine (127.0.0.1:8731, the IntegrationServer stand-in in
+' stubs/IntegrationServer); a service it doesn't answer fails there, and
 ' the licence service is one of those, so every licence check is refused. DoNotDownloadWeborders is the
 ' web shop's own per-machine switch (WebShop.GetDoNotDownloadWeborders).
 Namespace My
@@ -15,6 +16,17 @@ Namespace My
             End Get
             Set
                 Me("TripletexApiUrl") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1:8731/poweroffice/")>
+        Public Property PowerOfficeGoApiUrl() As String
+            Get
+                Return CType(Me("PowerOfficeGoApiUrl"), String)
+            End Get
+            Set
+                Me("PowerOfficeGoApiUrl") = value
             End Set
         End Property
 

@@ -3,7 +3,8 @@
 // /24so/ as the web service references call them: Authenticate (Login, GetIdentities,
 // SetIdentity), CompanyService (GetCompanies, SaveCompanies) and AccountService (SaveBundleList),
 // e-conomic's books under /economic/ as the e-conomic SDK stand-in (stubs/Economic) calls them, and
-// Tripletex's REST API under /tripletex/v2/ (session, accounts, VAT types, vouchers).
+// Tripletex's REST API under /tripletex/v2/ (session, accounts, VAT types, vouchers) and PowerOffice
+// Go's under /poweroffice/ (client-credentials token, ledger accounts, cash journal vouchers).
 // Everything is kept in memory and answered from what was sent; any other path (the licence
 // service among them) gets 404, so a licence check is always refused.
 using System;
@@ -32,6 +33,7 @@ namespace IntegrationServer
             var office = new TwentyFourSevenOffice();
             var economic = new Economic();
             var tripletex = new Tripletex();
+            var powerOffice = new PowerOffice();
             var loop = new Thread(() =>
             {
                 try
@@ -39,7 +41,7 @@ namespace IntegrationServer
                     while (listener.IsListening)
                     {
                         HttpListenerContext context = listener.GetContext();
-                        ThreadPool.QueueUserWorkItem(_ => Serve(office, economic, tripletex, context));
+                        ThreadPool.QueueUserWorkItem(_ => Serve(office, economic, tripletex, powerOffice, context));
                     }
                 }
                 catch (HttpListenerException) { }
@@ -49,7 +51,7 @@ namespace IntegrationServer
             return listener;
         }
 
-        private static void Serve(TwentyFourSevenOffice office, Economic economic, Tripletex tripletex, HttpListenerContext context)
+        private static void Serve(TwentyFourSevenOffice office, Economic economic, Tripletex tripletex, PowerOffice powerOffice, HttpListenerContext context)
         {
             try
             {
@@ -60,6 +62,8 @@ namespace IntegrationServer
                     economic.Handle(context);
                 else if (path.StartsWith("/tripletex/v2/"))
                     tripletex.Handle(context);
+                else if (path.StartsWith("/poweroffice/"))
+                    powerOffice.Handle(context);
                 else
                     Reply(context, 404, "text/plain", "not served here");
             }

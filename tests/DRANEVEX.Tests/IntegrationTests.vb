@@ -7,7 +7,7 @@ Imports Xunit
 ''' The accounting integrations against their stand-ins in stubs/IntegrationServer, which this class
 ''' starts on 127.0.0.1:8731 (the address the web service settings point at). A journal goes
 ''' through ElectronicVouchers.VouchersToDisk as the journal run sends it, to 24SevenOffice and (through
-''' the e-conomic SDK stand-in, stubs/Economic) to e-conomic's books, and to Tripletex's REST API; the database is the SQL
+''' the e-conomic SDK stand-in, stubs/Economic) to e-conomic's books, and to Tripletex's and PowerOffice Go's REST APIs; the database is the SQL
 ''' Server stand-in (bash stubs/TdsServer/start.sh; TDS_SERVER, TDS_DATABASE, TDS_USER, TDS_PASSWORD).
 ''' </summary>
 Public Class IntegrationTests
@@ -140,6 +140,33 @@ Public Class IntegrationTests
         Dim ex = Assert.ThrowsAny(Of WarningException)(Sub() SendToTripletex(CashSale(Environment.TickCount, 30D), "ansatt-2"))
         Assert.Contains("Mangler konto 3000 i Tripletex", ex.Message)
         Assert.Empty(company.Vouchers)
+    End Sub
+
+    Private Shared Sub SendToPowerOfficeGo(vouchers As List(Of DRANEVEX.Voucher), clientKey As String)
+        Dim fileName As String = Path.Combine(Path.GetTempPath(), "pogo_" & Guid.NewGuid().ToString("N") & ".txt")
+        DRANEVEX.ElectronicVouchers.VouchersToDisk(fileName, vouchers, DRANEVEX.AccountingJournalTypeEnum.PowerOfficeGoApi, 6, clientKey, String.Empty, String.Empty, Nothing, Nothing)
+    End Sub
+
+    <Fact>
+    Public Sub CashJournalIsPostedAsAPowerOfficeGoVoucher()
+        Dim client = IntegrationServer.PowerOffice.Client("klient-1")
+        client.Accounts.Add(1920, "Bank")
+        client.Accounts.Add(3000, "Salg")
+
+        SendToPowerOfficeGo(CashSale(Environment.TickCount, 70D), "klient-1")
+
+        Dim voucher = Assert.Single(client.Vouchers.Values)
+        Assert.StartsWith("Kassejournal 6 (B", CStr(voucher("description")))
+    End Sub
+
+    <Fact>
+    Public Sub PowerOfficeGoWithoutTheSalesAccountIsRefusedAndNothingPosted()
+        Dim client = IntegrationServer.PowerOffice.Client("klient-2")
+        client.Accounts.Add(1920, "Bank")
+
+        Dim ex = Assert.ThrowsAny(Of WarningException)(Sub() SendToPowerOfficeGo(CashSale(Environment.TickCount, 20D), "klient-2"))
+        Assert.Contains("Konto 3000 mangler i PowerOffice Go", ex.Message)
+        Assert.Empty(client.Vouchers)
     End Sub
 
 End Class
