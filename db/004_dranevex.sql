@@ -541,7 +541,7 @@ CREATE TABLE [Employees] (
     [SocialSecurityNumber] nvarchar(255) NULL,
     [EmploymentStatus] int NULL DEFAULT 0,
     [FullName] nvarchar(255) NULL,
-    [DenyOpen] bit NULL DEFAULT 0
+    [DenyOpen] int NULL DEFAULT 0
 );
 CREATE TABLE [ExternalLogins] (
     [ExternalLoginId] int IDENTITY(1,1) PRIMARY KEY,
@@ -654,18 +654,18 @@ CREATE TABLE [LabelLayoutFields] (
 CREATE TABLE [LabelLayouts] (
     [LabelLayoutId] int IDENTITY(1,1) PRIMARY KEY,
     [Name] nvarchar(255) NULL,
-    [Width] real NULL DEFAULT 0,
-    [Height] real NULL DEFAULT 0,
-    [MarginX] real NULL DEFAULT 0,
-    [MarginY] real NULL DEFAULT 0,
+    [Width] decimal(18,4) NULL DEFAULT 0,
+    [Height] decimal(18,4) NULL DEFAULT 0,
+    [MarginX] decimal(18,4) NULL DEFAULT 0,
+    [MarginY] decimal(18,4) NULL DEFAULT 0,
     [Landscape] bit NULL DEFAULT 0,
     [MultiPage] bit NULL DEFAULT 0,
-    [LabelWidth] real NULL DEFAULT 0,
-    [LabelHeight] real NULL DEFAULT 0,
-    [LabelCountX] int NULL DEFAULT 0,
-    [LabelCountY] int NULL DEFAULT 0,
-    [LabelGapX] real NULL DEFAULT 0,
-    [LabelGapY] real NULL DEFAULT 0,
+    [LabelWidth] decimal(18,4) NULL DEFAULT 0,
+    [LabelHeight] decimal(18,4) NULL DEFAULT 0,
+    [LabelCountX] decimal(18,4) NULL DEFAULT 0,
+    [LabelCountY] decimal(18,4) NULL DEFAULT 0,
+    [LabelGapX] decimal(18,4) NULL DEFAULT 0,
+    [LabelGapY] decimal(18,4) NULL DEFAULT 0,
     [Description] nvarchar(max) NULL
 );
 CREATE TABLE [Locations] (
