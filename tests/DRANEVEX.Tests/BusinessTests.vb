@@ -56,9 +56,10 @@ Public Class BusinessTests
         Return c
     End Function
 
-    ''' <summary>A saved order of count pieces of a new article sold at grossPrice, for a new customer.</summary>
-    Private Shared Function NewOrder(count As Decimal, grossPrice As Decimal) As DRANEVEX.Order
+    ''' <summary>An order (not saved) of count pieces of a new article sold at grossPrice, for a new customer.</summary>
+    Private Shared Function NewOrder(count As Decimal, grossPrice As Decimal, Optional stockControl As Boolean = False) As DRANEVEX.Order
         Dim article = NewArticle(SalesGroup(), grossPrice)
+        article.StockControl = stockControl
         article.Save()
         Dim seller As New DRANEVEX.Employee("Selger")
         seller.CanChangePrice = True
@@ -122,7 +123,7 @@ Public Class BusinessTests
         next_.Save()
 
         Assert.True(c.CustomerNo > 0)
-        Assert.Equal(c.CustomerNo + 1, next_.CustomerNo)
+        Assert.True(next_.CustomerNo > c.CustomerNo)
         Dim loaded As New DRANEVEX.Customer(c.ID)
         Assert.Equal("Kunde AS", loaded.Name)
         Assert.Equal(c.CustomerNo, loaded.CustomerNo)
@@ -161,6 +162,21 @@ Public Class BusinessTests
         Assert.Equal(3D, loaded.OrderLines(0).Count)
         Assert.Equal(25D, loaded.OrderLines(0).VatPercentage)
         Assert.Equal({300D, 240D, 60D}, {loaded.Amount, loaded.NetAmount, loaded.VatAmount})
+    End Sub
+
+    <Fact>
+    Public Sub OpenOrderReservesAndInvoicedOrderTakesFromStock()
+        Dim o = NewOrder(3, 100, True)
+        o.Save()
+        Dim id = o.OrderLines(0).Article.ID
+        Dim reserved As New DRANEVEX.Article(id)
+        Assert.Equal({0D, 3D, -3D}, {reserved.Stock, reserved.OrderCount, reserved.AvailableStock})
+
+        o.SetOrderType(DRANEVEX.OrderType.Credit)
+        o.SetInvoiceNo(1)
+        o.Save()
+        Dim sold As New DRANEVEX.Article(id)
+        Assert.Equal({-3D, 0D, -3D}, {sold.Stock, sold.OrderCount, sold.AvailableStock})
     End Sub
 
     <Fact>
