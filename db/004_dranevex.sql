@@ -1779,6 +1779,8 @@ SELECT OrderLines.ArticleID AS aid, SUM([Count]) AS c FROM OrderLines INNER JOIN
 WHERE Locations.ExemptAvailability=1 AND OrderTemplates.AffectsAvailability=0 AND (OrderType=0 OR (OrderType=2 AND ISNULL(InvoiceNo,0)=0)) AND (LineType=0 OR LineType=3) GROUP BY OrderLines.ArticleID;
 
 -- The one setup row (Setup.Refresh reads ProVersion, LicenceCode3 and AutoItuReconciliation
--- without a null check; the services refuse a database below version 2). No licence key.
-INSERT INTO Setup (DbVersion, ProVersion, LicenceCode3, AutoItuReconciliation, ALTALIOService)
-SELECT '2.0', 0, '', 0, 0 WHERE NOT EXISTS (SELECT * FROM Setup);
+-- without a null check; the services refuse a database below version 2); the number series start
+-- at 1. No licence key.
+INSERT INTO Setup (DbVersion, ProVersion, LicenceCode3, AutoItuReconciliation, ALTALIOService,
+    NextCashJournalNo, NextWebJournalNo, NextCashSpecificationNo, NextInvoiceJournalNo, NextInvoiceNo)
+SELECT '2.0', 0, '', 0, 0, 1, 1, 1, 1, 1 WHERE NOT EXISTS (SELECT * FROM Setup);

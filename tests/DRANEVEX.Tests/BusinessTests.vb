@@ -242,6 +242,20 @@ Public Class BusinessTests
     End Sub
 
     <Fact>
+    Public Sub NumberSeriesHandsOutEachNumberOnceAndReusesReleasedOnes()
+        Dim first = DRANEVEX.Setup.GetNextWebJournalNo()
+        Dim second = DRANEVEX.Setup.GetNextWebJournalNo()
+        Assert.True(first > 0)
+        Assert.Equal(first + 1, second)
+        ' The last number given goes back to the series, an earlier one to the free numbers.
+        DRANEVEX.Setup.ReleaseWebJournalNo(second)
+        Assert.Equal(second, DRANEVEX.Setup.GetNextWebJournalNo())
+        DRANEVEX.Setup.ReleaseWebJournalNo(first)
+        Assert.Equal(first, DRANEVEX.Setup.GetNextWebJournalNo())
+        Assert.Equal(second + 1, DRANEVEX.Setup.GetNextWebJournalNo())
+    End Sub
+
+    <Fact>
     Public Sub VatRateIsTheExactOrElseTheClosestAndMustBePositive()
         Dim rates = {25D, 15D, 12D}.Select(Function(p) New DRANEVEX.Vat With {.Name = p & " %", .Percentage = p, .AccountSale = 2700}).ToList()
         Assert.Equal(15D, DRANEVEX.PostingGroup.GetClosestVat(rates, 15).Percentage)
