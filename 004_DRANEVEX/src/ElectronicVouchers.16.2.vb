@@ -165,8 +165,8 @@ Partial Public Class ElectronicVouchers
 "&state={2}" &
 "&response_type=code&acr_values=service:YOUR_SERVICE_ID+forceselectcompany:true"
         Private Shared mRedirectUri As String = "https://localhost:44300/callback"
-        Private Shared mTokenUri As String = "https://identity.vismaonline.com/connect/token"
-        Private Shared mApiBaseUrl As String = "https://eaccountingapi.vismaonline.com/v2"
+        Private Shared mTokenUri As String = My.Settings.VismaEAccountingUrl & "connect/token"
+        Private Shared mApiBaseUrl As String = My.Settings.VismaEAccountingUrl & "v2"
         Private mClient As RestClient
         Private mCustomers As New Dictionary(Of Integer, String)
         Private mFiscalYears() As FiscalYear

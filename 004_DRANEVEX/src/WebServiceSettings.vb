@@ -1,9 +1,9 @@
-' The addresses of the web services the references call, and of Tripletex's and PowerOffice Go's
-' REST APIs, as user settings of My.Settings next to the ones in My/Settings.Designer.vb. By default
-' they point at this machine (127.0.0.1:8731, the IntegrationServer stand-in in
-' stubs/IntegrationServer); a service it doesn't answer fails there, and
-' the licence service is one of those, so every licence check is refused. DoNotDownloadWeborders is the
-' web shop's own per-machine switch (WebShop.GetDoNotDownloadWeborders).
+' The addresses of the web services the references call, and of the REST APIs of Tripletex,
+' PowerOffice Go and Visma eAccounting (its login and API), as user settings of My.Settings next
+' to the ones in My/Settings.Designer.vb. By default they point at this machine (127.0.0.1:8731,
+' the IntegrationServer stand-in in stubs/IntegrationServer); a service it doesn't answer fails
+' there, and the licence service is one of those, so every licence check is refused.
+' DoNotDownloadWeborders is the web shop's own per-machine switch (WebShop.GetDoNotDownloadWeborders).
 Namespace My
 
     Partial Friend NotInheritable Class MySettings
@@ -27,6 +27,17 @@ Namespace My
             End Get
             Set
                 Me("PowerOfficeGoApiUrl") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1:8731/eaccounting/")>
+        Public Property VismaEAccountingUrl() As String
+            Get
+                Return CType(Me("VismaEAccountingUrl"), String)
+            End Get
+            Set
+                Me("VismaEAccountingUrl") = value
             End Set
         End Property
 

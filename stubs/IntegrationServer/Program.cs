@@ -4,7 +4,8 @@
 // SetIdentity), CompanyService (GetCompanies, SaveCompanies) and AccountService (SaveBundleList),
 // e-conomic's books under /economic/ as the e-conomic SDK stand-in (stubs/Economic) calls them, and
 // Tripletex's REST API under /tripletex/v2/ (session, accounts, VAT types, vouchers) and PowerOffice
-// Go's under /poweroffice/ (client-credentials token, ledger accounts, cash journal vouchers).
+// Go's under /poweroffice/ (client-credentials token, ledger accounts, cash journal vouchers) and
+// Visma eAccounting's under /eaccounting/ (refresh-token login, fiscal years, accounts, vouchers).
 // Everything is kept in memory and answered from what was sent; any other path (the licence
 // service among them) gets 404, so a licence check is always refused.
 using System;
@@ -34,6 +35,7 @@ namespace IntegrationServer
             var economic = new Economic();
             var tripletex = new Tripletex();
             var powerOffice = new PowerOffice();
+            var eAccounting = new EAccounting();
             var loop = new Thread(() =>
             {
                 try
@@ -41,7 +43,7 @@ namespace IntegrationServer
                     while (listener.IsListening)
                     {
                         HttpListenerContext context = listener.GetContext();
-                        ThreadPool.QueueUserWorkItem(_ => Serve(office, economic, tripletex, powerOffice, context));
+                        ThreadPool.QueueUserWorkItem(_ => Serve(office, economic, tripletex, powerOffice, eAccounting, context));
                     }
                 }
                 catch (HttpListenerException) { }
@@ -51,7 +53,7 @@ namespace IntegrationServer
             return listener;
         }
 
-        private static void Serve(TwentyFourSevenOffice office, Economic economic, Tripletex tripletex, PowerOffice powerOffice, HttpListenerContext context)
+        private static void Serve(TwentyFourSevenOffice office, Economic economic, Tripletex tripletex, PowerOffice powerOffice, EAccounting eAccounting, HttpListenerContext context)
         {
             try
             {
@@ -64,6 +66,8 @@ namespace IntegrationServer
                     tripletex.Handle(context);
                 else if (path.StartsWith("/poweroffice/"))
                     powerOffice.Handle(context);
+                else if (path.StartsWith("/eaccounting/"))
+                    eAccounting.Handle(context);
                 else
                     Reply(context, 404, "text/plain", "not served here");
             }

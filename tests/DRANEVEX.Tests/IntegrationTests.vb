@@ -6,9 +6,10 @@ Imports Xunit
 ''' <summary>
 ''' The accounting integrations against their stand-ins in stubs/IntegrationServer, which this class
 ''' starts on 127.0.0.1:8731 (the address the web service settings point at). A journal goes
-''' through ElectronicVouchers.VouchersToDisk as the journal run sends it, to 24SevenOffice and (through
-''' the e-conomic SDK stand-in, stubs/Economic) to e-conomic's books, and to Tripletex's and PowerOffice Go's REST APIs; the database is the SQL
-''' Server stand-in (bash stubs/TdsServer/start.sh; TDS_SERVER, TDS_DATABASE, TDS_USER, TDS_PASSWORD).
+''' through ElectronicVouchers.VouchersToDisk as the journal run sends it: to 24SevenOffice, to
+''' e-conomic's books (through the e-conomic SDK stand-in, stubs/Economic), and to the REST APIs of
+''' Tripletex, PowerOffice Go and Visma eAccounting; the database is the SQL Server stand-in
+''' (bash stubs/TdsServer/start.sh; TDS_SERVER, TDS_DATABASE, TDS_USER, TDS_PASSWORD).
 ''' </summary>
 Public Class IntegrationTests
     Implements IClassFixture(Of IntegrationTests.Server)
@@ -167,6 +168,34 @@ Public Class IntegrationTests
         Dim ex = Assert.ThrowsAny(Of WarningException)(Sub() SendToPowerOfficeGo(CashSale(Environment.TickCount, 20D), "klient-2"))
         Assert.Contains("Konto 3000 mangler i PowerOffice Go", ex.Message)
         Assert.Empty(client.Vouchers)
+    End Sub
+
+    Private Shared Function SendToEAccounting(vouchers As List(Of DRANEVEX.Voucher), refreshToken As String) As String
+        Dim fileName As String = Path.Combine(Path.GetTempPath(), "eacc_" & Guid.NewGuid().ToString("N") & ".txt")
+        Return DRANEVEX.ElectronicVouchers.VouchersToDisk(fileName, vouchers, DRANEVEX.AccountingJournalTypeEnum.VismaEAccounting, 4, refreshToken, String.Empty, String.Empty, Nothing, Nothing)(0)
+    End Function
+
+    <Fact>
+    Public Sub CashJournalIsPostedToVismaEAccounting()
+        Dim company = IntegrationServer.EAccounting.Company("oppfrisk-1")
+        company.Accounts.Add(1920, "Bank")
+        company.Accounts.Add(3000, "Salg")
+
+        Dim receipt As String = SendToEAccounting(CashSale(Environment.TickCount, 60D), "oppfrisk-1")
+
+        Assert.Contains("sendt til eAccounting", File.ReadAllText(receipt, System.Text.Encoding.GetEncoding(1252)))
+        Dim voucher = Assert.Single(company.Vouchers)
+        Assert.StartsWith("Kassejournal 4 (B", CStr(voucher("VoucherText")))
+    End Sub
+
+    <Fact>
+    Public Sub VismaEAccountingWithoutTheSalesAccountIsRefusedAndNothingPosted()
+        Dim company = IntegrationServer.EAccounting.Company("oppfrisk-2")
+        company.Accounts.Add(1920, "Bank")
+
+        Dim ex = Assert.ThrowsAny(Of WarningException)(Sub() SendToEAccounting(CashSale(Environment.TickCount, 40D), "oppfrisk-2"))
+        Assert.Contains("Mangler konto 3000 i Visma eAccounting", ex.Message)
+        Assert.Empty(company.Vouchers)
     End Sub
 
 End Class
