@@ -352,8 +352,8 @@ Partial Public Class Setup
       mAskOrderCountOnPark = My.Settings.AskOrderCountOnPark
       ' Both SMS passwords are kept encrypted in the settings and held in decrypted form in these
       ' fields.
-      mSMSPassword = PELLANOR.Encrypting.Decrypt(My.Settings.SMSPassword, "<SMS_PASSWORD_KEY>")
-      mSMSPasswordSelviFenReport = PELLANOR.Encrypting.Decrypt(My.Settings.SMSPasswordSelviFenReport, "<SMS_REPORT_PASSWORD_KEY>")
+      mSMSPassword = PELLANOR.Encrypting.Decrypt(My.Settings.SMSPassword, "8Hy4G")
+      mSMSPasswordSelviFenReport = PELLANOR.Encrypting.Decrypt(My.Settings.SMSPasswordSelviFenReport, "6jFHy")
       mSMSNumbersSelviFenReport = My.Settings.SMSNumbersSelviFenReport
 
       'Cash Machine

@@ -450,7 +450,7 @@ Partial Public Class Setup
     ''' to the caller and never stored in this class.
     ''' </summary>
     Public Shared Function GetSMSPassword() As String
-        Return Encrypting.Decrypt(My.Settings.SMSPassword, "<SMS_PASSWORD_KEY>")
+        Return Encrypting.Decrypt(My.Settings.SMSPassword, "8Hy4G")
     End Function
 
     ''' <summary>
@@ -458,6 +458,6 @@ Partial Public Class Setup
     ''' report, with its own key, so the two passwords can differ.
     ''' </summary>
     Public Shared Function GetSMSPasswordSelviFenReport() As String
-        Return Encrypting.Decrypt(My.Settings.SMSPasswordSelviFenReport, "<SMS_REPORT_PASSWORD_KEY>")
+        Return Encrypting.Decrypt(My.Settings.SMSPasswordSelviFenReport, "6jFHy")
     End Function
 End Class
