@@ -62,13 +62,13 @@ Partial Public Class ElectronicVouchers
         ''' </summary>
         Private Shared mClientId As String = "YOUR_FIKEN_CLIENT_ID"
         Private Shared mClientSecret As String = "YOUR_FIKEN_CLIENT_SECRET"
-        Private Shared mApiBaseUrl As String = "https://api.fiken.no/api/v2"
+        Private Shared mApiBaseUrl As String = My.Settings.FikenUrl & "api/v2"
         ''' <summary>
         ''' Format string filled by both GetAuthorizationLink overloads: {0} client id, {1}
         ''' URL-encoded redirect URI, {2} URL-encoded state.
         ''' </summary>
         Private Shared mAuthPath As String = "https://fiken.no/oauth/authorize?response_type=code&client_id={0}&redirect_uri={1}&state={2}"
-        Private Shared mTokenUri As String = "https://fiken.no/oauth/token"
+        Private Shared mTokenUri As String = My.Settings.FikenUrl & "oauth/token"
         Private Shared mRedirectUri As String = "https://127.0.0.1"
         Private Shared mAltalioRedirectUri As String = "https://portal.example/Fiken.aspx"
 

@@ -1,5 +1,5 @@
 ' The addresses of the web services the references call, and of the REST APIs of Tripletex,
-' PowerOffice Go and Visma eAccounting (its login and API), as user settings of My.Settings next
+' PowerOffice Go, Visma eAccounting and Fiken (login and API), as user settings of My.Settings next
 ' to the ones in My/Settings.Designer.vb. By default they point at this machine (127.0.0.1:8731,
 ' the IntegrationServer stand-in in stubs/IntegrationServer); a service it doesn't answer fails
 ' there, and the licence service is one of those, so every licence check is refused.
@@ -38,6 +38,17 @@ Namespace My
             End Get
             Set
                 Me("VismaEAccountingUrl") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1:8731/fiken/")>
+        Public Property FikenUrl() As String
+            Get
+                Return CType(Me("FikenUrl"), String)
+            End Get
+            Set
+                Me("FikenUrl") = value
             End Set
         End Property
 

@@ -5,7 +5,8 @@
 // e-conomic's books under /economic/ as the e-conomic SDK stand-in (stubs/Economic) calls them, and
 // Tripletex's REST API under /tripletex/v2/ (session, accounts, VAT types, vouchers) and PowerOffice
 // Go's under /poweroffice/ (client-credentials token, ledger accounts, cash journal vouchers) and
-// Visma eAccounting's under /eaccounting/ (refresh-token login, fiscal years, accounts, vouchers).
+// Visma eAccounting's under /eaccounting/ (refresh-token login, fiscal years, accounts, vouchers)
+// and Fiken's under /fiken/ (refresh-token login, companies, general journal entries).
 // Everything is kept in memory and answered from what was sent; any other path (the licence
 // service among them) gets 404, so a licence check is always refused.
 using System;
@@ -36,6 +37,7 @@ namespace IntegrationServer
             var tripletex = new Tripletex();
             var powerOffice = new PowerOffice();
             var eAccounting = new EAccounting();
+            var fiken = new Fiken();
             var loop = new Thread(() =>
             {
                 try
@@ -43,7 +45,7 @@ namespace IntegrationServer
                     while (listener.IsListening)
                     {
                         HttpListenerContext context = listener.GetContext();
-                        ThreadPool.QueueUserWorkItem(_ => Serve(office, economic, tripletex, powerOffice, eAccounting, context));
+                        ThreadPool.QueueUserWorkItem(_ => Serve(office, economic, tripletex, powerOffice, eAccounting, fiken, context));
                     }
                 }
                 catch (HttpListenerException) { }
@@ -53,7 +55,7 @@ namespace IntegrationServer
             return listener;
         }
 
-        private static void Serve(TwentyFourSevenOffice office, Economic economic, Tripletex tripletex, PowerOffice powerOffice, EAccounting eAccounting, HttpListenerContext context)
+        private static void Serve(TwentyFourSevenOffice office, Economic economic, Tripletex tripletex, PowerOffice powerOffice, EAccounting eAccounting, Fiken fiken, HttpListenerContext context)
         {
             try
             {
@@ -68,6 +70,8 @@ namespace IntegrationServer
                     powerOffice.Handle(context);
                 else if (path.StartsWith("/eaccounting/"))
                     eAccounting.Handle(context);
+                else if (path.StartsWith("/fiken/"))
+                    fiken.Handle(context);
                 else
                     Reply(context, 404, "text/plain", "not served here");
             }

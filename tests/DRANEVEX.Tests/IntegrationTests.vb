@@ -8,7 +8,7 @@ Imports Xunit
 ''' starts on 127.0.0.1:8731 (the address the web service settings point at). A journal goes
 ''' through ElectronicVouchers.VouchersToDisk as the journal run sends it: to 24SevenOffice, to
 ''' e-conomic's books (through the e-conomic SDK stand-in, stubs/Economic), and to the REST APIs of
-''' Tripletex, PowerOffice Go and Visma eAccounting; the database is the SQL Server stand-in
+''' Tripletex, PowerOffice Go, Visma eAccounting and Fiken; the database is the SQL Server stand-in
 ''' (bash stubs/TdsServer/start.sh; TDS_SERVER, TDS_DATABASE, TDS_USER, TDS_PASSWORD).
 ''' </summary>
 Public Class IntegrationTests
@@ -196,6 +196,35 @@ Public Class IntegrationTests
         Dim ex = Assert.ThrowsAny(Of WarningException)(Sub() SendToEAccounting(CashSale(Environment.TickCount, 40D), "oppfrisk-2"))
         Assert.Contains("Mangler konto 3000 i Visma eAccounting", ex.Message)
         Assert.Empty(company.Vouchers)
+    End Sub
+
+    Private Shared Sub SendToFiken(vouchers As List(Of DRANEVEX.Voucher), refreshToken As String)
+        Dim fileName As String = Path.Combine(Path.GetTempPath(), "fiken_" & Guid.NewGuid().ToString("N") & ".txt")
+        DRANEVEX.ElectronicVouchers.VouchersToDisk(fileName, vouchers, DRANEVEX.AccountingJournalTypeEnum.Fiken, 2, refreshToken, String.Empty, String.Empty, Nothing, Nothing)
+    End Sub
+
+    <Fact>
+    Public Sub CashJournalIsPostedAsAFikenJournalEntry()
+        Dim user = IntegrationServer.Fiken.User("fiken-1")
+        user.Accounts.Add("1920")
+        user.Accounts.Add("3000")
+
+        SendToFiken(CashSale(Environment.TickCount, 90D), "fiken-1")
+
+        Dim entry = Assert.Single(user.Entries)
+        Assert.Equal(2, CType(entry("lines"), Object()).Length)
+    End Sub
+
+    <Fact>
+    Public Sub FikenWithoutTheApiModuleIsRefusedAndNothingPosted()
+        Dim user = IntegrationServer.Fiken.User("fiken-2")
+        user.Accounts.Add("1920")
+        user.Accounts.Add("3000")
+        user.HasApiAccess = False
+
+        Dim ex = Assert.ThrowsAny(Of WarningException)(Sub() SendToFiken(CashSale(Environment.TickCount, 15D), "fiken-2"))
+        Assert.Contains("API-modulen er ikke aktivert", ex.Message)
+        Assert.Empty(user.Entries)
     End Sub
 
 End Class
