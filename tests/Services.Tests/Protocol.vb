@@ -119,7 +119,7 @@ Friend Module Protocol
     End Function
 
     Friend Function Sha1Hex(text As String) As String
-        Using sha As New Security.Cryptography.SHA1CryptoServiceProvider
+        Using sha As New System.Security.Cryptography.SHA1CryptoServiceProvider
             Return String.Concat(sha.ComputeHash(Encoding.GetEncoding(1252).GetBytes(text)).Select(Function(b) b.ToString("X2")))
         End Using
     End Function

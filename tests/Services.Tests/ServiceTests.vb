@@ -3,13 +3,14 @@ Imports Newtonsoft.Json.Linq
 Imports Xunit
 
 ''' <summary>
-''' A waiter, an article and a parked order for table "Bord 7", written through DRANEVEX as the
-''' waiter protocol writes them; the till's menu page "Pizza" for the hand-held (GroupID 21).
+''' A waiter, an article and a parked order for a table (its number is the order's Reference, as
+''' the waiter protocol and PayOnSite read it), written through DRANEVEX as the waiter protocol
+''' writes them; the till's menu page "Pizza" for the hand-held (GroupID 21).
 ''' </summary>
 Public Class ServiceData
     Public ReadOnly EmployeeId As Integer
     Public ReadOnly OrderId As Integer
-    Public ReadOnly Table As String = "Bord 7 " & Guid.NewGuid().ToString("N").Substring(0, 6)
+    Public ReadOnly Table As String = (7000000 + New Random().Next(1000000)).ToString()
 
     Public Sub New()
         PELLANOR.Database.CurrentDatabase = ConnectionString
@@ -20,7 +21,7 @@ Public Class ServiceData
         waiter.Save()
         EmployeeId = waiter.ID
         Dim article As New DRANEVEX.Article
-        article.ArticleNo = "T" & Table.Substring(7)
+        article.ArticleNo = "T" & Table
         article.Name = "Pizza Margherita"
         article.SalesPrice = 125D
         article.Save()
@@ -212,7 +213,7 @@ Public Class PayOnSiteTests
 
     <Fact>
     Public Sub UnknownTableAndCheckNumberAreNotFound()
-        Assert.Equal("ORDER_NOT_FOUND", CStr(Serve("/Get", New JObject From {{"TerminalId", "T1"}, {"Reference", "no such table"}})("Result")))
+        Assert.Equal("ORDER_NOT_FOUND", CStr(Serve("/Get", New JObject From {{"TerminalId", "T1"}, {"Reference", 987654321}})("Result")))
         Assert.Equal("ORDER_NOT_FOUND", CStr(Serve("/Pay", New JObject From {{"TerminalId", "T1"}, {"TerminalOperationId", "op-2"}, {"OrderId", 987654}, {"PaymentMethod", "cash"}})("Result")))
     End Sub
 End Class

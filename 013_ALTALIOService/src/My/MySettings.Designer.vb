@@ -19,7 +19,7 @@ Namespace My
         
         <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("127.0.0.1")>  _
         Public Property Server() As String
             Get
                 Return CType(Me("Server"),String)
@@ -31,7 +31,7 @@ Namespace My
         
         <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("ALTALIO")>  _
         Public Property Database() As String
             Get
                 Return CType(Me("Database"),String)
@@ -55,7 +55,7 @@ Namespace My
         
         <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("true")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("false")>  _
         Public Property MustUpgrade() As String
             Get
                 Return CType(Me("MustUpgrade"),String)
@@ -103,7 +103,7 @@ Namespace My
         
         <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("ALTALIOHandHeld")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("sa")>  _
         Public Property DbUser() As String
             Get
                 Return CType(Me("DbUser"),String)
@@ -115,7 +115,7 @@ Namespace My
         
         <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("TdsStub.1")>  _
         Public Property DbPassword() As String
             Get
                 Return CType(Me("DbPassword"),String)
