@@ -15,6 +15,8 @@ Public Enum Result
     Failure
     Cancel
     Ignore
+    Yes
+    Information
 End Enum
 
 ''' <summary>
@@ -22,7 +24,7 @@ End Enum
 ''' BackgroundWorker's e.Result.
 ''' </summary>
 Public Class FunctionResult
-    Public Sub New(result As Result, message As String)
+    Public Sub New(result As Result, Optional message As String = "")
         Me.Result = result
         Me.Message = message
     End Sub

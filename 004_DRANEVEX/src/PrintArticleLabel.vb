@@ -455,11 +455,11 @@ Public Class PrintArticleLabel
                             ' are positions. Pen width is l.Size in hundredths of an inch, e.g. 3
                             ' ≈ 0.76 mm. The rectangles below use Right - Left and Bottom - Top as
                             ' their size.
-                            e.Graphics.DrawLine(New Pen(l.Color, l.Size), (left + l.Left) / 0.254, (top + l.Top) / 0.254, (left + l.Right) / 0.254, (top + l.Bottom) / 0.254)
+                            e.Graphics.DrawLine(New Pen(l.Color, l.Size), (left + l.Left) / 0.254F, (top + l.Top) / 0.254F, (left + l.Right) / 0.254F, (top + l.Bottom) / 0.254F)
                         Case "fillrectangle"
-                            e.Graphics.FillRectangle(mBrushes(l.Color.ToArgb), (left + l.Left) / 0.254, (top + l.Top) / 0.254, (l.Right - l.Left) / 0.254, (l.Bottom - l.Top) / 0.254)
+                            e.Graphics.FillRectangle(mBrushes(l.Color.ToArgb), (left + l.Left) / 0.254F, (top + l.Top) / 0.254F, (l.Right - l.Left) / 0.254F, (l.Bottom - l.Top) / 0.254F)
                         Case "rectangle"
-                            e.Graphics.DrawRectangle(New Pen(l.Color, l.Size), (left + l.Left) / 0.254, (top + l.Top) / 0.254, (l.Right - l.Left) / 0.254, (l.Bottom - l.Top) / 0.254)
+                            e.Graphics.DrawRectangle(New Pen(l.Color, l.Size), (left + l.Left) / 0.254F, (top + l.Top) / 0.254F, (l.Right - l.Left) / 0.254F, (l.Bottom - l.Top) / 0.254F)
                         ' Check digits are computed over the pending #More text. For example,
                         ' "=12345" as #More followed by #Mod10 draws 12345 with its check digit
                         ' appended. With nothing pending, the input is empty.
@@ -773,7 +773,7 @@ case_code128:
                                                 If l.Vertical Then
                                                     b.RotateFlip(RotateFlipType.Rotate90FlipNone)
                                                 End If
-                                                e.Graphics.DrawImage(b, (left + l.Left) / 0.254, (top + l.Top) / 0.254)
+                                                e.Graphics.DrawImage(b, (left + l.Left) / 0.254F, (top + l.Top) / 0.254F)
                                             End If
                                         Case "smallcode128"
                                             Dim scale As Integer
@@ -796,7 +796,7 @@ case_code128:
                                                 If l.Vertical Then
                                                     b.RotateFlip(RotateFlipType.Rotate90FlipNone)
                                                 End If
-                                                e.Graphics.DrawImage(b, (left + l.Left) / 0.254, (top + l.Top) / 0.254)
+                                                e.Graphics.DrawImage(b, (left + l.Left) / 0.254F, (top + l.Top) / 0.254F)
                                             End If
                                         Case "ean13"
                                             ' A value that is not a valid GTIN-13 jumps to the
@@ -819,7 +819,7 @@ case_code128:
                                                     If l.Vertical Then
                                                         b.RotateFlip(RotateFlipType.Rotate90FlipNone)
                                                     End If
-                                                    e.Graphics.DrawImage(b, (left + l.Left) / 0.254, (top + l.Top) / 0.254)
+                                                    e.Graphics.DrawImage(b, (left + l.Left) / 0.254F, (top + l.Top) / 0.254F)
                                                 End If
                                             Else
                                                 GoTo case_code128
@@ -843,7 +843,7 @@ case_code128:
                                                 If l.Vertical Then
                                                     b.RotateFlip(RotateFlipType.Rotate90FlipNone)
                                                 End If
-                                                e.Graphics.DrawImage(b, (left + l.Left) / 0.254, (top + l.Top) / 0.254)
+                                                e.Graphics.DrawImage(b, (left + l.Left) / 0.254F, (top + l.Top) / 0.254F)
                                             End If
                                     End Select
                                 End If

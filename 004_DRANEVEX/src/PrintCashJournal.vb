@@ -420,7 +420,7 @@ Public Class PrintCashJournal
             ' within one year.
             mSelviFens.ApplySort(mPropertyDescriptor, System.ComponentModel.ListSortDirection.Ascending)
             'Don't consider if postingdate is another period than the first
-            mSelviFens.SetFilter(New FilterExpression(FilterOperation.And, mPropertyDescriptor, "<" & New Date(mSelviFens(0).PostingDate.Year + 1, 1, 1).ToString("yyyy-MM-dd")))
+            mSelviFens.SetFilter({New FilterExpression(FilterOperation.And, mPropertyDescriptor, "<" & New Date(mSelviFens(0).PostingDate.Year + 1, 1, 1).ToString("yyyy-MM-dd"))})
             ' Voucher building is shared with the copy overloads. True tells the caller that a
             ' number was reserved.
             CalculateVouchers(Compact)
@@ -1302,7 +1302,7 @@ Public Class PrintCashJournal
         mHelpUrl = Nothing
         If mVouchers.Count > 0 Then
             If mSetup Is Nothing Then mSetup = New Setup
-            If mSetup.AccountingJournalType > AccountingJournalType.None Then
+            If mSetup.AccountingJournalType > AccountingJournalTypeEnum.None Then
                 Dim mAttachments As New Dictionary(Of Integer, List(Of PELLANOR.no.galderel.webservices.EmailAttachment))
                 ' Settlement PDFs are keyed like the vouchers: under the journal number in compact
                 ' mode, otherwise under each cash specification number. Each key collects a Z
@@ -1321,12 +1321,12 @@ Public Class PrintCashJournal
                         Dim d As C1.C1Pdf.C1PdfDocument = pdt.GetPdf
                         Using s As New IO.MemoryStream
                             d.Save(s)
-                            mAttachments(CashSpec).Add(PELLANOR.Email.MakeAttachment(s.ToArray, "Z-Rapport " & dt.CashSpecificationNo & ".pdf", PELLANOR.no.galderel.webservices.AttachmentTypeEnum.NotSet, 0))
+                            mAttachments(CashSpec).Add(PELLANOR.Email.MakeAttachment(s.ToArray, "Z-Rapport " & dt.CashSpecificationNo & ".pdf", PELLANOR.no.galderel.webservices.AttachmentTypeEnum.Unknown, 0))
                         End Using
                         d = pdt.GetITUReconciliationPdf
                         Using s As New IO.MemoryStream
                             d.Save(s)
-                            mAttachments(CashSpec).Add(PELLANOR.Email.MakeAttachment(s.ToArray, "Bankterminalutskrift for Z-Rapport " & dt.CashSpecificationNo & ".pdf", PELLANOR.no.galderel.webservices.AttachmentTypeEnum.NotSet, 0))
+                            mAttachments(CashSpec).Add(PELLANOR.Email.MakeAttachment(s.ToArray, "Bankterminalutskrift for Z-Rapport " & dt.CashSpecificationNo & ".pdf", PELLANOR.no.galderel.webservices.AttachmentTypeEnum.Unknown, 0))
                         End Using
                     Next
                 End If
@@ -1382,13 +1382,13 @@ Public Class PrintCashJournal
                     ' the mail is still sent.
                     Dim AttachmentList As New List(Of PELLANOR.no.galderel.webservices.EmailAttachment)
                     For Each c As String In cvfiles
-                        AttachmentList.Add(PELLANOR.Email.MakeAttachment(c, Nothing, PELLANOR.no.galderel.webservices.AttachmentTypeEnum.NotSet, 0))
+                        AttachmentList.Add(PELLANOR.Email.MakeAttachment(c, Nothing, PELLANOR.no.galderel.webservices.AttachmentTypeEnum.Unknown, 0))
                     Next
                     Try
                         Dim PDFDoc As C1.C1Pdf.C1PdfDocument = Voucher.GetPdf(mSetup.Printer, mVouchers, mHeading)
                         Dim mMemorySteam As New System.IO.MemoryStream
                         PDFDoc.Save(mMemorySteam)
-                        AttachmentList.Add(PELLANOR.Email.MakeAttachment(mMemorySteam.ToArray, "Kassejournal " & mCashJournalNo & " - Hovedbok.pdf", PELLANOR.no.galderel.webservices.AttachmentTypeEnum.NotSet, 0))
+                        AttachmentList.Add(PELLANOR.Email.MakeAttachment(mMemorySteam.ToArray, "Kassejournal " & mCashJournalNo & " - Hovedbok.pdf", PELLANOR.no.galderel.webservices.AttachmentTypeEnum.Unknown, 0))
                     Catch ex As Exception
                         mMessage &= vbCrLf & "Feilmelding ved generering av PDF for kassejournal " & mCashJournalNo & "(" & ex.Message & ")."
                         mMessageIcon = MessageBoxIcon.Exclamation

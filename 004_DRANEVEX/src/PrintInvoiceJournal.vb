@@ -152,7 +152,7 @@ Public Class PrintInvoiceJournal
     Private Shared Sub bw_DoWork(ByVal sender As Object, ByVal e As DoWorkEventArgs)
         Select Case SetupUI.GetInvoiceJournalType()
             Case JournalType.Manual
-                e.Result = New FunctionResult(Result.[Nothing], String.Empty)
+                e.Result = New FunctionResult(Result.None, String.Empty)
             Case JournalType.Daily
                 e.Result = DoAutoJournal(Now.AddDays(-1), sender, e)
             Case JournalType.Weekly
@@ -175,7 +175,7 @@ Public Class PrintInvoiceJournal
         Else
             Dim jobResult As FunctionResult = e.Result
             Select Case jobResult.Result
-                Case Result.[Nothing]
+                Case Result.None
                 Case Result.Success, Result.SuccessWithNotifications
                     SetupUI.SendAdminEmail("Automatisk fakturajournal OK for " & Setup.SharedLicenceNo & " " & Setup.SharedName, "Hei" & vbCrLf & vbCrLf & "Automatisk fakturajournal er kjørt")
                 Case Result.SuccessWithWarnings
@@ -197,7 +197,7 @@ Public Class PrintInvoiceJournal
         While True
             If bw.CancellationPending Then
                 e.Cancel = True
-                Return New FunctionResult(Result.[Nothing], String.Empty)
+                Return New FunctionResult(Result.None, String.Empty)
             End If
             Using l As New Lock(LockObjectType.AutoJob, 0, My.User.Name, 60)
                 Select Case l.Lock
@@ -217,7 +217,7 @@ Public Class PrintInvoiceJournal
                                 ' result means no unjournaled orders were found, so no number was
                                 ' reserved and the run ends with the Nothing result.
                                 If pijl.CalculateVouchers(dt, SetupUI.GetInvoiceJournalSpecified OrElse ElectronicVouchers.MustSpecifyEachInvoice(pijl.mSetup.AccountingJournalType)) = False Then
-                                    Return New FunctionResult(Result.[Nothing], String.Empty)
+                                    Return New FunctionResult(Result.None, String.Empty)
                                 End If
                             Catch ex As Exception
                                 ' A failed calculation releases the journal number that may
@@ -300,16 +300,16 @@ Public Class PrintInvoiceJournal
                             For index = 1 To 15
                                 If bw.CancellationPending Then
                                     e.Cancel = True
-                                    Return New FunctionResult(Result.[Nothing], String.Empty)
+                                    Return New FunctionResult(Result.None, String.Empty)
                                 End If
                                 Threading.Thread.Sleep(2000)
                             Next
                             Continue While
                         Else
-                            Return New FunctionResult(Result.[Nothing], String.Empty)
+                            Return New FunctionResult(Result.None, String.Empty)
                         End If
                     Case Else
-                        Return New FunctionResult(Result.[Nothing], String.Empty)
+                        Return New FunctionResult(Result.None, String.Empty)
                 End Select
             End Using
         End While
@@ -395,7 +395,7 @@ Public Class PrintInvoiceJournal
             mOrdersToDo.ApplySort(property1, ListSortDirection.Ascending)
 
             'Make sure that only same year is included
-            mOrdersToDo.SetFilter(New FilterExpression(FilterOperation.[Nothing], property1, "<" & New Date(mOrdersToDo(0).InvoiceDate.GetValueOrDefault(Now).Year + 1, 1, 1).ToString("yyyy-MM-dd")))
+            mOrdersToDo.SetFilter({New FilterExpression(FilterOperation.[Nothing], property1, "<" & New Date(mOrdersToDo(0).InvoiceDate.GetValueOrDefault(Now).Year + 1, 1, 1).ToString("yyyy-MM-dd"))})
             ' Re-sorted by invoice number, then Id, so orders that share a group invoice number
             ' sit next to each other and ties come out in a fixed order.
             mOrdersToDo.ApplySort(New ListSortDescriptionCollection(New ListSortDescription() {New ListSortDescription(System.ComponentModel.TypeDescriptor.GetProperties(GetType(Order)).Find("InvoiceNo", True), ListSortDirection.Ascending), New ListSortDescription(System.ComponentModel.TypeDescriptor.GetProperties(GetType(Order)).Find("Id", True), System.ComponentModel.ListSortDirection.Ascending)}))
@@ -771,7 +771,7 @@ Public Class PrintInvoiceJournal
                     Dim attachments As New List(Of PELLANOR.no.galderel.webservices.EmailAttachment)
 
                     For Each item As String In files
-                        attachments.Add(PELLANOR.Email.MakeAttachment(item))
+                        attachments.Add(PELLANOR.Email.MakeAttachment(item, Nothing))
                     Next
                     Try
                         Dim pdf As C1.C1Pdf.C1PdfDocument = Voucher.GetPdf(mSetup.Printer, mVouchers, mHeading)
@@ -820,7 +820,7 @@ Public Class PrintInvoiceJournal
         Dim res As FunctionResult = DirectDebit.WriteFile(mOrdersToDo, mSetup)
 
         Select Case res.Result
-            Case Result.[Nothing]
+            Case Result.None
                 mMessageIcon = MessageBoxIcon.None
                 Return False
             Case Result.Success
@@ -845,7 +845,7 @@ Public Class PrintInvoiceJournal
         If mSetup Is Nothing Then mSetup = New Setup
         Dim res As FunctionResult = ElectronicReminders.SendToFactoring(mOrdersToDo, mSetup)
         Select Case res.Result
-            Case Result.[Nothing]
+            Case Result.None
                 mMessageIcon = MessageBoxIcon.None
                 Return False
             Case Result.Success
@@ -872,7 +872,7 @@ Public Class PrintInvoiceJournal
         If mSetup.ReminderFormat > 0 Then
             Dim res As FunctionResult = ElectronicReminders.GenerateReminders(mOrdersToDo, mSetup)
             Select Case res.Result
-                Case Result.[Nothing]
+                Case Result.None
                     mMessageIcon = MessageBoxIcon.None
                     Return False
                 Case Result.Success

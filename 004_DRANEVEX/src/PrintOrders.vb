@@ -787,7 +787,7 @@ Public Class PrintOrders
     ''' </summary>
     Private Sub PrintOrders_Opos(ByVal p As PosPrinter)
         Dim linelength As Integer = p.RecLineChars
-        Dim sb As New Text.StringBuilder
+        Dim sb As New System.Text.StringBuilder
 
         sb.Append(OposPrinter.PrintTopLogo)
 
@@ -833,12 +833,12 @@ Public Class PrintOrders
             For Each kvp As KeyValuePair(Of Integer, Decimal) In mTotalPrGroup
                 ' The name is cut to the line width minus 24 so the two 12-character amounts still
                 ' fit; on a 42-character receipt that leaves 18 characters.
-                sb.AppendLine(OposPrinter.MakeLine(Left((New MainGroup(kvp.Key)).Name, linelength - 24), , kvp.Value.ToString("n").PadLeft(12) & mCreditTotalprGroup(kvp.Key).ToString("n").PadLeft(12)))
+                sb.AppendLine(OposPrinter.MakeLine(Left((New MainGroup(kvp.Key)).Name, linelength - 24), Nothing, kvp.Value.ToString("n").PadLeft(12) & mCreditTotalprGroup(kvp.Key).ToString("n").PadLeft(12)))
             Next
 
             If mTotalPrGroup.Count > 1 Then
                 sb.AppendLine(StrDup(linelength, "-"))
-                sb.AppendLine(OposPrinter.MakeLine("Totalt", , mTotal.ToString("n").PadLeft(12) & mCreditTotal.ToString("n").PadLeft(12)))
+                sb.AppendLine(OposPrinter.MakeLine("Totalt", Nothing, mTotal.ToString("n").PadLeft(12) & mCreditTotal.ToString("n").PadLeft(12)))
             End If
         End If
 
@@ -848,12 +848,12 @@ Public Class PrintOrders
             sb.AppendLine(OposPrinter.Bold & "Medarbeidere")
             sb.Append(OposPrinter.Reset)
             For Each kvp As KeyValuePair(Of Integer, Decimal) In mTotalPrEmployee
-                sb.AppendLine(OposPrinter.MakeLine(Left((New Employee(kvp.Key)).Name, linelength - 24), , kvp.Value.ToString("n").PadLeft(12) & mCreditTotalprEmployee(kvp.Key).ToString("n").PadLeft(12)))
+                sb.AppendLine(OposPrinter.MakeLine(Left((New Employee(kvp.Key)).Name, linelength - 24), Nothing, kvp.Value.ToString("n").PadLeft(12) & mCreditTotalprEmployee(kvp.Key).ToString("n").PadLeft(12)))
             Next
 
             If mTotalPrEmployee.Count > 1 Then
                 sb.AppendLine(StrDup(linelength, "-"))
-                sb.AppendLine(OposPrinter.MakeLine("Totalt", , mTotal.ToString("n").PadLeft(12) & mCreditTotal.ToString("n").PadLeft(12)))
+                sb.AppendLine(OposPrinter.MakeLine("Totalt", Nothing, mTotal.ToString("n").PadLeft(12) & mCreditTotal.ToString("n").PadLeft(12)))
             End If
 
             sb.AppendLine()
@@ -868,19 +868,19 @@ Public Class PrintOrders
             ' This table has an extra 4-character count column, so names are cut to the line width
             ' minus 28.
             For Each kvp As KeyValuePair(Of Integer, Decimal) In mCashPrEmployee
-                sb.AppendLine(OposPrinter.MakeLine(Left((New Employee(kvp.Key)).Name, linelength - 28), , mCountPrEmployee(kvp.Key).ToString("0").PadLeft(4) & kvp.Value.ToString("n").PadLeft(12) & mBankPrEmployee(kvp.Key).ToString("n").PadLeft(12)))
+                sb.AppendLine(OposPrinter.MakeLine(Left((New Employee(kvp.Key)).Name, linelength - 28), Nothing, mCountPrEmployee(kvp.Key).ToString("0").PadLeft(4) & kvp.Value.ToString("n").PadLeft(12) & mBankPrEmployee(kvp.Key).ToString("n").PadLeft(12)))
             Next
 
             If mCashPrEmployee.Count > 1 Then
                 sb.AppendLine(StrDup(linelength, "-"))
-                sb.AppendLine(OposPrinter.MakeLine("Totalt", , mCashTotal.ToString("n").PadLeft(12) & mBankTotal.ToString("n").PadLeft(12)))
+                sb.AppendLine(OposPrinter.MakeLine("Totalt", Nothing, mCashTotal.ToString("n").PadLeft(12) & mBankTotal.ToString("n").PadLeft(12)))
             End If
 
         End If
 
         If mExcludeTurnover > 0 Then
             sb.AppendLine()
-            sb.AppendLine(OposPrinter.MakeLine("Unntatt statistikk", , mExcludeTurnover.ToString("n").PadLeft(12) & mCreditExcludeTurnover.ToString("n").PadLeft(12)))
+            sb.AppendLine(OposPrinter.MakeLine("Unntatt statistikk", Nothing, mExcludeTurnover.ToString("n").PadLeft(12) & mCreditExcludeTurnover.ToString("n").PadLeft(12)))
         End If
 
         sb.AppendLine()
@@ -1025,7 +1025,7 @@ Public Class PrintOrders
     ''' </summary>
     Private Sub PrintArticles_OPOS(ByVal p As PosPrinter)
         Dim linelength As Integer = p.RecLineChars
-        Dim sb As New Text.StringBuilder
+        Dim sb As New System.Text.StringBuilder
 
         sb.Append(OposPrinter.PrintTopLogo)
 
@@ -1192,7 +1192,7 @@ Public Class PrintOrders
     ''' </summary>
     Private Sub PrintReference_OPOS(ByVal p As PosPrinter)
         Dim linelength As Integer = p.RecLineChars
-        Dim sb As New Text.StringBuilder
+        Dim sb As New System.Text.StringBuilder
 
         sb.Append(OposPrinter.PrintTopLogo)
 
@@ -1228,12 +1228,12 @@ Public Class PrintOrders
 
         sb.AppendLine(StrDup(linelength, "-"))
         For Each kvp As KeyValuePair(Of String, Decimal()) In mTotalPrReference
-            sb.AppendLine(OposPrinter.MakeLine(Left(kvp.Key, linelength - 17), , kvp.Value(1).ToString("0").PadLeft(5) & kvp.Value(0).ToString("n").PadLeft(12)))
+            sb.AppendLine(OposPrinter.MakeLine(Left(kvp.Key, linelength - 17), Nothing, kvp.Value(1).ToString("0").PadLeft(5) & kvp.Value(0).ToString("n").PadLeft(12)))
         Next
         sb.AppendLine(StrDup(linelength, "-"))
         ' Unlike the other receipt reports, this totals line is printed even when there is only
         ' one reference.
-        sb.AppendLine(OposPrinter.MakeLine("Totalt", , mOrders.Count.ToString.PadLeft(5) & mTotal.ToString("n").PadLeft(12)))
+        sb.AppendLine(OposPrinter.MakeLine("Totalt", Nothing, mOrders.Count.ToString.PadLeft(5) & mTotal.ToString("n").PadLeft(12)))
 
         sb.AppendLine()
         sb.AppendLine("Beløp er ordretotal ink.mva og ikke avrundet")

@@ -432,7 +432,7 @@ Partial Public Class PrintSelviFen
 
               Dim summaryDecimals As List(Of Decimal) = sales(prev(mCurrentPrintSubItem))
 
-              sTypeName = Entities.CashPayment.GetLocalizedName(prev(mCurrentPrintSubItem))
+              sTypeName = CashPayment.GetLocalizedName(prev(mCurrentPrintSubItem), Nothing)
 
               e.Graphics.DrawString(sTypeName, fnt, Brushes.Black, New RectangleF(10, y, 100, fnt.Height))
               ' The count column shows how many entries the list holds. For cash and credit that
@@ -571,7 +571,7 @@ Partial Public Class PrintSelviFen
               ' This inner loop is not resumable, which is why the block is checked for room as a
               ' whole.
               For Each kvp As KeyValuePair(Of Integer, List(Of Decimal)) In sales(prev(mCurrentPrintSubItem))
-                sTypeName = Entities.CashPayment.GetLocalizedName(kvp.Key)
+                sTypeName = CashPayment.GetLocalizedName(kvp.Key, Nothing)
                 e.Graphics.DrawString(sTypeName, fnt, Brushes.Black, New RectangleF(10, y, 100, fnt.Height))
                 e.Graphics.DrawString(kvp.Value.Count, fnt, Brushes.Black, New RectangleF(width - x - 170, y, 70, fnt.Height), lFormatNoCut)
                 e.Graphics.DrawString(kvp.Value.Sum(Function(item As Decimal) item).ToString("n"), fnt, Brushes.Black, New RectangleF(width - x - 100, y, 100, fnt.Height), lFormatNoCut)

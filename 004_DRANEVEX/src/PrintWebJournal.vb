@@ -238,7 +238,7 @@ Public Class PrintWebJournal
                                 End If
                             Catch ex As Exception
                                 obj.PrintNotOk()
-                                Log.WriteLog(LogTypeEnum.WebJournal, My.Computer.Name, My.User.Name,,,, 0, 0, "Automatisk webjournal feilet: " & ex.ToString)
+                                Log.WriteLog(LogTypeEnum.WebJournal, My.Computer.Name, My.User.Name, 0, 0, String.Empty, 0, 0, "Automatisk webjournal feilet: " & ex.ToString)
                                 Throw
                             End Try
                             ' PrintOK accepts the shipment changes, reported here as updating
@@ -248,9 +248,9 @@ Public Class PrintWebJournal
                             Try
                                 mAutoJournalLastStatus = String.Format("Oppdaterer nettbutikk leveringer med journalnummer ({0} stk)", obj.mOrderShipmentsToDo.Count)
                                 obj.PrintOK()
-                                Log.WriteLog(LogTypeEnum.WebJournal, My.Computer.Name, My.User.Name,,,, 0, 0, "Automatisk webjournal godkjent")
+                                Log.WriteLog(LogTypeEnum.WebJournal, My.Computer.Name, My.User.Name, 0, 0, String.Empty, 0, 0, "Automatisk webjournal godkjent")
                             Catch ex As Exception
-                                Log.WriteLog(LogTypeEnum.WebJournal, My.Computer.Name, My.User.Name,,,, 0, 0, "Automatisk webjournal feilet ved lagring av ordrene: " & ex.ToString)
+                                Log.WriteLog(LogTypeEnum.WebJournal, My.Computer.Name, My.User.Name, 0, 0, String.Empty, 0, 0, "Automatisk webjournal feilet ved lagring av ordrene: " & ex.ToString)
                                 Throw New System.ComponentModel.WarningException("Noe galt skjedde ved lagring av ordrene, si ifra til din forhandler", ex)
                             End Try
                             ' From here on the journal is already confirmed; failures the
@@ -270,7 +270,7 @@ Public Class PrintWebJournal
                             If Warnings.Count = 0 Then
                                 Return New PELLANOR.FunctionResult(PELLANOR.Result.OK)
                             Else
-                                Log.WriteLog(LogTypeEnum.WebJournal, My.Computer.Name, My.User.Name,,,, 0, 0, "Automatisk webjournal advarsler: " & vbNewLine & Join(Warnings.ToArray, vbNewLine))
+                                Log.WriteLog(LogTypeEnum.WebJournal, My.Computer.Name, My.User.Name, 0, 0, String.Empty, 0, 0, "Automatisk webjournal advarsler: " & vbNewLine & Join(Warnings.ToArray, vbNewLine))
                                 Return New PELLANOR.FunctionResult(PELLANOR.Result.Warning, Join(Warnings.ToArray, vbNewLine))
                             End If
                         Catch ex As Exception
@@ -336,7 +336,7 @@ Public Class PrintWebJournal
         mOrderShipmentsToDo = New PELLANOR.SmartList(Of OrderShipment)("JournalNo=" & mJournalNo)
         mOrderShipmentsToDo.ApplySort(TypeDescriptor.GetProperties(GetType(OrderShipment)).Find("DateTime", True), System.ComponentModel.ListSortDirection.Ascending)
         CalculateVouchers(Specified)
-        Log.WriteLog(LogTypeEnum.WebJournal, My.Computer.Name, My.User.Name,,,, 0, 0, "Kopi: " & mHeading)
+        Log.WriteLog(LogTypeEnum.WebJournal, My.Computer.Name, My.User.Name, 0, 0, String.Empty, 0, 0, "Kopi: " & mHeading)
     End Sub
 
     ''' <summary>
@@ -353,7 +353,7 @@ Public Class PrintWebJournal
         mOrderShipmentsToDo = New PELLANOR.SmartList(Of OrderShipment)("(JournalNo<>0) and ShipmentDateTime>='" & FromDate.Date.ToString("s") & "' and ShipmentDateTime<'" & ToDate.Date.AddDays(1).ToString("s") & "'")
         mOrderShipmentsToDo.ApplySort(TypeDescriptor.GetProperties(GetType(OrderShipment)).Find("DateTime", True), System.ComponentModel.ListSortDirection.Ascending)
         CalculateVouchers(Specified)
-        Log.WriteLog(LogTypeEnum.WebJournal, My.Computer.Name, My.User.Name,,,, 0, 0, "Kopi: " & mHeading)
+        Log.WriteLog(LogTypeEnum.WebJournal, My.Computer.Name, My.User.Name, 0, 0, String.Empty, 0, 0, "Kopi: " & mHeading)
     End Sub
 
     ''' <summary>
@@ -369,7 +369,7 @@ Public Class PrintWebJournal
             mJournalNo = Setup.GetNextWebJournalNo
             mHeading = "Webjournal " & mJournalNo
             If Specified Then mHeading = "Spesifisert " & mHeading
-            Log.WriteLog(LogTypeEnum.WebJournal, My.Computer.Name, My.User.Name,,,, 0, 0, mHeading)
+            Log.WriteLog(LogTypeEnum.WebJournal, My.Computer.Name, My.User.Name, 0, 0, String.Empty, 0, 0, mHeading)
             Dim X = TypeDescriptor.GetProperties(GetType(OrderShipment)).Find("DateTime", True)
             mOrderShipmentsToDo.ApplySort(X, System.ComponentModel.ListSortDirection.Ascending)
             ' Keeps one journal inside one calendar year: after sorting, the first shipment is
@@ -586,7 +586,7 @@ Public Class PrintWebJournal
                 If mSetup.AccountantEmail <> String.Empty Then
                     Dim attachments As New List(Of PELLANOR.no.galderel.webservices.EmailAttachment)
                     For Each filename In fileNames
-                        attachments.Add(PELLANOR.Email.MakeAttachment(filename))
+                        attachments.Add(PELLANOR.Email.MakeAttachment(filename, Nothing))
                     Next
                     ' The PDFs are built in memory with the setup's printer; if that fails,
                     ' the mail is still sent with only the accounting files.

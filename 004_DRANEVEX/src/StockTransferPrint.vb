@@ -211,7 +211,7 @@ Public Class StockTransferPrint
                             ' print from mCurrentSubLine onward, so it can differ on a
                             ' continuation page.
                             For n As Integer = mCurrentSubLine To mOrder.OrderLines(mCurrentLine).SerialNumbers.Count - 1
-                                corWidth = e.Graphics.MeasureString(mOrder.OrderLines(mCurrentLine).SerialNumbers(n).nh, mStdFont).Width
+                                corWidth = e.Graphics.MeasureString(mOrder.OrderLines(mCurrentLine).SerialNumbers(n).SerialNumber, mStdFont).Width
                                 If corWidth > SubLineWidth Then SubLineWidth = corWidth
                             Next
                             'Determine max columns
@@ -219,7 +219,7 @@ Public Class StockTransferPrint
                             '...Loop sublines
                             Do While mCurrentSubLine < mOrder.OrderLines(mCurrentLine).SerialNumbers.Count
                                 '...Print subline
-                                e.Graphics.DrawString(mOrder.OrderLines(mCurrentLine).SerialNumbers(mCurrentSubLine).nh, mStdFont, Brushes.Black, GoodsNoWidth + 10 + (sColumn * SubLineWidth), top)
+                                e.Graphics.DrawString(mOrder.OrderLines(mCurrentLine).SerialNumbers(mCurrentSubLine).SerialNumber, mStdFont, Brushes.Black, GoodsNoWidth + 10 + (sColumn * SubLineWidth), top)
                                 '...Increment column
                                 sColumn += 1
                                 ' Serial numbers fill sMaxColumns columns across the description
