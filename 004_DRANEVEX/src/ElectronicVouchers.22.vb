@@ -85,7 +85,7 @@ Partial Public Class ElectronicVouchers
         Private Shared mClientId As String = "YOUR_UNI_CLIENT_ID"
         Private Shared mClientSecret As String = "YOUR_UNI_CLIENT_SECRET"
         Private Shared mRedirectUri As String = "http://127.0.0.1:43200"
-        Private Shared mTokenUri As String = "https://login.unimicro.no/connect/token"
+        Private Shared mTokenUri As String = My.Settings.UniEconomyUrl & "connect/token"
         Private Shared mUniAuthPath As String = "https://login.unimicro.no/connect/authorize?client_id={0}&redirect_uri={1}&scope=profile+openid+offline_access+AppFramework+AppFramework.All&state={2}&response_type=code"
         Private Shared mDnbAuthPath As String = "https://login.dnbregnskap.dnb.no/connect/authorize?client_id={0}&redirect_uri={1}&scope=profile+openid+offline_access+AppFramework+AppFramework.All&state={2}&response_type=code"
         Private Shared mSrAuthPath As String = "https://login.regnskap.sparebank1.no/connect/authorize?client_id={0}&redirect_uri={1}&scope=profile+openid+offline_access+AppFramework+AppFramework.All&state={2}&response_type=code"
@@ -96,7 +96,7 @@ Partial Public Class ElectronicVouchers
         ''' Replaced by RefreshConnectionInfo and again by Connect from the token's claim; Client
         ''' reads it only when mClient is first built.
         ''' </summary>
-        Private Shared mApiBaseUrl As String = "https://api.unimicro.no/api/"
+        Private Shared mApiBaseUrl As String = My.Settings.UniEconomyUrl & "api/"
         ''' <summary>
         ''' Redirect target used only by the email-based GetAuthorizationLink overload.
         ''' </summary>

@@ -1,8 +1,8 @@
 ' The addresses of the web services the references call, and of the REST APIs of Tripletex,
-' PowerOffice Go, Visma eAccounting and Fiken (login and API), as user settings of My.Settings next
-' to the ones in My/Settings.Designer.vb. By default they point at this machine (127.0.0.1:8731,
-' the IntegrationServer stand-in in stubs/IntegrationServer); a service it doesn't answer fails
-' there, and the licence service is one of those, so every licence check is refused.
+' PowerOffice Go, Visma eAccounting, Fiken and Uni Economy (login and API), as user settings of
+' My.Settings next to the ones in My/Settings.Designer.vb. By default they point at this machine
+' (127.0.0.1:8731, the IntegrationServer stand-in in stubs/IntegrationServer); a service it doesn't
+' answer fails there, and the licence service is one of those, so every licence check is refused.
 ' DoNotDownloadWeborders is the web shop's own per-machine switch (WebShop.GetDoNotDownloadWeborders).
 Namespace My
 
@@ -49,6 +49,17 @@ Namespace My
             End Get
             Set
                 Me("FikenUrl") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1:8731/uni/")>
+        Public Property UniEconomyUrl() As String
+            Get
+                Return CType(Me("UniEconomyUrl"), String)
+            End Get
+            Set
+                Me("UniEconomyUrl") = value
             End Set
         End Property
 

@@ -6,7 +6,8 @@
 // Tripletex's REST API under /tripletex/v2/ (session, accounts, VAT types, vouchers) and PowerOffice
 // Go's under /poweroffice/ (client-credentials token, ledger accounts, cash journal vouchers) and
 // Visma eAccounting's under /eaccounting/ (refresh-token login, fiscal years, accounts, vouchers)
-// and Fiken's under /fiken/ (refresh-token login, companies, general journal entries).
+// Fiken's under /fiken/ (refresh-token login, companies, general journal entries) and Uni
+// Economy's under /uni/ (refresh-token login, companies, accounts, VAT types, journal entries).
 // Everything is kept in memory and answered from what was sent; any other path (the licence
 // service among them) gets 404, so a licence check is always refused.
 using System;
@@ -38,6 +39,7 @@ namespace IntegrationServer
             var powerOffice = new PowerOffice();
             var eAccounting = new EAccounting();
             var fiken = new Fiken();
+            var uni = new UniMicro();
             var loop = new Thread(() =>
             {
                 try
@@ -45,7 +47,7 @@ namespace IntegrationServer
                     while (listener.IsListening)
                     {
                         HttpListenerContext context = listener.GetContext();
-                        ThreadPool.QueueUserWorkItem(_ => Serve(office, economic, tripletex, powerOffice, eAccounting, fiken, context));
+                        ThreadPool.QueueUserWorkItem(_ => Serve(office, economic, tripletex, powerOffice, eAccounting, fiken, uni, context));
                     }
                 }
                 catch (HttpListenerException) { }
@@ -55,7 +57,7 @@ namespace IntegrationServer
             return listener;
         }
 
-        private static void Serve(TwentyFourSevenOffice office, Economic economic, Tripletex tripletex, PowerOffice powerOffice, EAccounting eAccounting, Fiken fiken, HttpListenerContext context)
+        private static void Serve(TwentyFourSevenOffice office, Economic economic, Tripletex tripletex, PowerOffice powerOffice, EAccounting eAccounting, Fiken fiken, UniMicro uni, HttpListenerContext context)
         {
             try
             {
@@ -72,6 +74,8 @@ namespace IntegrationServer
                     eAccounting.Handle(context);
                 else if (path.StartsWith("/fiken/"))
                     fiken.Handle(context);
+                else if (path.StartsWith("/uni/"))
+                    uni.Handle(context);
                 else
                     Reply(context, 404, "text/plain", "not served here");
             }

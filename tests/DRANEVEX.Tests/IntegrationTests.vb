@@ -8,8 +8,8 @@ Imports Xunit
 ''' starts on 127.0.0.1:8731 (the address the web service settings point at). A journal goes
 ''' through ElectronicVouchers.VouchersToDisk as the journal run sends it: to 24SevenOffice, to
 ''' e-conomic's books (through the e-conomic SDK stand-in, stubs/Economic), and to the REST APIs of
-''' Tripletex, PowerOffice Go, Visma eAccounting and Fiken; the database is the SQL Server stand-in
-''' (bash stubs/TdsServer/start.sh; TDS_SERVER, TDS_DATABASE, TDS_USER, TDS_PASSWORD).
+''' Tripletex, PowerOffice Go, Visma eAccounting, Fiken and Uni Economy; the database is the SQL
+''' Server stand-in (bash stubs/TdsServer/start.sh; TDS_SERVER, TDS_DATABASE, TDS_USER, TDS_PASSWORD).
 ''' </summary>
 Public Class IntegrationTests
     Implements IClassFixture(Of IntegrationTests.Server)
@@ -224,6 +224,33 @@ Public Class IntegrationTests
 
         Dim ex = Assert.ThrowsAny(Of WarningException)(Sub() SendToFiken(CashSale(Environment.TickCount, 15D), "fiken-2"))
         Assert.Contains("API-modulen er ikke aktivert", ex.Message)
+        Assert.Empty(user.Entries)
+    End Sub
+
+    Private Shared Sub SendToUniEconomy(vouchers As List(Of DRANEVEX.Voucher), refreshToken As String)
+        Dim fileName As String = Path.Combine(Path.GetTempPath(), "uni_" & Guid.NewGuid().ToString("N") & ".txt")
+        DRANEVEX.ElectronicVouchers.VouchersToDisk(fileName, vouchers, DRANEVEX.AccountingJournalTypeEnum.UniMicroApi, 1, refreshToken, String.Empty, String.Empty, Nothing, Nothing)
+    End Sub
+
+    <Fact>
+    Public Sub CashJournalIsPostedAsAUniEconomyJournalEntry()
+        Dim user = IntegrationServer.UniMicro.User("uni-1")
+        user.AddAccount(1920)
+        user.AddAccount(3000)
+
+        SendToUniEconomy(CashSale(Environment.TickCount, 45D), "uni-1")
+
+        Dim entry = Assert.Single(user.Entries)
+        Assert.Equal("Kassejournal 1", CStr(entry("Description")))
+    End Sub
+
+    <Fact>
+    Public Sub UniEconomyWithoutTheSalesAccountIsRefusedAndNothingPosted()
+        Dim user = IntegrationServer.UniMicro.User("uni-2")
+        user.AddAccount(1920)
+
+        Dim ex = Assert.ThrowsAny(Of WarningException)(Sub() SendToUniEconomy(CashSale(Environment.TickCount, 25D), "uni-2"))
+        Assert.Contains("Mangler konto 3000", ex.Message)
         Assert.Empty(user.Entries)
     End Sub
 
