@@ -14,6 +14,19 @@ Imports PELLANOR
 Public Class CashPayment
     Inherits ObjectBase
     Implements IChild
+
+    ''' <summary>
+    ''' CashPaymentType codes under the names the reports use: cash and the cash machine are the
+    ''' PaymentTypeEnum codes; a sum charged to the customer's account (Credit, AdditionalCharge) and a
+    ''' refund to a card through the Bambora terminal are types this version makes no payment of.
+    ''' </summary>
+    Public Enum CashPaymentTypeEnum
+        Cash = PaymentTypeEnum.Cash
+        CashMachine = PaymentTypeEnum.CashMachine
+        Credit = -15
+        AdditionalCharge = Credit
+        BamboraRefund = -16
+    End Enum
     
     Private mItuOptionalData As String
     Private mIntRef As Integer

@@ -197,6 +197,10 @@ End Enum
 
 <System.ComponentModel.TypeConverterAttribute(GetType(DRANEVEX.LocalizedEnumConverter))>
 Public Enum OrderType
+    ''' <summary>
+    ''' All (-1) is no order type of its own: a filter of every type (Log.ReadLog's default).
+    ''' </summary>
+    All = -1
     None
     Cash
     Credit
@@ -329,6 +333,16 @@ Public Enum LogTypeEnum
     CashReceiptPaid = 51
     ReprintCashReceipt = 52
     OrderCreated = 53
+    Action = 54
+    ArticleCancelUnSaved = 55
+    CollectingOrderClosed = 56
+    Credit = 57
+    ForeignReceiptNo = 58
+    OrderLineAdjusted = 59
+    OrderLinePartReturned = 60
+    OrderStatusChanged = 61
+    ReceiptRetrievedOverCounter = 62
+    RemovedUnsavedLine = 63
 End Enum
 
 <System.ComponentModel.TypeConverterAttribute(GetType(DRANEVEX.LocalizedEnumConverter))>
