@@ -165,6 +165,20 @@ Public Class BusinessTests
     End Sub
 
     <Fact>
+    Public Sub CashSaleIsSavedWithItsPayments()
+        Dim o = NewOrder(2, 50)
+        o.SetOrderType(DRANEVEX.OrderType.Cash)
+        o.CashPayments.Add(New DRANEVEX.CashPayment(DRANEVEX.PaymentTypeEnum.Cash, 60, o))
+        o.CashPayments.Add(New DRANEVEX.CashPayment(DRANEVEX.PaymentTypeEnum.BankCard, 40, o))
+        o.Save()
+
+        Dim loaded As New DRANEVEX.Order(o.ID)
+        Assert.Equal(DRANEVEX.OrderType.Cash, loaded.OrderType)
+        Assert.Equal(100D, loaded.CashPayments.Sum(Function(p) p.Amount))
+        Assert.Equal(60D, loaded.CashPayments.Single(Function(p) p.CashPaymentType = DRANEVEX.PaymentTypeEnum.Cash).Amount)
+    End Sub
+
+    <Fact>
     Public Sub OpenOrderReservesAndInvoicedOrderTakesFromStock()
         Dim o = NewOrder(3, 100, True)
         o.Save()
