@@ -61,6 +61,11 @@ Public Class BusinessTests
         Dim article = NewArticle(SalesGroup(), grossPrice)
         article.StockControl = stockControl
         article.Save()
+        Return NewOrder(article.ArticleNo, count)
+    End Function
+
+    ''' <summary>An order (not saved) for a new customer, with a line of count pieces of the article number or barcode given.</summary>
+    Private Shared Function NewOrder(articleNo As String, count As Decimal) As DRANEVEX.Order
         Dim seller As New DRANEVEX.Employee("Selger")
         seller.CanChangePrice = True
         seller.Save()
@@ -69,7 +74,7 @@ Public Class BusinessTests
         Dim o As New DRANEVEX.Order
         o.Customer.ID = buyer.ID
         o.Employee.ID = seller.ID
-        o.AddOrderLine(article.ArticleNo, count, seller.ID)
+        o.AddOrderLine(articleNo, count, seller.ID)
         Return o
     End Function
 
@@ -98,6 +103,34 @@ Public Class BusinessTests
         Assert.Equal({"L", "S"}, loaded.SizeColors.Select(Function(sc) sc.Size.Name).OrderBy(Function(n) n).ToArray())
         Assert.All(loaded.SizeColors, Sub(sc) Assert.Equal("Rød", sc.Color.Name))
         Assert.Equal("LEV-S", loaded.SizeColors.Single(Function(sc) sc.Size.ID = small.ID).SupplierArtNo)
+    End Sub
+
+    ''' <summary>A valid EAN-13 in the shop's own range (20), not used before.</summary>
+    Private Shared Function NewEan() As String
+        Dim digits = "20" & New Random().Next(0, 1000000000).ToString("D9") & "0"
+        Dim sum = 0
+        For i = 0 To 11
+            sum += (AscW(digits(i)) - 48) * If(i Mod 2 = 0, 1, 3)
+        Next
+        Return digits & ((10 - sum Mod 10) Mod 10).ToString()
+    End Function
+
+    <Fact>
+    Public Sub ScannedBarcodeOfASizeSellsThatSize()
+        Dim size As New DRANEVEX.Size With {.Name = "XL"}
+        size.Save()
+        Dim a = NewArticle(SalesGroup(), 200)
+        a.UseSizeColor = True
+        Dim sc = a.SizeColors.AddNew()
+        sc.Size.ID = size.ID
+        Dim ean = NewEan()
+        sc.EanNoString = ean
+        a.Save()
+
+        Dim o = NewOrder(ean, 1)
+        Assert.Equal(a.ID, o.OrderLines(0).Article.ID)
+        Assert.Equal(sc.ID, o.OrderLines(0).SizeColor.ID)
+        Assert.Equal(200D, o.Amount)
     End Sub
 
     <Fact>
