@@ -170,6 +170,16 @@ Public Class BusinessTests
     End Sub
 
     <Fact>
+    Public Sub OrganisationNumberIsFoundAgainWhateverItsSpacingButNotOnTheSameCustomer()
+        Dim digits = New Random().Next(800000000, 999999999).ToString()
+        Dim c = NewCustomer("Org AS")
+        c.CompanyNo = "NO " & digits.Substring(0, 3) & " " & digits.Substring(3, 3) & " " & digits.Substring(6) & " MVA"
+        c.Save()
+        Assert.Equal(c.CustomerNo, DRANEVEX.Customer.CheckDuplicateField(2, digits, 0))
+        Assert.Equal(0, DRANEVEX.Customer.CheckDuplicateField(2, digits, c.ID))
+    End Sub
+
+    <Fact>
     Public Sub CustomerWantingEhfWithoutOrganisationNumberIsRefused()
         Dim c = NewCustomer("EHF-kunde AS")
         c.CompanyNo = "123"
