@@ -343,9 +343,9 @@ Partial Public Class PrintSelviFen
               nRest -= oPayment.Amount
 
               Select Case oPayment.CashPaymentType
-                Case CashPaymentTypeEnum.Cash
+                Case CashPayment.CashPaymentTypeEnum.Cash
                   nCash += oPayment.Amount
-                Case CashPaymentTypeEnum.Credit
+                Case CashPayment.CashPaymentTypeEnum.Credit
                   nCredit += oPayment.Amount
                 ' Types other than cash and credit are recorded one entry per payment, and any tip
                 ' on them is collected for the adjustment below.
@@ -381,22 +381,22 @@ Partial Public Class PrintSelviFen
             ' Cash and credit add at most one entry per order, and only when non-zero. Their
             ' counts are therefore numbers of orders, while other types count individual payments.
             If nCredit <> 0 Then
-              If sales.TryGetValue(CashPaymentTypeEnum.Credit, summary) Then
+              If sales.TryGetValue(CashPayment.CashPaymentTypeEnum.Credit, summary) Then
                 summary.Add(nCredit)
               Else
                 summary = New List(Of Decimal)()
                 summary.Add(nCredit)
-                sales.Add(CashPaymentTypeEnum.Credit, summary)
+                sales.Add(CashPayment.CashPaymentTypeEnum.Credit, summary)
               End If
             End If
 
             If nCash <> 0 Then
-              If sales.TryGetValue(CashPaymentTypeEnum.Cash, summary) Then
+              If sales.TryGetValue(CashPayment.CashPaymentTypeEnum.Cash, summary) Then
                 summary.Add(nCash)
               Else
                 summary = New List(Of Decimal)()
                 summary.Add(nCash)
-                sales.Add(CashPaymentTypeEnum.Cash, summary)
+                sales.Add(CashPayment.CashPaymentTypeEnum.Cash, summary)
               End If
             End If
 
@@ -465,9 +465,9 @@ Partial Public Class PrintSelviFen
               nRest -= oPayment.Amount
 
               Select Case oPayment.CashPaymentType
-                Case CashPaymentTypeEnum.Cash
+                Case CashPayment.CashPaymentTypeEnum.Cash
                   nCash += oPayment.Amount
-                Case CashPaymentTypeEnum.Credit
+                Case CashPayment.CashPaymentTypeEnum.Credit
                   nCredit += oPayment.Amount
                 Case Else
                   ' When an employee's first entry is created, both the inner list and the inner
@@ -506,36 +506,36 @@ Partial Public Class PrintSelviFen
 
             If nCredit <> 0 Then
               If sales.TryGetValue(oOrder.Employee.ID, summary2) Then
-                If summary2.TryGetValue(CashPaymentTypeEnum.Credit, summary) Then
+                If summary2.TryGetValue(CashPayment.CashPaymentTypeEnum.Credit, summary) Then
                   summary.Add(nCredit)
                 Else
                   summary = New List(Of Decimal)()
                   summary.Add(nCredit)
-                  summary2.Add(CashPaymentTypeEnum.Credit, summary)
+                  summary2.Add(CashPayment.CashPaymentTypeEnum.Credit, summary)
                 End If
               Else
                 summary = New List(Of Decimal)()
                 summary.Add(nCredit)
                 summary2 = New Dictionary(Of Integer, List(Of Decimal))()
-                summary2.Add(CashPaymentTypeEnum.Credit, summary)
+                summary2.Add(CashPayment.CashPaymentTypeEnum.Credit, summary)
                 sales.Add(oOrder.Employee.ID, summary2)
               End If
             End If
 
             If nCash <> 0 Then
               If sales.TryGetValue(oOrder.Employee.ID, summary2) Then
-                If summary2.TryGetValue(CashPaymentTypeEnum.Cash, summary) Then
+                If summary2.TryGetValue(CashPayment.CashPaymentTypeEnum.Cash, summary) Then
                   summary.Add(nCash)
                 Else
                   summary = New List(Of Decimal)()
                   summary.Add(nCash)
-                  summary2.Add(CashPaymentTypeEnum.Cash, summary)
+                  summary2.Add(CashPayment.CashPaymentTypeEnum.Cash, summary)
                 End If
               Else
                 summary = New List(Of Decimal)()
                 summary.Add(nCash)
                 summary2 = New Dictionary(Of Integer, List(Of Decimal))()
-                summary2.Add(CashPaymentTypeEnum.Cash, summary)
+                summary2.Add(CashPayment.CashPaymentTypeEnum.Cash, summary)
                 sales.Add(oOrder.Employee.ID, summary2)
               End If
             End If
@@ -751,10 +751,10 @@ Partial Public Class PrintSelviFen
             e.HasMorePages = True
             Return
           End If
-          ' Counts drawer-opening log entries of the two listed types between the start of the
+          ' Counts the drawer-opening log entries (opened by key) between the start of the
           ' period and the cash-up time, within this till group. Section 34 runs the same query to
           ' break the count down per employee.
-          Dim oLogs As List(Of Log.LogItem) = Log.ReadLog(dtLastSelviFen, mSelviFen.DateTime, {LogTypeEnum.CopyReceiptCash, LogTypeEnum.Credit}, Nothing, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID)
+          Dim oLogs As List(Of Log.LogItem) = Log.ReadLog(dtLastSelviFen, mSelviFen.DateTime, {LogTypeEnum.CashDrawerOpenedByKey}, Nothing, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID)
           e.Graphics.DrawString("Åpning av kasseskuff", fnt, Brushes.Black, 0, y)
           e.Graphics.DrawString(oLogs.Count, fnt, Brushes.Black, New RectangleF(x, y, width, fnt.Height), lFormatNoCut)
           y += fnt.Height
@@ -825,7 +825,7 @@ Partial Public Class PrintSelviFen
             Return
           End If
 
-          Dim lst As List(Of Log.LogItem) = Log.ReadLog(dtLastSelviFen, mSelviFen.DateTime, {LogTypeEnum.DiscountPercent, LogTypeEnum.DiscountChanged, LogTypeEnum.DiscountAmount}, Nothing, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID)
+          Dim lst As List(Of Log.LogItem) = Log.ReadLog(dtLastSelviFen, mSelviFen.DateTime, {LogTypeEnum.DiscountChanged}, Nothing, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID)
 
           e.Graphics.DrawString("Rabatter", fnt, Brushes.Black, New RectangleF(0, y, 100, fnt.Height))
           e.Graphics.DrawString(lst.Count, fnt, Brushes.Black, New RectangleF(width - x - 170, y, 70, fnt.Height), lFormatNoCut)
@@ -852,14 +852,14 @@ Partial Public Class PrintSelviFen
 
           'Linjekorreksjoner
 
-          Dim oLogs As List(Of Log.LogItem) = Log.ReadLog(dtLastSelviFen, mSelviFen.DateTime, {LogTypeEnum.RemovedOrderLine, LogTypeEnum.RemovedUnsavedLine}, Nothing, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID, , 0)
+          Dim oLogs As List(Of Log.LogItem) = Log.ReadLog(dtLastSelviFen, mSelviFen.DateTime, {LogTypeEnum.OrderLineDeleted, LogTypeEnum.RemovedUnsavedLine}, Nothing, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID, , 0)
           ' The line-correction rows combine removed lines with count changes selected by the "<0"
           ' filter. The three lists are read with different trailing arguments and printed as
           ' separate rows.
-          oLogs.AddRange(Log.ReadLog(dtLastSelviFen, mSelviFen.DateTime, {LogTypeEnum.ChangedCount}, Nothing, String.Empty, 0, 0, "<0", mSelviFen.SelviFenGroup.ID, , 0))
+          oLogs.AddRange(Log.ReadLog(dtLastSelviFen, mSelviFen.DateTime, {LogTypeEnum.CountReduced}, Nothing, String.Empty, 0, 0, "<0", mSelviFen.SelviFenGroup.ID, , 0))
           Dim oLogs2 As List(Of Log.LogItem) = Log.ReadLog(dtLastSelviFen, mSelviFen.DateTime, {LogTypeEnum.RemovedUnsavedLine}, Nothing, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID, , -2)
-          Dim oLogs3 As List(Of Log.LogItem) = Log.ReadLog(dtLastSelviFen, mSelviFen.DateTime, {LogTypeEnum.RemovedOrderLine}, Nothing, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID, OrderType.Cash)
-          oLogs3.AddRange(Log.ReadLog(dtLastSelviFen, mSelviFen.DateTime, {LogTypeEnum.ChangedCount}, Nothing, String.Empty, 0, 0, "<0", mSelviFen.SelviFenGroup.ID, OrderType.Cash))
+          Dim oLogs3 As List(Of Log.LogItem) = Log.ReadLog(dtLastSelviFen, mSelviFen.DateTime, {LogTypeEnum.OrderLineDeleted}, Nothing, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID, OrderType.Cash)
+          oLogs3.AddRange(Log.ReadLog(dtLastSelviFen, mSelviFen.DateTime, {LogTypeEnum.CountReduced}, Nothing, String.Empty, 0, 0, "<0", mSelviFen.SelviFenGroup.ID, OrderType.Cash))
 
           If mCurrentPrintSubItem = -1 Then
             y += 10
@@ -918,7 +918,7 @@ Partial Public Class PrintSelviFen
 
         Case 17
 
-          Dim oLogs As List(Of Log.LogItem) = Log.ReadLog(dtLastSelviFen, mSelviFen.DateTime, {LogTypeEnum.PriceResearch}, Nothing, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID)
+          Dim oLogs As List(Of Log.LogItem) = Log.ReadLog(dtLastSelviFen, mSelviFen.DateTime, {LogTypeEnum.PriceQuery}, Nothing, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID)
 
           If mCurrentPrintSubItem = -1 Then
             y += 10
@@ -1006,7 +1006,7 @@ Partial Public Class PrintSelviFen
           y += fnt.Height
 
         Case 19
-          Dim oLogs As List(Of Log.LogItem) = Log.ReadLog(dtLastSelviFen, mSelviFen.DateTime, {LogTypeEnum.ReceiptCopy}, Nothing, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID)
+          Dim oLogs As List(Of Log.LogItem) = Log.ReadLog(dtLastSelviFen, mSelviFen.DateTime, {LogTypeEnum.ReprintCashReceipt}, Nothing, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID)
           y += 10
           If y + fnt.GetHeight(e.Graphics) > height Then
             e.HasMorePages = True
@@ -1055,7 +1055,7 @@ Partial Public Class PrintSelviFen
         Case 23
 
           'Godkjente fakturaer
-          Dim oLogs As List(Of Log.LogItem) = Log.ReadLog(dtLastSelviFen, mSelviFen.DateTime, {LogTypeEnum.OrderInvoiced}, Nothing, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID)
+          Dim oLogs As List(Of Log.LogItem) = Log.ReadLog(dtLastSelviFen, mSelviFen.DateTime, {LogTypeEnum.InvoicePrinted}, Nothing, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID)
           ' The whole section, heading included, is left out when no orders were invoiced. Its
           ' columns sit at fixed positions 110 and 180 rather than relative to the width.
           If oLogs.Count > 0 Then
@@ -1446,7 +1446,7 @@ Partial Public Class PrintSelviFen
 
           ' Reads the same drawer-opening entries as section 10 and lists how many each employee
           ' made. The section is left out when there are none.
-          Dim lst As List(Of Log.LogItem) = Log.ReadLog(dtLastSelviFen, mSelviFen.DateTime, {LogTypeEnum.CopyReceiptCash, LogTypeEnum.Credit}, Nothing, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID)
+          Dim lst As List(Of Log.LogItem) = Log.ReadLog(dtLastSelviFen, mSelviFen.DateTime, {LogTypeEnum.CashDrawerOpenedByKey}, Nothing, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID)
           If lst.Count > 0 Then
             If mCurrentPrintSubItem = -1 Then
               y += 10

@@ -644,7 +644,7 @@ Partial Public Class PrintSelviFen
                     ' Every ReadLog call in this method passes the same window and register group.
                     ' The calls differ in the log types and in a few of the fixed arguments.
                     Dim _logs = Log.ReadLog(lastZDateTime, mSelviFen.DateTime,
-                        New Integer() {LogTypeEnum.CashDrawerOpenedByKey, LogTypeEnum.CashDrawerOpenedByButton},
+                        New Integer() {LogTypeEnum.CashDrawerOpenedByKey},
                         0, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID, OrderType.All, -1, Nothing, Nothing)
 
                     '2. Åpning av kasseskuff (de kvalifiserte linjene med antall og totalt beløp, alle kvitteringer)
@@ -655,7 +655,7 @@ Partial Public Class PrintSelviFen
                 ' Copy-receipt logs are printed as a count plus the sum of each log's Amount.
                 Case 11
 
-                    Dim _logs = Log.ReadLog(lastZDateTime, mSelviFen.DateTime, New Integer() {LogTypeEnum.CopyReceiptPrinted},
+                    Dim _logs = Log.ReadLog(lastZDateTime, mSelviFen.DateTime, New Integer() {LogTypeEnum.ReprintCashReceipt},
                         0, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID, OrderType.All, -1, Nothing, Nothing)
 
                     '3. Kopikvitteringer (linje med antall og totalt beløp)
@@ -708,7 +708,7 @@ Partial Public Class PrintSelviFen
 
                     'Noen type korreksjoner direkte etter kontantsalg
                     Dim _logs = Log.ReadLog(lastZDateTime, mSelviFen.DateTime,
-                                            New Integer() {LogTypeEnum.DiscountTypeChanged, LogTypeEnum.DiscountChanged, LogTypeEnum.DiscountReset},
+                                            New Integer() {LogTypeEnum.DiscountChanged},
                                             0, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID, OrderType.All, -1, Nothing, Nothing)
                     _board.AppendLine(OposPrinter.MakeLine("Rabatter", Nothing _
                                                            , _logs.Count _
@@ -732,7 +732,7 @@ Partial Public Class PrintSelviFen
                     ' This query and the next use 0 in the argument before the two Nothing values.
                     ' The queries for _logs3 and _logs4 pass -2 and -1 there.
                     Dim _logs = Log.ReadLog(lastZDateTime, mSelviFen.DateTime,
-                                            New Integer() {LogTypeEnum.OrderLineRemoved, LogTypeEnum.OrderLinePartReturned},
+                                            New Integer() {LogTypeEnum.OrderLineDeleted, LogTypeEnum.OrderLinePartReturned},
                                             0, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID, OrderType.All, 0, Nothing, Nothing)
 
                     Dim _logs2 = Log.ReadLog(lastZDateTime, mSelviFen.DateTime,
@@ -748,7 +748,7 @@ Partial Public Class PrintSelviFen
                                              0, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID, OrderType.All, -2, Nothing, Nothing)
 
                     'Park og slett.
-                    Dim _logs4 = Log.ReadLog(lastZDateTime, mSelviFen.DateTime, New Integer() {LogTypeEnum.OrderLineRemoved},
+                    Dim _logs4 = Log.ReadLog(lastZDateTime, mSelviFen.DateTime, New Integer() {LogTypeEnum.OrderLineDeleted},
                                              0, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID, OrderType.Cash, -1, Nothing, Nothing)
                     'Park og endre
                     _logs4.AddRange(Log.ReadLog(lastZDateTime, mSelviFen.DateTime, New Integer() {LogTypeEnum.OrderLineAdjusted},
@@ -789,7 +789,7 @@ Partial Public Class PrintSelviFen
                 ' for article 11, both in main group 2, give one row with count 4.
                 Case 17
 
-                    Dim _logs = Log.ReadLog(lastZDateTime, mSelviFen.DateTime, New Integer() {LogTypeEnum.OrderLinePriceResearch},
+                    Dim _logs = Log.ReadLog(lastZDateTime, mSelviFen.DateTime, New Integer() {LogTypeEnum.PriceQuery},
                         0, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID, OrderType.All, -1, Nothing, Nothing)
 
                     '6.	Prisundersøkelser
@@ -1155,7 +1155,7 @@ Partial Public Class PrintSelviFen
                     'Motivasjon: Vi kan spore hvem som åpner kassen først om dagen, og vi kan holde øye med om noen har brukt altfor mye penger og på feil tid, og dette kan også føre til konfliktløsning senere
 
                     Dim _logs = Log.ReadLog(lastZDateTime, mSelviFen.DateTime,
-                        New Integer() {LogTypeEnum.CashDrawerOpenedByKey, LogTypeEnum.CashDrawerOpenedByButton},
+                        New Integer() {LogTypeEnum.CashDrawerOpenedByKey},
                         0, String.Empty, 0, 0, String.Empty, mSelviFen.SelviFenGroup.ID, OrderType.All, -1, Nothing, Nothing)
 
                     If _logs.Count > 0 Then
