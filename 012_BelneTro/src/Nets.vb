@@ -836,8 +836,8 @@ Public Class Nets
                 EventLog.WriteEntry("ALTALIO Service", "Inner exception: " & ex.InnerException.Message)
             End If
         Finally
-            ' Begin Accepting next request
-            TcpListener.BeginAcceptTcpClient(New AsyncCallback(AddressOf DoAcceptTcpClientCallback), TcpListener)
+            ' Begin accepting the next request, unless EndListen stopped the listener
+            If TcpListener.Server.IsBound Then TcpListener.BeginAcceptTcpClient(New AsyncCallback(AddressOf DoAcceptTcpClientCallback), TcpListener)
         End Try
 
     End Sub

@@ -320,7 +320,7 @@ Public Class WaiterService
         Catch ex As Exception
             'Ingen krasj?
         Finally
-            UdpClient.BeginReceive(AddressOf UdpCallback, UdpClient)
+            If UdpClient.Client IsNot Nothing Then UdpClient.BeginReceive(AddressOf UdpCallback, UdpClient)
         End Try
     End Sub
 
@@ -343,7 +343,7 @@ Public Class WaiterService
             EventLog.WriteEntry("ALTALIO Service", "Error getting TCP Client: " & ex.Message)
             Exit Sub
         Finally
-            TcpListener.BeginAcceptTcpClient(New AsyncCallback(AddressOf DoAcceptTcpClientCallback), TcpListener)
+            If TcpListener.Server.IsBound Then TcpListener.BeginAcceptTcpClient(New AsyncCallback(AddressOf DoAcceptTcpClientCallback), TcpListener)
         End Try
 
 

@@ -90,7 +90,7 @@ Public Class Altalio
             End If
         Catch ex As Exception
         Finally
-            UdpClient.BeginReceive(New AsyncCallback(AddressOf UdpCallback), UdpClient)
+            If UdpClient.Client IsNot Nothing Then UdpClient.BeginReceive(New AsyncCallback(AddressOf UdpCallback), UdpClient)
         End Try
     End Sub
 
@@ -120,7 +120,7 @@ Public Class Altalio
             EventLog.WriteEntry("ALTALIO Service", "Error getting TCP Client: " & ex.Message)
             Exit Sub
         Finally
-            TcpListener.BeginAcceptTcpClient(New AsyncCallback(AddressOf DoAcceptTcpClientCallback), TcpListener)
+            If TcpListener.Server.IsBound Then TcpListener.BeginAcceptTcpClient(New AsyncCallback(AddressOf DoAcceptTcpClientCallback), TcpListener)
         End Try
         Try
             Using netStream As NetworkStream = client.GetStream()

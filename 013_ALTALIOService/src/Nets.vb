@@ -618,7 +618,7 @@ CloseStreams:
         EventLog.WriteEntry("ALTALIO Service", "Inner exception: " & ex.InnerException.Message)
       End If
     Finally
-      TcpListener.BeginAcceptTcpClient(AddressOf DoAcceptTcpClientCallback, TcpListener)
+      If TcpListener.Server.IsBound Then TcpListener.BeginAcceptTcpClient(AddressOf DoAcceptTcpClientCallback, TcpListener)
     End Try
 Exit_Sub:
   End Sub

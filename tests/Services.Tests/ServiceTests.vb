@@ -3,7 +3,7 @@ Imports Newtonsoft.Json.Linq
 Imports Xunit
 
 ''' <summary>
-''' A waiter, an article and a parked order for a table (its number is the order's Reference, as
+''' A waiter, an article of a main group with 25 % VAT and a parked order for a table (its number is the order's Reference, as
 ''' the waiter protocol and PayOnSite read it), written through DRANEVEX as the waiter protocol
 ''' writes them; the till's menu page "Pizza" for the hand-held (GroupID 21).
 ''' </summary>
@@ -13,6 +13,9 @@ Public Class ServiceData
     Public ReadOnly Table As String = (7000000 + New Random().Next(1000000)).ToString()
 
     Public Sub New()
+        ' The services' My.Settings start as on a new machine: Mono keeps user settings under
+        ' XDG_DATA_HOME, and a Save there writes the settings left at their defaults as empty values.
+        Environment.SetEnvironmentVariable("XDG_DATA_HOME", IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName)
         PELLANOR.Database.CurrentDatabase = ConnectionString
         Dim setup As New DRANEVEX.Setup
         Dim waiter As New DRANEVEX.Employee
@@ -20,8 +23,21 @@ Public Class ServiceData
         waiter.EmploymentStatus = DRANEVEX.EmploymentStatusEnum.Active
         waiter.Save()
         EmployeeId = waiter.ID
+        Dim vat As New DRANEVEX.Vat
+        vat.Name = "Høy sats"
+        vat.Percentage = 25
+        vat.AccountSale = 2700
+        vat.Save()
+        Dim group As New DRANEVEX.PostingGroup
+        group.Name = "Mat " & Table
+        group.VatTax = True
+        group.Vat1.ID = vat.ID
+        group.Account = 3000
+        group.FreeAccount = 3100
+        group.Save()
         Dim article As New DRANEVEX.Article
         article.ArticleNo = "T" & Table
+        article.PostingGroup.ID = group.ID
         article.Name = "Pizza Margherita"
         article.SalesPrice = 125D
         article.Save()
