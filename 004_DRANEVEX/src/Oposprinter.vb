@@ -43,13 +43,14 @@ Public Class OposPrinter
     End Property
 
     ''' <summary>
-    ''' Puts value1 at the left, value2 in the centre and value3 at the right, measuring with the
+    ''' Puts value1 at the left, value2 in the centre and value3 at the right of a line of lineLength
+    ''' columns (the receipt printer's RecLineChars when 0), measuring with the
     ''' Bold, SizeHigh and SizeNormal codes removed. With 42 columns and "Item", "x2", "10.00": c =
     ''' 21 - 1 = 20, so 16 spaces start x2 at column 20, and value3 is padded to 20 characters so it
     ''' ends at column 42.
     ''' </summary>
-    Public Shared Function MakeLine(ByVal value1 As String, ByVal value2 As String, ByVal value3 As String) As String
-        Dim lineLength As Integer = mPrinter.RecLineChars
+    Public Shared Function MakeLine(ByVal value1 As String, ByVal value2 As String, ByVal value3 As String, Optional ByVal lineLength As Integer = 0) As String
+        If lineLength <= 0 Then lineLength = mPrinter.RecLineChars
         Dim sb As New System.Text.StringBuilder(lineLength)
 
         If Not String.IsNullOrWhiteSpace(value1) Then sb.Append(value1)
@@ -89,14 +90,14 @@ Public Class OposPrinter
     End Function
 
     ''' <summary>
-    ''' Returns pieces that are each exactly RecLineChars wide with no line breaks between them,
+    ''' Returns pieces that are each exactly lineLength (else RecLineChars) wide with no line breaks between them,
     ''' centring short lines and wrapping long ones at the last space in each window. With 10
     ''' columns, "hello big world" gives " hello big" and "   world  ". A window without a space is
     ''' cut hard, and blank input returns an empty string.
     ''' </summary>
-    Public Shared Function CenterSection(ByVal value As String) As String
+    Public Shared Function CenterSection(ByVal value As String, Optional ByVal lineLength As Integer = 0) As String
         If String.IsNullOrWhiteSpace(value) Then Return String.Empty
-        Dim lineLength As Integer = mPrinter.RecLineChars
+        If lineLength <= 0 Then lineLength = mPrinter.RecLineChars
         Dim sb As New System.Text.StringBuilder
         Dim sReader As New System.IO.StringReader(value)
 

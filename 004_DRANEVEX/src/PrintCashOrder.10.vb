@@ -21,6 +21,14 @@ Imports DRANEVEX.ExternalObjects
 Partial Public Class PrintCashOrder
 
     ''' <summary>
+    ''' Callers create the receipt empty and then set Order; the order document part gets no order, so
+    ''' it prints nothing of its own.
+    ''' </summary>
+    Public Sub New()
+        MyBase.New(Nothing, Nothing)
+    End Sub
+
+    ''' <summary>
     ''' Formats the whole receipt for printer p from mOrder, mLines and the setup objects, and sends
     ''' it with a feed and cut at the end. Any text printed before a bar code is sent early so that
     ''' the bar code lands in its place in the sequence.
@@ -315,7 +323,7 @@ Partial Public Class PrintCashOrder
                 End If
                 If mSetupPrinting.LineWithArticleNo Then HeaderBuffer.AppendLine(ol.Article.ArticleNo)
                 For Each s In ol.SerialNumbers
-                    HeaderBuffer.AppendLine(s.ReceiptString)
+                    HeaderBuffer.AppendLine(s.SerialNumber)
                 Next
                 ' Lines for the centralised gift-card article list every gift card number stored
                 ' for that order line.

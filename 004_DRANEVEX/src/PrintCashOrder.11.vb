@@ -154,12 +154,12 @@ Partial Public Class PrintCashOrder
             Dim ReceiptString As New StringBuilder
             ' Store header lines are centered to the full width; the second name line is only
             ' added when it is not blank.
-            ReceiptString.AppendLine(Tools.CenterSection(mSetup.Name, LineLength))
+            ReceiptString.AppendLine(OposPrinter.CenterSection(mSetup.Name, LineLength))
             If Not String.IsNullOrWhiteSpace(mSetup.Name2) Then
-                ReceiptString.AppendLine(Tools.CenterSection(mSetup.Name2, LineLength))
+                ReceiptString.AppendLine(OposPrinter.CenterSection(mSetup.Name2, LineLength))
             End If
-            ReceiptString.AppendLine(Tools.CenterSection(mSetup.MailingAddress & ", " & mSetup.MailingZip & " " & mSetup.MailingCity, LineLength))
-            ReceiptString.AppendLine(Tools.CenterSection(mSetup.CompanyNo, LineLength))
+            ReceiptString.AppendLine(OposPrinter.CenterSection(mSetup.MailingAddress & ", " & mSetup.MailingZip & " " & mSetup.MailingCity, LineLength))
+            ReceiptString.AppendLine(OposPrinter.CenterSection(mSetup.CompanyNo, LineLength))
             Dim PhoneString As String = String.Empty
 
             ' Phone and fax share one line, each included only when set, and the line is skipped
@@ -173,43 +173,43 @@ Partial Public Class PrintCashOrder
                 End If
             End If
 
-            If PhoneString <> String.Empty Then ReceiptString.AppendLine(Tools.CenterSection(PhoneString, LineLength))
+            If PhoneString <> String.Empty Then ReceiptString.AppendLine(OposPrinter.CenterSection(PhoneString, LineLength))
             ReceiptString.AppendLine()
             ' The payout heading takes precedence over the receipt title, and an empty title
             ' prints no line.
             If mPayoutSignature Then
-                ReceiptString.AppendLine(Tools.CenterSection("Bekreftelse på utbetaling", LineLength))
+                ReceiptString.AppendLine(OposPrinter.CenterSection("Bekreftelse på utbetaling", LineLength))
             ElseIf mName <> String.Empty Then
-                ReceiptString.AppendLine(Tools.CenterSection(mName, LineLength))
+                ReceiptString.AppendLine(OposPrinter.CenterSection(mName, LineLength))
             End If
 
             If mCopy Then
-                ReceiptString.AppendLine(Tools.CenterSection(My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("Copy", mCulture), LineLength))
+                ReceiptString.AppendLine(OposPrinter.CenterSection(My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("Copy", mCulture), LineLength))
             End If
 
             If mNotValidAsReceipt Then
-                ReceiptString.AppendLine(Tools.CenterSection(My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("NotValidAsReceipt", mCulture), LineLength))
+                ReceiptString.AppendLine(OposPrinter.CenterSection(My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("NotValidAsReceipt", mCulture), LineLength))
             End If
 
             ' Credit vouchers add a heading and, when an external reference exists for this order,
             ' its centralized credit note number.
             If Order.RefundNote Then
                 ReceiptString.AppendLine()
-                ReceiptString.AppendLine(Tools.CenterSection(My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("CreditVoucher", mCulture), LineLength))
+                ReceiptString.AppendLine(OposPrinter.CenterSection(My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("CreditVoucher", mCulture), LineLength))
                 Dim creditNoteNo = ExternalReferences.GetReference(ReferenceType.CentralizedCreditNoteNo, mOrder.ID)
                 If Not String.IsNullOrEmpty(creditNoteNo) Then
-                    ReceiptString.AppendLine(Tools.CenterSection(creditNoteNo, LineLength))
+                    ReceiptString.AppendLine(OposPrinter.CenterSection(creditNoteNo, LineLength))
                 End If
             End If
 
             ReceiptString.AppendLine(StrDup(LineLength, "-"))
             ' Date and time use the culture's general short format, falling back to the current
             ' time when the order has no invoice date.
-            ReceiptString.AppendLine(Tools.MakeLine(mOrder.InvoiceDate.GetValueOrDefault(Now).ToString("g", mCulture), _
+            ReceiptString.AppendLine(OposPrinter.MakeLine(mOrder.InvoiceDate.GetValueOrDefault(Now).ToString("g", mCulture), _
                                                     Nothing, My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("OrderNo", mCulture) & ": " & mOrder.ID, _
                                                     LineLength))
             ' The POS id joins the licence number and the ID of the order's days-taking group.
-            ReceiptString.AppendLine(Tools.MakeLine(My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("PosId", mCulture) & ": " & mSetup.LicenceNo & "-" & mOrder.SelviFenGroup.ID, _
+            ReceiptString.AppendLine(OposPrinter.MakeLine(My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("PosId", mCulture) & ": " & mSetup.LicenceNo & "-" & mOrder.SelviFenGroup.ID, _
                                                     Nothing, _
                                                     My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("ReceiptId", mCulture) & ": " & mReceiptNo, _
                                                     LineLength))
@@ -346,7 +346,7 @@ Partial Public Class PrintCashOrder
                     ' Serial numbers, gift card numbers and line info follow their item, each on
                     ' its own line.
                     For Each SerialNumber As SerialNumber In ol.SerialNumbers
-                        ReceiptString.AppendLine(SerialNumber.ShortSerialNumber)
+                        ReceiptString.AppendLine(SerialNumber.SerialNumber)
                     Next
 
                     If ol.Article.ID = mSetup.CentralizedGiftCardId Then
@@ -372,9 +372,9 @@ Partial Public Class PrintCashOrder
             If mSetupPrinting.NetReceipt Then
                 Dim nonCentralizedVatSpec = VatSpecification.GetNotDecuctable(mVatList)
                 If nonCentralizedVatSpec IsNot Nothing Then
-                    ReceiptString.AppendLine(Tools.MakeLine(If(mOfferPriceMarked, My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("OfferPriceMark", mCulture), Nothing), Nothing, (mOrder.NetAmount + nonCentralizedVatSpec.Vat).ToString("n", mCulture), LineLength))
+                    ReceiptString.AppendLine(OposPrinter.MakeLine(If(mOfferPriceMarked, My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("OfferPriceMark", mCulture), Nothing), Nothing, (mOrder.NetAmount + nonCentralizedVatSpec.Vat).ToString("n", mCulture), LineLength))
                 Else
-                    ReceiptString.AppendLine(Tools.MakeLine(If(mOfferPriceMarked, My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("OfferPriceMark", mCulture), Nothing), Nothing, mOrder.NetAmount.ToString("n", mCulture), LineLength))
+                    ReceiptString.AppendLine(OposPrinter.MakeLine(If(mOfferPriceMarked, My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("OfferPriceMark", mCulture), Nothing), Nothing, mOrder.NetAmount.ToString("n", mCulture), LineLength))
                 End If
 
                 Dim LocalCurrencyString As String = String.Empty
@@ -394,21 +394,21 @@ Partial Public Class PrintCashOrder
                 ' right-aligned in 11 characters, so an 8-character amount gets 3 leading spaces.
                 If mVatList.Count = 1 Then
                     If mVatList(0).VatType = VatTypeEnum.Normal Then
-                        ReceiptString.AppendLine(Tools.MakeLine(String.Empty, String.Empty, mVatList(0).Percentage.ToString("0.#", mCulture) & "% " & My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("VAT", mCulture) & mVatList(0).Vat.ToString("n", mCulture).PadLeft(11), LineLength))
+                        ReceiptString.AppendLine(OposPrinter.MakeLine(String.Empty, String.Empty, mVatList(0).Percentage.ToString("0.#", mCulture) & "% " & My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("VAT", mCulture) & mVatList(0).Vat.ToString("n", mCulture).PadLeft(11), LineLength))
                     Else
-                        ReceiptString.AppendLine(Tools.MakeLine(String.Empty, String.Empty, My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("NotDeductible", mCulture) & Decimal.Zero.ToString("n", mCulture).PadLeft(11), LineLength))
+                        ReceiptString.AppendLine(OposPrinter.MakeLine(String.Empty, String.Empty, My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("NotDeductible", mCulture) & Decimal.Zero.ToString("n", mCulture).PadLeft(11), LineLength))
                     End If
                 Else
                     For Each vs In mVatList
                         If vs.VatType = VatTypeEnum.Normal Then
-                            ReceiptString.AppendLine(Tools.MakeLine(String.Empty, String.Empty, vs.Percentage.ToString("0.#", mCulture) & "% " & My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("VAT", mCulture) & " (" & vs.Base.ToString("n", mCulture) & ")" & vs.Vat.ToString("n", mCulture).PadLeft(11), LineLength))
+                            ReceiptString.AppendLine(OposPrinter.MakeLine(String.Empty, String.Empty, vs.Percentage.ToString("0.#", mCulture) & "% " & My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("VAT", mCulture) & " (" & vs.Base.ToString("n", mCulture) & ")" & vs.Vat.ToString("n", mCulture).PadLeft(11), LineLength))
                         Else
-                            ReceiptString.AppendLine(Tools.MakeLine(String.Empty, String.Empty, My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("NotDeductible", mCulture) & " (" & vs.Amount.ToString("n", mCulture) & ")" & Decimal.Zero.ToString("n", mCulture).PadLeft(11), LineLength))
+                            ReceiptString.AppendLine(OposPrinter.MakeLine(String.Empty, String.Empty, My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("NotDeductible", mCulture) & " (" & vs.Amount.ToString("n", mCulture) & ")" & Decimal.Zero.ToString("n", mCulture).PadLeft(11), LineLength))
                         End If
                     Next
                 End If
 
-                ReceiptString.AppendLine(Tools.MakeLine(String.Empty, String.Empty, My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("Total", mCulture) & LocalCurrencyString.PadLeft(11), LineLength))
+                ReceiptString.AppendLine(OposPrinter.MakeLine(String.Empty, String.Empty, My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("Total", mCulture) & LocalCurrencyString.PadLeft(11), LineLength))
             Else
                 ' Gross receipts print the total first and then a VAT table whose columns are
                 ' sized from all specifications.
@@ -422,7 +422,7 @@ Partial Public Class PrintCashOrder
                         LocalCurrencyString = RegionalInfo.LocalCurrency & mOrder.Amount.ToString("n", mCulture)
                 End Select
 
-                ReceiptString.AppendLine(Tools.MakeLine(If(mOfferPriceMarked, My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("OfferPriceMark", mCulture), Nothing), Nothing, LocalCurrencyString, LineLength))
+                ReceiptString.AppendLine(OposPrinter.MakeLine(If(mOfferPriceMarked, My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("OfferPriceMark", mCulture), Nothing), Nothing, LocalCurrencyString, LineLength))
 
                 Dim VatColumnWidth As Integer = 0
                 Dim AmountColumnWidth As Integer = 0
@@ -476,7 +476,7 @@ Partial Public Class PrintCashOrder
                 For Each CP As CashPayment In mOrder.CashPayments
                     If CP.CashPaymentType = PaymentType.Cashback Then CashBack = True
                     If CP.Amount <> 0 Then
-                        ReceiptString.AppendLine(Tools.MakeLine(String.Empty, String.Empty, CP.GetLocalizedName(mCulture) & CP.Amount.ToString("n", mCulture).PadLeft(11), LineLength))
+                        ReceiptString.AppendLine(OposPrinter.MakeLine(String.Empty, String.Empty, CP.GetLocalizedName(mCulture) & CP.Amount.ToString("n", mCulture).PadLeft(11), LineLength))
                         LinesSum += CP.Amount
                     End If
                 Next
@@ -485,13 +485,13 @@ Partial Public Class PrintCashOrder
 
             ' The rule under the payments appears only when payments exceed the total, checked
             ' before tips are taken off.
-            If LinesSum > 0 Then ReceiptString.AppendLine(Tools.MakeLine(String.Empty, String.Empty, StrDup(11, "-"), LineLength))
+            If LinesSum > 0 Then ReceiptString.AppendLine(OposPrinter.MakeLine(String.Empty, String.Empty, StrDup(11, "-"), LineLength))
 
             ' Each tip is printed and subtracted, so a 2.00 tip in the example above leaves 2.50
             ' of change.
             For Each GP As CashPayment In mOrder.CashPayments
                 If GP.Tip <> 0 Then
-                    ReceiptString.AppendLine(Tools.MakeLine(String.Empty, String.Empty, My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("ExtraAmount", mCulture) & GP.Tip.ToString("n", mCulture).PadLeft(11), LineLength))
+                    ReceiptString.AppendLine(OposPrinter.MakeLine(String.Empty, String.Empty, My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("ExtraAmount", mCulture) & GP.Tip.ToString("n", mCulture).PadLeft(11), LineLength))
                     LinesSum -= GP.Tip
                 End If
             Next
@@ -508,7 +508,7 @@ Partial Public Class PrintCashOrder
                     creditVoucherValueString = My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("Cashback", mCulture)
                 End If
                 creditVoucherValueString = creditVoucherValueString & LinesSum.ToString("n", mCulture).PadLeft(11)
-                Dim LineString As String = Tools.MakeLine(String.Empty, String.Empty, creditVoucherValueString, LineLength)
+                Dim LineString As String = OposPrinter.MakeLine(String.Empty, String.Empty, creditVoucherValueString, LineLength)
                 ReceiptString.AppendLine(LineString)
             End If
 
@@ -561,7 +561,7 @@ Partial Public Class PrintCashOrder
                 ' set above.
                 If mReceiptText <> String.Empty Then
                     ReceiptString.AppendLine()
-                    ReceiptString.AppendLine(Tools.CenterSection(mReceiptText, LineLength))
+                    ReceiptString.AppendLine(OposPrinter.CenterSection(mReceiptText, LineLength))
                 End If
             End If
 
@@ -571,7 +571,7 @@ Partial Public Class PrintCashOrder
                 ' -= 45 =-, and only when both settings are on.
                 If mSetup.PickingListWhenParked And mSetupPrinting.LastTwoOrderIdBold Then
                     ReceiptString.AppendLine()
-                    ReceiptString.AppendLine(Tools.CenterSection(String.Format("-= {0} =-", Right(mOrder.ID.ToString, 2)), LineLength))
+                    ReceiptString.AppendLine(OposPrinter.CenterSection(String.Format("-= {0} =-", Right(mOrder.ID.ToString, 2)), LineLength))
                 End If
             End If
 
@@ -581,7 +581,7 @@ Partial Public Class PrintCashOrder
                     ReceiptString.AppendLine()
                     ' Form feed and Chr(14) characters are removed from the order's receipt text
                     ' before it is centered.
-                    ReceiptString.AppendLine(Tools.CenterSection(Order.RecieptText.Replace(vbFormFeed, String.Empty).Replace(Chr(14), String.Empty), LineLength))
+                    ReceiptString.AppendLine(OposPrinter.CenterSection(Order.RecieptText.Replace(vbFormFeed, String.Empty).Replace(Chr(14), String.Empty), LineLength))
                 End If
             End If
 

@@ -21,7 +21,7 @@ namespace Microsoft.PointOfService
     public enum BarCodeSymbology
     {
         Upca = 101, Upce = 102, EanJan8 = 103, EanJan13 = 104, Code39 = 108, Code128 = 110,
-        Pdf417 = 201, Maxicode = 202, DataMatrix = 203, QRCode = 204
+        Pdf417 = 201, Maxicode = 202, DataMatrix = 203, QRCode = 204, Qr = QRCode
     }
 
     public enum BarCodeTextPosition { None = -11, Above = -12, Below = -13 }
