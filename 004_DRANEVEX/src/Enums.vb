@@ -62,8 +62,8 @@ End Enum
 <System.ComponentModel.TypeConverterAttribute(GetType(DRANEVEX.LocalizedEnumPrinterConverter))>
 Public Enum MainGroupPickingListPrinterType
     ''' <summary>
-    ''' The names repeat those of OrderDocumentPrinter, but Printer and LabelPrinter are absent,
-    ''' so the numbers drift from ExtraPrinter1 on. ExtraPrinter1 is 4 here and 5 there, and 4
+    ''' The names repeat those of OrderDocumentPrinter in another order (Printer comes last here,
+    ''' LabelPrinter is absent), so the numbers differ: ExtraPrinter1 is 4 here and 5 there, and 4
     ''' there is Printer. Convert between the two types by name, never by number.
     ''' </summary>
     NoPrint = 1
@@ -75,6 +75,7 @@ Public Enum MainGroupPickingListPrinterType
     ExtraPrinter4 = 7
     ExtraPrinter5 = 8
     ExtraPrinter6 = 9
+    Printer = 10
 End Enum
 
 <System.ComponentModel.TypeConverterAttribute(GetType(DRANEVEX.LocalizedEnumConverter))>
