@@ -150,41 +150,47 @@ Partial Public Class Tools
     ''' Replaces TSQL values like "%M+1" etc
     ''' </summary>
     Public Shared Function ReplaceDateCodes(ByVal value As String) As String
+        Return ReplaceDateCodes(value, Now)
+    End Function
+    ''' <summary>
+    ''' The same date codes counted from baseDate instead of today, e.g. from a sale's invoice date.
+    ''' </summary>
+    Public Shared Function ReplaceDateCodes(ByVal value As String, ByVal baseDate As Date) As String
         ' Runs three passes, months first, then days, then work days. Each pass matches the letter
         ' with an optional signed integer and hands the match to its evaluator, which returns
-        ' today's date moved by that count as a short date string in the current culture. For
-        ' example '%D-3' becomes the date three days ago and a bare '%U' becomes today. Text after
+        ' the base date (today in the one-argument form) moved by that count as a short date string in the current culture. For
+        ' example '%D-3' becomes the date three days ago and a bare '%U' becomes the base date. Text after
         ' the digits stays in place.
         Return Regex.Replace(
                 Regex.Replace(
-                    Regex.Replace(value, "%M([+-][0-9][0-9]*)?", AddressOf AddMonthsDelegate),
-                    "%D([+-][0-9][0-9]*)?", AddressOf AddDaysDelegate),
-                "%U([+-][0-9][0-9]*)?", AddressOf AddWeekdaysDelegate)
+                    Regex.Replace(value, "%M([+-][0-9][0-9]*)?", Function(m) AddMonthsDelegate(m, baseDate.Date)),
+                    "%D([+-][0-9][0-9]*)?", Function(m) AddDaysDelegate(m, baseDate.Date)),
+                "%U([+-][0-9][0-9]*)?", Function(m) AddWeekdaysDelegate(m, baseDate.Date))
     End Function
     ''' <summary>
     ''' Evaluator that detects adding months to current date
     ''' </summary>
-    Private Shared Function AddMonthsDelegate(ByVal m As Match) As String
+    Private Shared Function AddMonthsDelegate(ByVal m As Match, ByVal today As Date) As String
         ' Value is '%M' plus the optional count, so a length over two means a count is present.
         ' Substring(2) keeps the sign, so '%M+1' gives '+1' and CInt yields 1. AddMonths clamps
         ' the day, so one month on from 31 January is the last day of February. A count too big
         ' for Integer makes CInt throw out of ReplaceDateCodes.
         If m.Value.Length > 2 Then 'Add months
-            Return Now.Date.AddMonths(CInt(m.Value.Substring(2))).ToShortDateString
+            Return today.AddMonths(CInt(m.Value.Substring(2))).ToShortDateString
         Else
-            Return Now.Date.ToShortDateString
+            Return today.ToShortDateString
         End If
     End Function
     ''' <summary>
     ''' Evaluator that detects adding days to current date
     ''' </summary>
-    Private Shared Function AddDaysDelegate(ByVal m As Match) As String
+    Private Shared Function AddDaysDelegate(ByVal m As Match, ByVal today As Date) As String
         ' Same layout as the month case; CDbl parses '+7' or '-2' and the date moves by that many
         ' calendar days, weekends included.
         If m.Value.Length > 2 Then 'Add days
-            Return Now.Date.AddDays(CDbl(m.Value.Substring(2))).ToShortDateString
+            Return today.AddDays(CDbl(m.Value.Substring(2))).ToShortDateString
         Else
-            Return Now.Date.ToShortDateString
+            Return today.ToShortDateString
         End If
     End Function
     ''' <summary>
@@ -193,11 +199,11 @@ Partial Public Class Tools
     ''' Tuesday. A zero or negative count runs no steps and returns today, even on a weekend. A
     ''' count Integer.TryParse rejects also gives today.
     ''' </summary>
-    Private Shared Function AddWeekdaysDelegate(ByVal m As Match) As String
+    Private Shared Function AddWeekdaysDelegate(ByVal m As Match, ByVal today As Date) As String
         If m.Value.Length > 2 Then 'Add work days
             Dim Antall As Integer
             If Integer.TryParse(m.Value.Substring(2), Antall) Then
-                Dim d As Date = Now.Date
+                Dim d As Date = today
                 For i As Integer = 1 To Antall
                     d = d.AddDays(1)
                     If d.DayOfWeek = DayOfWeek.Saturday Then
@@ -208,10 +214,10 @@ Partial Public Class Tools
                 Next
                 Return d.ToShortDateString
             Else
-                Return Now.Date.ToShortDateString
+                Return today.ToShortDateString
             End If
         Else
-            Return Now.Date.ToShortDateString
+            Return today.ToShortDateString
         End If
     End Function
 

@@ -474,7 +474,7 @@ Partial Public Class PrintCashOrder
                 ' Payments print in the descending CashPaymentType order set by the sort above;
                 ' zero amounts are neither printed nor added to the balance.
                 For Each CP As CashPayment In mOrder.CashPayments
-                    If CP.CashPaymentType = PaymentType.Cashback Then CashBack = True
+                    If CP.CashPaymentType = PaymentTypeEnum.CashMachine Then CashBack = True
                     If CP.Amount <> 0 Then
                         ReceiptString.AppendLine(OposPrinter.MakeLine(String.Empty, String.Empty, CP.GetLocalizedName(mCulture) & CP.Amount.ToString("n", mCulture).PadLeft(11), LineLength))
                         LinesSum += CP.Amount
@@ -499,7 +499,7 @@ Partial Public Class PrintCashOrder
             Dim creditVoucherValueString As String
 
             ' On ordinary receipts a positive balance is change, and the cash machine note is
-            ' added when a Cashback payment was recorded.
+            ' added when a cash machine payment was recorded.
             If mOrder.RefundNote = False AndAlso LinesSum > 0 Then
 
                 If CashBack Then

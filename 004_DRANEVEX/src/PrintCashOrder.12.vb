@@ -139,7 +139,7 @@ Partial Public Class PrintCashOrder
     If Order.RefundNote Then
       sb.Append("<br>")
       sb.Append(String.Format("<center>{0}</center>", My.Resources.LocalizedPrintingStrings.ResourceManager.GetString("CreditVoucher", mCulture)))
-      Dim centralizedCreditNoteNo As String = ExternalReferences.GetReference(ExternalReferences.ReferenceType.CentralizedCreditNoteNo, mOrder.ID)
+      Dim centralizedCreditNoteNo As String = ExternalReferences.GetReference(ReferenceType.CentralizedCreditNoteNo, mOrder.ID)
       If Not String.IsNullOrEmpty(centralizedCreditNoteNo) Then
         sb.Append(String.Format("<center>{0}</center>", centralizedCreditNoteNo))
       End If
@@ -274,13 +274,13 @@ Partial Public Class PrintCashOrder
         End If
 
         For Each snr As SerialNumber In oli.SerialNumbers
-          sb.Append(String.Format("<tr><td colspan='2'>{0}</td></tr>", snr.SerialNo))
+          sb.Append(String.Format("<tr><td colspan='2'>{0}</td></tr>", snr.SerialNumber))
         Next
 
         ' Lines for the centralized gift card article list every card number stored for that order
         ' line.
         If oli.Article.ID = mSetup.CentralizedGiftCardId Then
-          Dim cardNos As List(Of String) = ExternalReferences.GetMultipleReference(ExternalReferences.ReferenceType.CentralizedGiftCardNo, oli.OlId)
+          Dim cardNos As List(Of String) = ExternalReferences.GetMultipleReference(ReferenceType.CentralizedGiftCardNo, oli.OlId)
           For Each cardNo As String In cardNos
             sb.Append(String.Format("<tr><td colspan='2'>{0}</td></tr>", cardNo))
           Next

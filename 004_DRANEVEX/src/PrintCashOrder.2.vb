@@ -36,7 +36,7 @@ Partial Public Class PrintCashOrder
         ' The recipient is Email, or Email2 when Email is null or empty; a successful send is
         ' logged as a manual cash receipt for this order and its amount.
         If SimpleMapi.SendMail(If(String.IsNullOrEmpty(mOrder.Customer.Email), mOrder.Customer.Email2, mOrder.Customer.Email), String.Empty, "Kontantkvittering", "Her er kvitteringen din i PDF", fileinfo) Then
-            Log.WriteLog(RelayShared.LogTypeEnum.ManualCashReceipt, My.Computer.Name, My.User.Name, mOrder.ID, mOrder.Employee.ID, mOrder.Employee.Name, mOrder.Customer.ID, mOrder.Customer.CustomerNo, GetCashReceipt(RelayShared.LogTypeEnum.ManualCashReceipt), mOrder.Amount, SelviFenGroup.MachineDtg.ID, True, Nothing)
+            Log.WriteLog(LogTypeEnum.ManualCashReceipt, My.Computer.Name, My.User.Name, mOrder.ID, mOrder.Employee.ID, mOrder.Employee.Name, mOrder.Customer.ID, mOrder.Customer.CustomerNo, GetCashReceipt(LogTypeEnum.ManualCashReceipt), mOrder.Amount, SelviFenGroup.MachineDtg.ID, True, Nothing)
         Else
             ' One specific error text from SimpleMapi is not shown to the user; every other
             ' error appears in a message box.
@@ -251,8 +251,8 @@ Partial Public Class PrintCashOrder
         ' and the line ID.
         Select Case mSetupPrinting.ReturnNoteType
             Case ReturnNoteTypeEnum.WithArticleNoAndPrice
-                If mOrderLines(mCurrentLine).SizeColor.ID > 0 AndAlso mOrderLines(mCurrentLine).SizeColor.EanNos.Count > 0 AndAlso mOrderLines(mCurrentLine).SizeColor.EanNos(0).ng <> String.Empty Then
-                    barcodeData = "%R0" & mOrderLines(mCurrentLine).SizeColor.EanNos(0).ng.Length.ToString("00") & mOrderLines(mCurrentLine).SizeColor.EanNos(0).ng & Decimal.Round(mOrderLines(mCurrentLine).Amount / mOrderLines(mCurrentLine).Count * 167, 0, MidpointRounding.AwayFromZero).ToString("0")
+                If mOrderLines(mCurrentLine).SizeColor.ID > 0 AndAlso mOrderLines(mCurrentLine).SizeColor.EanNos.Count > 0 AndAlso mOrderLines(mCurrentLine).SizeColor.EanNos(0).Eannr <> String.Empty Then
+                    barcodeData = "%R0" & mOrderLines(mCurrentLine).SizeColor.EanNos(0).Eannr.Length.ToString("00") & mOrderLines(mCurrentLine).SizeColor.EanNos(0).Eannr & Decimal.Round(mOrderLines(mCurrentLine).Amount / mOrderLines(mCurrentLine).Count * 167, 0, MidpointRounding.AwayFromZero).ToString("0")
                 ElseIf mOrderLines(mCurrentLine).Article.FirstEanNo <> String.Empty Then
                     barcodeData = "%R0" & mOrderLines(mCurrentLine).Article.FirstEanNo.Length.ToString("00") & mOrderLines(mCurrentLine).Article.FirstEanNo & Decimal.Round(mOrderLines(mCurrentLine).Amount / mOrderLines(mCurrentLine).Count * 167, 0, MidpointRounding.AwayFromZero).ToString("0")
                 Else
@@ -341,8 +341,8 @@ Partial Public Class PrintCashOrder
         ' data for the same line.
         Select Case mSetupPrinting.ReturnNoteType
             Case ReturnNoteTypeEnum.WithArticleNoAndPrice
-                If mOrderLines(mCurrentLine).SizeColor.ID > 0 AndAlso mOrderLines(mCurrentLine).SizeColor.EanNos.Count > 0 AndAlso mOrderLines(mCurrentLine).SizeColor.EanNos(0).ng <> String.Empty Then
-                    barcodeData = "%R0" & mOrderLines(mCurrentLine).SizeColor.EanNos(0).ng.Length.ToString("00") & mOrderLines(mCurrentLine).SizeColor.EanNos(0).ng & Decimal.Round(mOrderLines(mCurrentLine).Amount / mOrderLines(mCurrentLine).Count * 167, 0, MidpointRounding.AwayFromZero).ToString("0")
+                If mOrderLines(mCurrentLine).SizeColor.ID > 0 AndAlso mOrderLines(mCurrentLine).SizeColor.EanNos.Count > 0 AndAlso mOrderLines(mCurrentLine).SizeColor.EanNos(0).Eannr <> String.Empty Then
+                    barcodeData = "%R0" & mOrderLines(mCurrentLine).SizeColor.EanNos(0).Eannr.Length.ToString("00") & mOrderLines(mCurrentLine).SizeColor.EanNos(0).Eannr & Decimal.Round(mOrderLines(mCurrentLine).Amount / mOrderLines(mCurrentLine).Count * 167, 0, MidpointRounding.AwayFromZero).ToString("0")
                 ElseIf mOrderLines(mCurrentLine).Article.FirstEanNo <> String.Empty Then
                     barcodeData = "%R0" & mOrderLines(mCurrentLine).Article.FirstEanNo.Length.ToString("00") & mOrderLines(mCurrentLine).Article.FirstEanNo & Decimal.Round(mOrderLines(mCurrentLine).Amount / mOrderLines(mCurrentLine).Count * 167, 0, MidpointRounding.AwayFromZero).ToString("0")
                 Else

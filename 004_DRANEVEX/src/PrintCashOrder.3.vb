@@ -51,9 +51,9 @@ Partial Public Class PrintCashOrder
     ' showing the remaining balance.
     If mSetupPrinting.DoNotPrintGiftCardSummary = False Then
       For Each cp In mOrder.CashPayments
-        If cp.CashPaymentType = CashPaymentType.GiftCard Then
+        If cp.CashPaymentType = PaymentTypeEnum.GiftCard Then
           GiftCards.Add(cp.SerialNumber.SerialNumber)
-        ElseIf cp.CashPaymentType = CashPaymentType.CentralizedGiftCard Then
+        ElseIf cp.CashPaymentType = PaymentTypeEnum.ALTALIOGiftCard Then
           CentralizedGiftcards.Add(cp.StringRef)
         End If
       Next
