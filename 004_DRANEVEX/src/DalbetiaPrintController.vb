@@ -30,7 +30,7 @@ Public Class DalbetiaPrintController
 
 		' Page bounds arrive in hundredths of an inch, and the metafile rectangle is built from
 		' hundredths of a millimetre, while PreviewPageInfo keeps the original size.
-		Dim pb As Size = e.PageBounds.Size, bounds As Size = PrinterUnitConvert.Convert(pb, PrinterUnit.Display, PrinterUnit.HundredthsOfAMillimeter)
+		Dim pb As System.Drawing.Size = e.PageBounds.Size, bounds As System.Drawing.Size = PrinterUnitConvert.Convert(pb, PrinterUnit.Display, PrinterUnit.HundredthsOfAMillimeter)
 
 		Dim metafile As New Metafile(hdc, New Rectangle(0, 0, bounds.Width, bounds.Height), MetafileFrameUnit.Millimeter, EmfType.EmfPlusOnly)
 

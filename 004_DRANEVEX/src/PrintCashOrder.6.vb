@@ -408,7 +408,7 @@ Partial Public Class PrintCashOrder
         Dim refundToCard As Boolean
 
         For Each cp As CashPayment In mOrder.CashPayments
-            If cp.CashPaymentType = CashPaymentTypeEnum.BamboraRefund Then
+            If cp.CashPaymentType = CashPayment.CashPaymentTypeEnum.BamboraRefund Then
                 refundToCard = True
             End If
             cashAmount += cp.Amount
@@ -694,7 +694,7 @@ Partial Public Class PrintCashOrder
                                                 e.HasMorePages = True
                                                 Exit Sub
                                             End If
-                                            e.Graphics.DrawString(mLines(mCurrentLine).SerialNumbers(mCurrentPosCounter).Number, fontAmi10, Brushes.Black, New RectangleF(left + 30, top, left + 150, fontAmi10.GetHeight(e.Graphics)))
+                                            e.Graphics.DrawString(mLines(mCurrentLine).SerialNumbers(mCurrentPosCounter).SerialNumber, fontAmi10, Brushes.Black, New RectangleF(left + 30, top, left + 150, fontAmi10.GetHeight(e.Graphics)))
                                             top = CInt(top + fontAmi10.GetHeight(e.Graphics))
                                             mCurrentPosCounter += 1
                                         Loop

@@ -264,11 +264,11 @@ Partial Public Class PrintCashOrder
         ' This is the surplus the customer handed over: the negated order amount, rounded to two
         ' decimals with midpoints away from zero, plus every payment amount. For example, an
         ' amount of 249.50 paid with 300 gives 50.50. It is recomputed on every page, and the loop
-        ' also notes whether any payment is a cashback.
+        ' also notes whether any payment went through the cash machine.
         Dim vSumToPay As Decimal = Decimal.Round(-mOrder.Amount, 2, MidpointRounding.AwayFromZero)
         Dim vHasCashback As Boolean
         For Each vCashPayment As CashPayment In mOrder.CashPayments
-            If vCashPayment.CashPaymentType = PaymentType.Cashback Then
+            If vCashPayment.CashPaymentType = PaymentTypeEnum.CashMachine Then
                 vHasCashback = True
             End If
             vSumToPay += vCashPayment.Amount

@@ -369,7 +369,7 @@ Partial Public Class PrintInvoice
         ' "20012304711".
         If mSetupPrinting.EASubscriptionNo > 0 Then
             ' The mark is drawn about 59 by 31.5 page units.
-            e.Graphics.DrawImage(My.Resources.EA, 19, BodyLastY, 2.0833333 * 28.346457, 1.1111111 * 28.346457)
+            e.Graphics.DrawImage(My.Resources.EA, 19, BodyLastY, CSng(2.0833333 * 28.346457), CSng(1.1111111 * 28.346457))
             ' On custom resolutions that are not multiples of 100, the barcode is generated with
             ' bars Scale pixels wide and given the device DPI. Its position is multiplied by
             ' Scale*100/DPI, which equals 1 at 300 or 600 DPI. At 360 DPI, Scale rounds to 4 and

@@ -145,10 +145,9 @@ Partial Public Class PrintInvoice
             If e.PageSettings.PrinterResolution.Kind = PrinterResolutionKind.Custom AndAlso e.PageSettings.PrinterResolution.X Mod 100 <> 0 Then
                 Dim lCode128Factor As Integer = e.Graphics.DpiX / 100.0F
 
-                With PELLANOR.Code128.GetCode128("2" & mSetupPrinting.EASubscriptionNo.ToString("0000") & CInt(mSetupPrinting.EAServiceLevel) & "0" & mOrders(0).Customer.CustomerNo, 31, lCode128Factor, False, False)
-                    .SetResolution(e.Graphics.DpiX, e.Graphics.DpiY)
-                    e.Graphics.DrawImage(.ToImage, New PointF(100 / e.Graphics.DpiX * 85 * lCode128Factor, 100 / e.Graphics.DpiY * (p + 9) * lCode128Factor))
-                End With
+                Dim eaCode As Bitmap = PELLANOR.Code128.GetCode128("2" & mSetupPrinting.EASubscriptionNo.ToString("0000") & CInt(mSetupPrinting.EAServiceLevel) & "0" & mOrders(0).Customer.CustomerNo, 31, lCode128Factor, False, False)
+                eaCode.SetResolution(e.Graphics.DpiX, e.Graphics.DpiY)
+                e.Graphics.DrawImage(eaCode, New PointF(100 / e.Graphics.DpiX * 85 * lCode128Factor, 100 / e.Graphics.DpiY * (p + 9) * lCode128Factor))
             Else
                 ' In every other case the barcode is drawn at scale 1 at x=85, 9 units below the
                 ' cursor, to the right of the small image at x=19.

@@ -276,7 +276,7 @@ Partial Public Class PrintInvoice
                   ' done, so the next step starts fresh.
                   While mOrderLinePositionCounter < mOrders(mCurrentOrder).OrderLines(mCurrentLine).SerialNumbers.Count
                     If PositionY + StdFont.GetHeight(e.Graphics) > BottomMargin Then Return True
-                    e.Graphics.DrawString(mOrders(mCurrentOrder).OrderLines(mCurrentLine).SerialNumbers(mOrderLinePositionCounter).SerialNo, StdFont, Brushes.Black, New RectangleF(mDescriptionPos + mSerialNoTextWidth + 10, PositionY, mDescriptionWidth - mSerialNoTextWidth, StdFont.GetHeight(e.Graphics)))
+                    e.Graphics.DrawString(mOrders(mCurrentOrder).OrderLines(mCurrentLine).SerialNumbers(mOrderLinePositionCounter).SerialNumber, StdFont, Brushes.Black, New RectangleF(mDescriptionPos + mSerialNoTextWidth + 10, PositionY, mDescriptionWidth - mSerialNoTextWidth, StdFont.GetHeight(e.Graphics)))
                     PositionY = CInt(PositionY + StdFont.GetHeight(e.Graphics))
                     mOrderLinePositionCounter += 1
                   End While

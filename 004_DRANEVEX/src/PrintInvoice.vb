@@ -1,7 +1,7 @@
 ' Prints copies of already invoiced orders and gathers problems as messages instead of stopping.
 ' PrintCopy walks the caller's orders, reports those without an invoice number, and for each
 ' remaining order fills mOrders with either the whole group invoice or that single order. It then
-' calls InitInvoiceForPrint and PrinDocumentWithGiro, which both work on this shared mOrders. The
+' calls InitInvoiceForPrint and PrintCopies, which both work on this shared mOrders. The
 ' printer comes from the Printer property if set, otherwise from the printing settings. Fonts and
 ' text alignments are built when the object is created and are reused for every invoice.
 Imports System.Collections.Generic
@@ -235,12 +235,12 @@ Partial Public Class PrintInvoice
                     ' printer is used. In all other cases the invoice printer is used.
                     If String.IsNullOrEmpty(mPrinter) Then
                         If mSetupPrinting.InvoiceToNormalPrinter AndAlso mOrders(0).GetCustomer.InvoiceLayout <> InvoiceLayout.WithGiro Then
-                            PrinDocumentWithGiro(mSetup.Printer, 1)
+                            PrintCopies(mSetup.Printer, 1)
                         Else
-                            PrinDocumentWithGiro(mSetup.InvoicePrinter, 1)
+                            PrintCopies(mSetup.InvoicePrinter, 1)
                         End If
                     Else
-                        PrinDocumentWithGiro(mPrinter, 1)
+                        PrintCopies(mPrinter, 1)
                     End If
                 Catch ex As Exception
                     ' The failure is recorded with the invoice number and exception text, and

@@ -235,7 +235,7 @@ Public Class PrintReminder
 				codeBitMap.SetResolution(e.Graphics.DpiX, e.Graphics.DpiY)
 				e.Graphics.DrawImage(codeBitMap, New Point(100 / e.Graphics.DpiX * 85 * factor, 100 / e.Graphics.DpiY * (y + 9) * factor))
 			Else
-				e.Graphics.DrawImage(PELLANOR.Code128.GetCode128("2" & mSetupPrinting.EASubscriptionNo.ToString("0000") & mSetupPrinting.EAServiceLevel & "0" & mCustomer.CustomerNo, 31), 85, y + 9)
+				e.Graphics.DrawImage(PELLANOR.Code128.GetCode128("2" & mSetupPrinting.EASubscriptionNo.ToString("0000") & mSetupPrinting.EAServiceLevel & "0" & mCustomer.CustomerNo, 31, 1), 85, y + 9)
 			End If
 
 			y += 32
