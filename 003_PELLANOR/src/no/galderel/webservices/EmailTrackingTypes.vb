@@ -16,6 +16,7 @@ Namespace no.galderel.webservices
         Pdf
         Image
         Text
+        Faktura
     End Enum
 
     Public Delegate Sub SendEmailWithoutTrackingCompletedEventHandler(ByVal sender As Object, ByVal e As SendEmailWithoutTrackingCompletedEventArgs)
