@@ -40,7 +40,7 @@ Partial Public Class PrintOrderDocument
 
         ' Delivery info is loaded only for documents that specify quantities, and only the first
         ' time, so later documents printed by the same instance reuse the same dictionary.
-        If OrderDocument.SpecifyQuantities > SpecifyQuantities.NotSet AndAlso mDeliveryInfo Is Nothing Then
+        If OrderDocument.SpecifyQuantities > SpecifyQuantitiesEnum.DoNotSpecify AndAlso mDeliveryInfo Is Nothing Then
             mDeliveryInfo = New Dictionary(Of Integer, DeliveryInfo)
             For Each Info In DeliveryInfo.GetDeliveryInfo(mOrder.ID)
                 If Info.GetOrderLineId > 0 Then mDeliveryInfo.Add(Info.GetOrderLineId, Info)
@@ -513,7 +513,7 @@ Partial Public Class PrintOrderDocument
     ''' </summary>
     Private Function DivideBy(ByVal Divider As String, ParamArray value() As String) As String
         Dim tmpAry As New List(Of String)
-        For Each str In value
+        For Each str As String In value
             If Not String.IsNullOrEmpty(str) Then tmpAry.Add(str)
         Next
         Return Join(tmpAry.ToArray, Divider)

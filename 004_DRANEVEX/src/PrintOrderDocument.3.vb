@@ -853,7 +853,7 @@ Partial Public Class PrintOrderDocument
 										End If
 
 									Case OrderLinePositions.OLEAN
-										If mOrderLines.Item(mCurrentLine).SerialNumbers.LongCount(Function(item) Not String.IsNullOrWhiteSpace(item.SerialNo)) > 0 Then 'Hvis ingen serienr skal man ikke printe noen ting
+										If mOrderLines.Item(mCurrentLine).SerialNumbers.LongCount(Function(item) Not String.IsNullOrWhiteSpace(item.SerialNumber)) > 0 Then 'Hvis ingen serienr skal man ikke printe noen ting
 											If YPos + LneFont.GetHeight(e.Graphics) > RemainingRoom Then
 												e.HasMorePages = True
 												Return
@@ -866,12 +866,12 @@ Partial Public Class PrintOrderDocument
 											' resumes at the next unprinted serial; blank entries
 											' are skipped but still counted.
 											Do While mOrderLinePositionCounter < mOrderLines.Item(mCurrentLine).SerialNumbers.Count
-												If Not String.IsNullOrWhiteSpace(mOrderLines.Item(mCurrentLine).SerialNumbers.Item(mOrderLinePositionCounter).SerialNo) Then 'Hopper over tomme serienr uansett
+												If Not String.IsNullOrWhiteSpace(mOrderLines.Item(mCurrentLine).SerialNumbers.Item(mOrderLinePositionCounter).SerialNumber) Then 'Hopper over tomme serienr uansett
 													If YPos + LneFont.GetHeight(e.Graphics) > RemainingRoom Then
 														e.HasMorePages = True
 														Return
 													End If
-													e.Graphics.DrawString(mOrderLines.Item(mCurrentLine).SerialNumbers.Item(mOrderLinePositionCounter).SerialNo, LneFont, Brushes.Black, New RectangleF(mDescriptionPos + mSerialNoTextWidth + 10, YPos, mDescriptionWidth - mSerialNoTextWidth, LneFont.GetHeight(e.Graphics)))
+													e.Graphics.DrawString(mOrderLines.Item(mCurrentLine).SerialNumbers.Item(mOrderLinePositionCounter).SerialNumber, LneFont, Brushes.Black, New RectangleF(mDescriptionPos + mSerialNoTextWidth + 10, YPos, mDescriptionWidth - mSerialNoTextWidth, LneFont.GetHeight(e.Graphics)))
 													YPos += LneFont.GetHeight(e.Graphics)
 												End If
 												mOrderLinePositionCounter += 1
@@ -1225,7 +1225,7 @@ Partial Public Class PrintOrderDocument
 						bm.SetResolution(e.Graphics.DpiX, e.Graphics.DpiY)
 						e.Graphics.DrawImage(bm, New PointF(((100 / e.Graphics.DpiX) * CInt(((RightMargin - bm.Width) / 2)) * f), ((100 / e.Graphics.DpiY) * YPos) * f))
 					Else
-						bm = PELLANOR.Code128.GetCode128(mOrder.ID.ToString, 30)
+						bm = PELLANOR.Code128.GetCode128(mOrder.ID.ToString, 30, 1)
 						' Centred by half the spare width, rounded to a whole unit.
 						e.Graphics.DrawImage(bm, CSng(CInt((RightMargin - bm.Width) / 2)), YPos)
 					End If

@@ -531,9 +531,9 @@ Partial Public Class PrintOrderDocument
 
                 For Each Sn As SerialNumber In mOrderLines.Item(mCurrentLine).SerialNumbers
 
-                    ' Each serial number's nh value is drawn to the right of the label, indented
+                    ' Each serial number is drawn to the right of the label, indented
                     ' by the label's measured width, one per row.
-                    e.Graphics.DrawString(Sn.nh, LneFont, Brushes.Black, serialnoleftpos + mSerialNoTextWidth, ypos)
+                    e.Graphics.DrawString(Sn.SerialNumber, LneFont, Brushes.Black, serialnoleftpos + mSerialNoTextWidth, ypos)
                     ypos += LneFont.GetHeight(e.Graphics)
                 Next
 

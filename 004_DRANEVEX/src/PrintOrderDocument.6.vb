@@ -40,11 +40,11 @@ Partial Public Class PrintOrderDocument
                     Case "line"
                         ' The shape cases draw at once and leave o as Nothing, so they are
                         ' drawn before the show rule is checked and are not affected by it.
-                        e.Graphics.DrawLine(New Pen(pf.Color, pf.Size), pf.Left / 0.254, pf.Top / 0.254, pf.Right / 0.254, pf.Bottom / 0.254)
+                        e.Graphics.DrawLine(New Pen(pf.Color, pf.Size), CSng(pf.Left / 0.254), CSng(pf.Top / 0.254), CSng(pf.Right / 0.254), CSng(pf.Bottom / 0.254))
                     Case "fillrectangle"
-                        e.Graphics.FillRectangle(mBrushes(pf.Color.ToArgb), pf.Left / 0.254, pf.Top / 0.254, (pf.Right - pf.Left) / 0.254, (pf.Bottom - pf.Top) / 0.254)
+                        e.Graphics.FillRectangle(mBrushes(pf.Color.ToArgb), CSng(pf.Left / 0.254), CSng(pf.Top / 0.254), CSng((pf.Right - pf.Left) / 0.254), CSng((pf.Bottom - pf.Top) / 0.254))
                     Case "rectangle"
-                        e.Graphics.DrawRectangle(New Pen(pf.Color, pf.Size), pf.Left / 0.254, pf.Top / 0.254, (pf.Right - pf.Left) / 0.254, (pf.Bottom - pf.Top) / 0.254)
+                        e.Graphics.DrawRectangle(New Pen(pf.Color, pf.Size), CSng(pf.Left / 0.254), CSng(pf.Top / 0.254), CSng((pf.Right - pf.Left) / 0.254), CSng((pf.Bottom - pf.Top) / 0.254))
                     Case "mod10"
                         ' The check digit is computed over ts. For example, an order-number
                         ' field with FontName "#more", followed by a "#mod10" field with a

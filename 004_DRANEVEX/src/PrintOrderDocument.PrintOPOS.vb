@@ -27,7 +27,7 @@ Partial Public Class PrintOrderDocument
 
         lineWidth = p.RecLineChars
 
-        Dim sb As New Text.StringBuilder
+        Dim sb As New System.Text.StringBuilder
 
         ' Appended with no line break, so the next text follows the logo directly.
         sb.Append(OposPrinter.PrintTopLogo)
@@ -263,9 +263,9 @@ Partial Public Class PrintOrderDocument
             ' The first serial number gets the "SN: " label, and the rest are indented four spaces
             ' to line up under it.
             If ol.SerialNumbers.Count > 0 Then
-                sb.AppendLine("SN: " & ol.SerialNumbers(0).nh)
+                sb.AppendLine("SN: " & ol.SerialNumbers(0).SerialNumber)
                 For i As Integer = 1 To ol.SerialNumbers.Count - 1
-                    sb.AppendLine("    " & ol.SerialNumbers(i).nh)
+                    sb.AppendLine("    " & ol.SerialNumbers(i).SerialNumber)
                 Next
             End If
             If ol.Info <> String.Empty AndAlso mOrderDocument.PrintLineinfo Then

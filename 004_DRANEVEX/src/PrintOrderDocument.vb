@@ -79,6 +79,43 @@ Partial Public Class PrintOrderDocument
   Private mOrderLinePositionCounter As Integer
   Private mOrderDocPosition As Integer
 
+  ' Sections of the A4 body (Bong_PrintPage of .3), of each order line there, and of the slip footer (.5), in print order.
+  Private Enum OrderDocPositionsEnum
+    OpIInfo
+    OpIIntern
+    OrderLines
+    VoI
+    DocText
+    Barcode
+    Signature
+    StatusPrint
+    Lastpos
+  End Enum
+
+  Private Enum OrderLinePositions
+    OLGroupText
+    OLMain
+    OLDeliveryInfo
+    OLEAN
+    OLInfo
+    OLIntern
+    OLComponents
+    OLLastpos
+  End Enum
+
+  Private Enum DIF
+    Count = 1
+    TotalAmount
+    VatAmount
+    Amount
+    VatSpecification
+    DocumentText
+    Signature
+    OrderIdCode
+    StatusQR
+    DifCount
+  End Enum
+
   Private mDeliveredPos As Single
   Private mDeliveredWidth As Single
   Private mOrderedPos As Single

@@ -362,8 +362,8 @@ Public Class PrintPickingList
     ''' <summary>
     ''' Maps a document printer setting to the line printer enum. NoPrint, CashPrinter and
     ''' PickingListPrinter share numeric values and are cast directly. Printer is mapped by name.
-    ''' The ExtraPrinter members are cast after subtracting 1, which requires each to sit one above
-    ''' its counterpart. Any other value, such as LabelPrinter, falls through to NoPrint.
+    ''' ExtraPrinter1-3 sit one above their counterparts and ExtraPrinter4-6 two (past LabelPrinter),
+    ''' so they are cast after subtracting 1 or 2. Any other value, such as LabelPrinter, falls through to NoPrint.
     ''' </summary>
     Private Shared Function ConvertPrinterType(value As OrderDocumentPrinter) As MainGroupPickingListPrinterType
         Select Case value
@@ -371,8 +371,10 @@ Public Class PrintPickingList
                 Return CType(value, MainGroupPickingListPrinterType)
             Case OrderDocumentPrinter.Printer
                 Return MainGroupPickingListPrinterType.Printer
-            Case OrderDocumentPrinter.ExtraPrinter1, OrderDocumentPrinter.ExtraPrinter2, OrderDocumentPrinter.ExtraPrinter3, OrderDocumentPrinter.ExtraPrinter4, OrderDocumentPrinter.ExtraPrinter5, OrderDocumentPrinter.ExtraPrinter6
+            Case OrderDocumentPrinter.ExtraPrinter1, OrderDocumentPrinter.ExtraPrinter2, OrderDocumentPrinter.ExtraPrinter3
                 Return CType(value - 1, MainGroupPickingListPrinterType)
+            Case OrderDocumentPrinter.ExtraPrinter4, OrderDocumentPrinter.ExtraPrinter5, OrderDocumentPrinter.ExtraPrinter6
+                Return CType(value - 2, MainGroupPickingListPrinterType)
         End Select
         Return MainGroupPickingListPrinterType.NoPrint
     End Function
@@ -634,7 +636,7 @@ Public Class PrintPickingList
         ' Line text uses the size from setup, and line notes use 80 percent of it; e.g. size 15
         ' gives 12-point notes.
         Dim bigFont As New Font("Arial", mSetupPrinting.PickingListLineSize, FontStyle.Bold)
-        Dim smallFont As New Font("Arial", mSetupPrinting.PickingListLineSize * 0.8, FontStyle.Regular)
+        Dim smallFont As New Font("Arial", CSng(mSetupPrinting.PickingListLineSize * 0.8), FontStyle.Regular)
         Dim hugeFont As New Font("Arial", 50, FontStyle.Regular)
 
         Dim y As Integer = 0
@@ -907,9 +909,9 @@ Public Class PrintPickingList
 
         ' Optionally lists lines that belong to other printers. IncludeOthers lists all of them
         ' under the "Andre" heading. Higher layouts list only lines whose group or rule also
-        ' occurs on this ticket, under the cooperation heading. From List upward, only headings
+        ' occurs on this ticket, under the cooperation heading. From IncludeSameGroupKitchen upward, only headings
         ' are drawn, without quantities.
-        If mSetupPrinting.PickingListLayout > PickingListLayout.NoPrint Then
+        If mSetupPrinting.PickingListLayout > PickingListLayout.Standard Then
             Dim groupForLines As New HashSet(Of Integer)
             If mSetupPrinting.PickingListLayout > PickingListLayout.IncludeOthers Then
                 If mSetupPrinting.PickingListGroup = PickingListGroupEnum.ByRule Then
@@ -990,7 +992,7 @@ Public Class PrintPickingList
                                     End Select
                                     ' Quantities here use the unsigned format, so a line with no
                                     ' change shows 0.
-                                    If mSetupPrinting.PickingListLayout < PickingListLayout.List Then
+                                    If mSetupPrinting.PickingListLayout < PickingListLayout.IncludeSameGroupKitchen Then
                                         e.Graphics.DrawString(mLineDiffs(ol).ToString("0.#"), baseFont, Brushes.Black, 0, y)
 
                                         Dim priceWidth As Single = 0
@@ -1219,7 +1221,7 @@ Public Class PrintPickingList
         Next
         ' Other printers' lines follow the same selection rules as the page layout, but always
         ' under the "Andre" heading here.
-        If mSetupPrinting.PickingListLayout > PickingListLayout.NoPrint Then
+        If mSetupPrinting.PickingListLayout > PickingListLayout.Standard Then
             Dim groupForLines As New HashSet(Of Integer)
             If mSetupPrinting.PickingListLayout > PickingListLayout.IncludeOthers Then
                 If mSetupPrinting.PickingListGroup = PickingListGroupEnum.ByRule Then
@@ -1277,7 +1279,7 @@ Public Class PrintPickingList
                                                 sb.Append(OposPrinter.Reset)
                                             End If
                                     End Select
-                                    If mSetupPrinting.PickingListLayout < PickingListLayout.List Then
+                                    If mSetupPrinting.PickingListLayout < PickingListLayout.IncludeSameGroupKitchen Then
                                         ' Unsigned whole-number and decimal format, so an
                                         ' unchanged line shows 0.
                                         Dim qty As String = mLineDiffs(ol).ToString("0.#").PadLeft(3) & " "

@@ -105,7 +105,7 @@ Public Class PrintStockOrder
 				' BeginPrint has forced to A4 portrait. Each page image is stretched over a
 				' full PDF page, so the PDF holds bitmaps rather than text.
 				Dim pdf As New C1PdfDocument(Me.mPrintDocument.DefaultPageSettings.PaperSize.Kind, Me.mPrintDocument.DefaultPageSettings.Landscape)
-				pdf.FontType = FontTypeEnum.Embed
+				pdf.FontType = FontTypeEnum.Embedded
 				pdf.DrawImage(pgInfo(0).Image, pdf.PageRectangle)
 				' Page one goes on the page the document was created with; every further image
 				' first opens a new PDF page.
