@@ -248,9 +248,9 @@ Partial Public Class PrintInvoice
                             ' InvoiceToNormalPrinter is set and the layout is not WithGiro, and
                             ' the invoice printer in every other case.
                             If String.IsNullOrEmpty(mPrinter) Then
-                                PrintDialog(If(mSetupPrinting.InvoiceToNormalPrinter AndAlso Not mOrders(0).GetCustomer.InvoiceLayout = InvoiceLayout.WithGiro, mSetup.Printer, mSetup.InvoicePrinter), 1)
+                                PrintCopies(If(mSetupPrinting.InvoiceToNormalPrinter AndAlso Not mOrders(0).GetCustomer.InvoiceLayout = InvoiceLayout.WithGiro, mSetup.Printer, mSetup.InvoicePrinter), 1)
                             Else
-                                PrintDialog(mPrinter, 1)
+                                PrintCopies(mPrinter, 1)
                             End If
                             Dim printPreviewPages = PreviewPrintController.GetPreviewPageInfo()
                             ' The PDF page takes the paper kind and orientation of the print
@@ -276,9 +276,9 @@ Partial Public Class PrintInvoice
                                 Dim PreviewPrintController As New PreviewPrintController
                                 mPrintDocument.PrintController = PreviewPrintController
                                 If String.IsNullOrEmpty(mPrinter) Then
-                                    PrintDialog(If(mSetupPrinting.InvoiceToNormalPrinter AndAlso Not mOrders(0).GetCustomer.InvoiceLayout = InvoiceLayout.WithGiro, mSetup.Printer, mSetup.InvoicePrinter), 1)
+                                    PrintCopies(If(mSetupPrinting.InvoiceToNormalPrinter AndAlso Not mOrders(0).GetCustomer.InvoiceLayout = InvoiceLayout.WithGiro, mSetup.Printer, mSetup.InvoicePrinter), 1)
                                 Else
-                                    PrintDialog(mPrinter, 1)
+                                    PrintCopies(mPrinter, 1)
                                 End If
                                 Dim printPreviewPages = PreviewPrintController.GetPreviewPageInfo()
                                 Dim Pdf As New C1.C1Pdf.C1PdfDocument(mPrintDocument.DefaultPageSettings.PaperSize.Kind, mPrintDocument.DefaultPageSettings.Landscape)
@@ -299,9 +299,9 @@ Partial Public Class PrintInvoice
                                     Dim PreviewPrintController As New PreviewPrintController
                                     mPrintDocument.PrintController = PreviewPrintController
                                     If String.IsNullOrEmpty(mPrinter) Then
-                                        PrintDialog(If(mSetupPrinting.InvoiceToNormalPrinter AndAlso Not mOrders(0).GetCustomer.InvoiceLayout = InvoiceLayout.WithGiro, mSetup.Printer, mSetup.InvoicePrinter), 1)
+                                        PrintCopies(If(mSetupPrinting.InvoiceToNormalPrinter AndAlso Not mOrders(0).GetCustomer.InvoiceLayout = InvoiceLayout.WithGiro, mSetup.Printer, mSetup.InvoicePrinter), 1)
                                     Else
-                                        PrintDialog(mPrinter, 1)
+                                        PrintCopies(mPrinter, 1)
                                     End If
                                     Dim printPreviewPages = PreviewPrintController.GetPreviewPageInfo()
                                     Dim Pdf As New C1.C1Pdf.C1PdfDocument(mPrintDocument.DefaultPageSettings.PaperSize.Kind, mPrintDocument.DefaultPageSettings.Landscape)
@@ -322,9 +322,9 @@ Partial Public Class PrintInvoice
                                         Dim PreviewPrintController As New PreviewPrintController
                                         mPrintDocument.PrintController = PreviewPrintController
                                         If String.IsNullOrEmpty(mPrinter) Then
-                                            PrintDialog(If(mSetupPrinting.InvoiceToNormalPrinter AndAlso Not mOrders(0).GetCustomer.InvoiceLayout = InvoiceLayout.WithGiro, mSetup.Printer, mSetup.InvoicePrinter), 1)
+                                            PrintCopies(If(mSetupPrinting.InvoiceToNormalPrinter AndAlso Not mOrders(0).GetCustomer.InvoiceLayout = InvoiceLayout.WithGiro, mSetup.Printer, mSetup.InvoicePrinter), 1)
                                         Else
-                                            PrintDialog(mPrinter, 1)
+                                            PrintCopies(mPrinter, 1)
                                         End If
                                         Dim printPreviewPages = PreviewPrintController.GetPreviewPageInfo()
                                         Dim Pdf As New C1.C1Pdf.C1PdfDocument(mPrintDocument.DefaultPageSettings.PaperSize.Kind, mPrintDocument.DefaultPageSettings.Landscape)
@@ -351,13 +351,13 @@ Partial Public Class PrintInvoice
                                         invoices.Add(New InvoiceToVerity(mOrders, mOrders(0).GetCustomer.InvoiceMessage))
                                         If String.IsNullOrEmpty(mPrinter) Then
                                             Try
-                                                PrintDialog(If(mSetupPrinting.InvoiceToNormalPrinter AndAlso Not mOrders(0).GetCustomer.InvoiceLayout = InvoiceLayout.WithGiro, mSetup.Printer, mSetup.InvoicePrinter), 1)
+                                                PrintCopies(If(mSetupPrinting.InvoiceToNormalPrinter AndAlso Not mOrders(0).GetCustomer.InvoiceLayout = InvoiceLayout.WithGiro, mSetup.Printer, mSetup.InvoicePrinter), 1)
                                             Catch ex As Exception
                                                 'Nothing
                                             End Try
                                         Else
                                             Try
-                                                PrintDialog(mPrinter, 1)
+                                                PrintCopies(mPrinter, 1)
                                             Catch ex As Exception
                                                 'Nothing
                                             End Try
@@ -515,9 +515,9 @@ Partial Public Class PrintInvoice
                             If String.IsNullOrEmpty(mPrinter) Then
                                 ' Copies go to the setup's normal printer (or mPrinter) with the
                                 ' count from the event args, not to the invoice printer.
-                                PrintDialog(mSetup.Printer, e.Copies)
+                                PrintCopies(mSetup.Printer, e.Copies)
                             Else
-                                PrintDialog(mPrinter, e.Copies)
+                                PrintCopies(mPrinter, e.Copies)
                             End If
                         Catch ex As Exception
                             mErrors.Add("Klarte ikke å skrive ut kopi av faktura nr " & invoice.InvoiceNo & vbNewLine)
@@ -544,9 +544,9 @@ Partial Public Class PrintInvoice
                                     Dim PreviewPrintController As New PreviewPrintController
                                     mPrintDocument.PrintController = PreviewPrintController
                                     If String.IsNullOrEmpty(mPrinter) Then
-                                        PrintDialog(If(mSetupPrinting.InvoiceToNormalPrinter AndAlso Not mOrders(0).GetCustomer.InvoiceLayout = InvoiceLayout.WithGiro, mSetup.Printer, mSetup.InvoicePrinter), 1)
+                                        PrintCopies(If(mSetupPrinting.InvoiceToNormalPrinter AndAlso Not mOrders(0).GetCustomer.InvoiceLayout = InvoiceLayout.WithGiro, mSetup.Printer, mSetup.InvoicePrinter), 1)
                                     Else
-                                        PrintDialog(mPrinter, 1)
+                                        PrintCopies(mPrinter, 1)
                                     End If
                                     Dim printPreviewPages = PreviewPrintController.GetPreviewPageInfo()
                                     invoice.PDF = New C1.C1Pdf.C1PdfDocument(mPrintDocument.DefaultPageSettings.PaperSize.Kind, mPrintDocument.DefaultPageSettings.Landscape)
@@ -592,9 +592,9 @@ Partial Public Class PrintInvoice
                                         Dim PreviewPrintController As New PreviewPrintController
                                         mPrintDocument.PrintController = PreviewPrintController
                                         If mPrinter Is Nothing Then
-                                            PrintDialog(If(mSetupPrinting.InvoiceToNormalPrinter AndAlso Not mOrders(0).GetCustomer.InvoiceLayout = InvoiceLayout.WithGiro, mSetup.Printer, mSetup.InvoicePrinter), 1)
+                                            PrintCopies(If(mSetupPrinting.InvoiceToNormalPrinter AndAlso Not mOrders(0).GetCustomer.InvoiceLayout = InvoiceLayout.WithGiro, mSetup.Printer, mSetup.InvoicePrinter), 1)
                                         Else
-                                            PrintDialog(mPrinter, 1)
+                                            PrintCopies(mPrinter, 1)
                                         End If
                                         Dim printPreviewPages = PreviewPrintController.GetPreviewPageInfo()
                                         invoice.PDF = New C1.C1Pdf.C1PdfDocument(mPrintDocument.DefaultPageSettings.PaperSize.Kind, mPrintDocument.DefaultPageSettings.Landscape)
@@ -633,9 +633,9 @@ Partial Public Class PrintInvoice
                                         Dim PreviewPrintController As New PreviewPrintController
                                         mPrintDocument.PrintController = PreviewPrintController
                                         If mPrinter Is Nothing Then
-                                            PrintDialog(If(mSetupPrinting.InvoiceToNormalPrinter AndAlso Not mOrders(0).GetCustomer.InvoiceLayout = InvoiceLayout.WithGiro, mSetup.Printer, mSetup.InvoicePrinter), 1)
+                                            PrintCopies(If(mSetupPrinting.InvoiceToNormalPrinter AndAlso Not mOrders(0).GetCustomer.InvoiceLayout = InvoiceLayout.WithGiro, mSetup.Printer, mSetup.InvoicePrinter), 1)
                                         Else
-                                            PrintDialog(mPrinter, 1)
+                                            PrintCopies(mPrinter, 1)
                                         End If
                                         Dim printPreviewPages = PreviewPrintController.GetPreviewPageInfo()
                                         invoice.PDF = New C1.C1Pdf.C1PdfDocument(mPrintDocument.DefaultPageSettings.PaperSize.Kind, mPrintDocument.DefaultPageSettings.Landscape)
