@@ -502,6 +502,11 @@ Partial Public Class PrintCashOrder
 		Log.WriteLog(LogTypeEnum.NoPrintCashReceipt, My.Computer.Name, My.User.Name, mOrder.ID, mOrder.Employee.ID, mOrder.Employee.Name, mOrder.Customer.ID, mOrder.Customer.CustomerNo, GetCashReceipt(LogTypeEnum.CashReceipt), mOrder.Amount, SelviFenGroup.MachineDtg.ID, True, Nothing)
 	End Sub
 
+	''' <summary>The log entry of LogCashReceipt under the given log type (the services log a settled order so).</summary>
+	Public Sub PrintCashLog(ByVal logType As LogTypeEnum)
+		Log.WriteLog(logType, My.Computer.Name, My.User.Name, mOrder.ID, mOrder.Employee.ID, mOrder.Employee.Name, mOrder.Customer.ID, mOrder.Customer.CustomerNo, GetCashReceipt(LogTypeEnum.CashReceipt), mOrder.Amount, SelviFenGroup.MachineDtg.ID, True, Nothing)
+	End Sub
+
 	''' <summary>
 	''' Shows the receipt in a preview window with printing turned off. There is no CleanCash call
 	''' and no log entry.
